@@ -1,0 +1,13 @@
+Imports System.Xml
+Imports System.Security.Cryptography
+
+Public Class polymorphic_item_onBeforeAdd
+	Inherits Aras.Server.Core.CCProxy
+
+	Sub New(ByRef callContext As Aras.Server.Core.CallContext)
+		MyBase.New(callContext)
+	End Sub
+	Sub Main(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
+		CCO.XML.SetErrorMessage(outDom, 999, CCO.ErrorLookup.Lookup("polymorphic_item_onBeforeAdd"), "polymorphic_item_onBeforeAdd")
+	End Sub
+End Class
