@@ -605,7 +605,7 @@ Class APQPBaselineInternal
 
                     doc = CCO.XML.CreateXMLDocument("<Item type='" & partCharTypeName & "' action='get' select='id,related_id(id)' />")
                     doc.DocumentElement.SetAttribute("where", selectSql)
-                    CCO.GetItem.ApplyItemInternal(doc, doc1)
+                    CCO.GetItem.ProcessGetItem(doc, doc1, True)
 
                     rObj = doc1.SelectSingleNode(rsBuilder.ToString())
 
@@ -653,7 +653,7 @@ Class APQPBaselineInternal
 
                         doc = CCO.XML.CreateXMLDocument("<Item type='" & partCharTypeName & "' action='get' select='id,related_id(id,characteristic_id)' />")
                         doc.DocumentElement.SetAttribute("where", selectSql)
-                        CCO.GetItem.ApplyItemInternal(doc, doc1)
+                        CCO.GetItem.ProcessGetItem(doc, doc1, True)
 
                         rObj = doc1.SelectSingleNode(rsBuilder.ToString())
                         While Not IsNothing(rObj)

@@ -1166,7 +1166,7 @@ Public Class AddItem
                 tempXml.LoadXml("<Item type='" & itemtype_name & "' serverEvents='" & CStr(IIf(DoEvents, "1", "0")) & "'>" &
                 "<id>" & item_id & "</id>" &
                 "</Item>")
-                CCO.GetItem.Main(tempXml, outDom)
+                CCO.GetItem.ProcessGetItem(tempXml, outDom)
 
                 If HasFault(outDom, False) Then
                     errorString = CCO.ErrorLookup.Lookup("AddItem_Implementation_itemWithTypeNotFound")
@@ -1236,7 +1236,7 @@ Public Class AddItem
             newItem = CreateXMLDocument()
             newItem.LoadXml("<Item type='" & itemtype_name & "' id='" & item_id & "'" &
                             "  serverEvents='" & CStr(IIf(DoEvents, "1", "0")) & "'/>")
-            CCO.GetItem.Main(newItem, outDom)
+            CCO.GetItem.ProcessGetItem(newItem, outDom)
 
             If HasFault(outDom, False) Then
                 Exit Sub
@@ -1308,7 +1308,7 @@ Public Class AddItem
         If DoGetItem Then
             tempXml.LoadXml("<Item type='" & itemtype_name & "' id='" & item_id & "'" &
                 "  serverEvents='" & CStr(IIf(DoEvents, "1", "0")) & "'/>")
-            CCO.GetItem.Main(tempXml, outDom)
+            CCO.GetItem.ProcessGetItem(tempXml, outDom)
 
             If HasFault(outDom, False) Then
                 SetErrorMessage(outDom, 38, GetFaultDetails(outDom), GetFaultString(outDom))

@@ -79,7 +79,7 @@ Public Class AddSelfAccessForUser
 		If lockId = "" Then
 			CCO.ApplyItem.EditItem(doc, outDom)
 		Else
-               CCO.UpdateItem.Main(doc, outDom)
+               CCO.UpdateItem.UpdateItem(doc, outDom)
            End If
 
 		If CCO.XML.HasFault(outDom, False) Then

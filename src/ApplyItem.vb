@@ -575,7 +575,7 @@ Partial Public Class ApplyItem
                 Exit Sub
             End If
             'obtain the id of the new History Container item
-            history_id = results.SelectSingleNode("//Item").GetAttribute("id")
+            history_id = CType(results.SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
             ' link all records with the same config_id to this new history
             sql = " UPDATE " & tableName & " SET history_id='" & Replace(history_id, "'", "''") & "' " & _
                   " WHERE config_id='" & Replace(config_id, "'", "''") & "'"
@@ -903,7 +903,7 @@ Partial Public Class ApplyItem
                     Dim item As New System.Xml.XmlDocument
                     item.LoadXml("<Item type='" + DirectCast(event_element, XmlElement).GetAttribute("type") _
                         + "' id='" + DirectCast(event_element, XmlElement).GetAttribute("id") + "' action='get' />")
-                    CCO.GetItem.getWithoutVerification(item, itemDom)
+                    CCO.GetItem.ProcessGetItem(item, itemDom, True)
                     event_element = itemDom.SelectSingleNode("//Item")
                 End If
                 If IsNothing(event_element) Then ' item is still empty if it is relationship type or access is denied, throw error

@@ -71,7 +71,7 @@ Public Class CallContext
         _workflow = New Workflow(Me)
         _cache = New Cache(Me)
         _getItemGrid = New GetItemGrid(Me)
-        _startup = New Startup(Me)
+        _startup = New Startup(Me, soap_action)
         _email = New EMail(Me)
         _addUpdateUtilities = New AddUpdateUtilities(Me)
     End Sub
@@ -491,7 +491,7 @@ Public Class Tasks : Inherits CCProxy
         Dim thisRow As Item
         Dim partNumber As String
         Dim function_sql As String
-        Dim inn As Innovator
+        Dim inn As Aras.IOM.Innovator
         Dim sourceName As String
         Dim sourceType As String
         Dim sourceID As String
@@ -506,7 +506,7 @@ Public Class Tasks : Inherits CCProxy
         Dim innovatorConnection As IOMConnection
 
         innovatorConnection = New Aras.Server.Core.IOMConnection(CCO)
-        inn = New Innovator(innovatorConnection)
+        inn = New Aras.IOM.Innovator(innovatorConnection)
         results = New Item(innovatorConnection)
 
         userPermissionsList = CCO.Utilities.GetIdentityListForUser(userID)

@@ -599,7 +599,7 @@ Public Class Cache
            Next ivalue0
 
            ms1 = Environment.TickCount
-           msDiff = tick_diff(ms1, ms0)
+           msDiff = Utilities.tick_diff(ms1, ms0)
            CCO.Startup.debuglog("LoadAllServerCaches", "took " & msDiff & " ms")
            CCO.Startup.debuglog("Exit", "LoadAllServerCaches")
        End Sub
@@ -1828,7 +1828,7 @@ Public Class Cache
            Next value
 
            ms1 = Environment.TickCount
-           msDiff = tick_diff(ms1, ms0)
+           msDiff = Utilities.tick_diff(ms1, ms0)
            msg = "Loaded cache in " & CStr(msDiff) & " ms." & errorMsg
            If errorMsg = "" Then
                MakeResponseMessage(outDom, msg)
@@ -1917,7 +1917,7 @@ Public Class Cache
            InnDatabase.InsertOneRow(ct.GetAttribute("instance_data"), values)
 
            ms1 = Environment.TickCount
-           msDiff = tick_diff(ms1, ms0)
+           msDiff = Utilities.tick_diff(ms1, ms0)
            CCO.Startup.debuglog("saveCache", "Saved " & CStr(Len(xmlString)) & " bytes in " & CStr(msDiff) & " ms")
            Call MakeResponseMessage(outDom, "Saved " & CStr(Len(xmlString)) & " bytes in " & CStr(msDiff) & " ms")
 

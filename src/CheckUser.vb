@@ -41,7 +41,7 @@ Friend Class CheckUser
                    doc.LoadXml(sql)
 
                    queryDom = CCO.XML.CreateXMLDocument
-                   CCO.GetItem.Main(doc, queryDom)
+                   CCO.GetItem.ProcessGetItem(doc, queryDom)
                    count = 0
                    If CCO.XML.HasFault(queryDom, True) Then
 					strError = "Getting enabled users failed:" & GetFaultDetails(queryDom) & GetFaultString(queryDom)

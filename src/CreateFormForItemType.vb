@@ -55,7 +55,7 @@ Friend Class CreateFormForItemType
                                   "</Item>")
             ' The lookup result lands in outDom itself, so outDom already holds Property items or
             ' a fault when the checks below read it.
-            CCO.GetItem.Main(ItemToConnect, outDom)
+            CCO.GetItem.ProcessGetItem(ItemToConnect, outDom)
             ' A real fault ends the method. An empty result passes here and is told apart by the
             ' second HasFault call with False.
             If CCO.XML.HasFault(outDom) Then Exit Sub
@@ -94,7 +94,7 @@ Friend Class CreateFormForItemType
                               "</Item>")
 
         ' This overwrites the Property result left in outDom above.
-        CCO.GetItem.Main(ItemToConnect, outDom)
+        CCO.GetItem.ProcessGetItem(ItemToConnect, outDom)
         If CCO.XML.HasFault(outDom) Then Exit Sub
         'the item not found
         If CCO.XML.HasFault(outDom, False) Then

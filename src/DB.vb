@@ -41,7 +41,7 @@ Public Class DB : Inherits CCProxy
     End Function
 
     Public Function GetDatabase() As InnovatorDatabase
-        Dim dbElement As Xml.XmlElement
+        Dim dbElement As System.Xml.XmlElement
         Dim Database As InnovatorDatabase = Nothing
         dbElement = InnovatorServerConfig.GetServerConfig().GetDBXmlConfig(DatabaseName)
         If Not IsNothing(dbElement) Then
@@ -117,11 +117,11 @@ Public Class DB : Inherits CCProxy
     End Function
 
     Public Function GetUserAliases(ByVal userID As String) As String
-        Dim curElem As Xml.XmlElement
+        Dim curElem As System.Xml.XmlElement
         Dim RetVal As String
-        Dim userItem As Xml.XmlDocument = CreateXMLDocument()
-        Dim identityList As Xml.XmlNodeList
-        Dim userResult As Xml.XmlDocument = CreateXMLDocument()
+        Dim userItem As System.Xml.XmlDocument = CreateXMLDocument()
+        Dim identityList As System.Xml.XmlNodeList
+        Dim userResult As System.Xml.XmlDocument = CreateXMLDocument()
         Dim iID As String
         If userID = "" Then
             userItem.LoadXml("<Item type='Alias'><source_id>" & GetUserID() & "</source_id></Item>")
@@ -143,7 +143,7 @@ Public Class DB : Inherits CCProxy
         Return RetVal
     End Function
 
-    Friend Sub RebuildKeyedName(ByVal inDom As Xml.XmlDocument, ByVal outDom As Xml.XmlDocument)
+    Friend Sub RebuildKeyedName(ByVal inDom As System.Xml.XmlDocument, ByVal outDom As System.Xml.XmlDocument)
         Dim Database As InnovatorDatabase = InnDatabase
         Dim idIdx As String
         Dim ids As ArrayList
@@ -154,7 +154,7 @@ Public Class DB : Inherits CCProxy
         Dim plusMarker As String
         Dim substrMark As String
         Dim ItemTypeIDs As String = ""
-        Dim RequestItemTypes As Xml.XmlElement = inDom.SelectSingleNode("//ItemTypes")
+        Dim RequestItemTypes As System.Xml.XmlElement = inDom.SelectSingleNode("//ItemTypes")
 
         If Not RequestItemTypes Is Nothing Then
             ItemTypeIDs = RequestItemTypes.InnerText
@@ -198,7 +198,7 @@ Public Class DB : Inherits CCProxy
         Dim prop_table_name As String = InnDatabase.GetTableName("Property")
 
         For Each idIdx In ids
-            Dim ItemType As Xml.XmlElement = CCO.Cache.GetItemTypeFromCache(idIdx, "id")
+            Dim ItemType As System.Xml.XmlElement = CCO.Cache.GetItemTypeFromCache(idIdx, "id")
             Dim fieldName As String
             If ItemType Is Nothing Then
                 Dim errMessage As String = CCO.ErrorLookup.Lookup("RebuildKeyedName_ItemTypeWithIDNotFound", idIdx)
@@ -256,7 +256,7 @@ Public Class DB : Inherits CCProxy
         CCO.XML.MakeResponseMessage(outDom, "ok")
     End Sub
 
-    Public Sub unlockAll(ByRef inDom As Xml.XmlDocument, ByRef outDom As Xml.XmlDocument)
+    Public Sub unlockAll(ByRef inDom As System.Xml.XmlDocument, ByRef outDom As System.Xml.XmlDocument)
         If CCO.Permissions.set_error_if_not_superuser(outDom, "unlockAll", True) Then Exit Sub
 
         Dim inext As Integer
@@ -285,14 +285,14 @@ Public Class DB : Inherits CCProxy
     End Sub
 
 
-    Public Sub Invoke_SetUserWorkingDirectory(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub Invoke_SetUserWorkingDirectory(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Me.SetUserWorkingDirectory(itemDom, responseDom)
     End Sub
 
 
-    Public Sub SetUserWorkingDirectory(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub SetUserWorkingDirectory(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Dim DB As InnovatorDatabase = InnDatabase
-        Dim Item As Xml.XmlElement = GetRequestItem(itemDom)
+        Dim Item As System.Xml.XmlElement = GetRequestItem(itemDom)
         Dim sSQL As String
         Dim userID, workingDir, messg, errorString As String
         If Item Is Nothing Then
@@ -318,14 +318,14 @@ Public Class DB : Inherits CCProxy
         MakeResponseMessage(responseDom, "Ok")
     End Sub
 
-    Public Sub Invoke_GetUserWorkingDirectory(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub Invoke_GetUserWorkingDirectory(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Me.GetUserWorkingDirectory(itemDom, responseDom)
     End Sub
 
 
-    Public Sub GetUserWorkingDirectory(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub GetUserWorkingDirectory(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Dim DB As InnovatorDatabase = Me.InnDatabase
-        Dim Item As Xml.XmlElement = GetRequestItem(itemDom)
+        Dim Item As System.Xml.XmlElement = GetRequestItem(itemDom)
         Dim sSQL As String
         Dim userID, workingDirectory, errorMessage, errorString As String
         If Item Is Nothing Then
@@ -352,19 +352,19 @@ Public Class DB : Inherits CCProxy
         End If
         On Error GoTo 0
 
-        Dim newElement As Xml.XmlElement = MakeBorders(responseDom)
+        Dim newElement As System.Xml.XmlElement = MakeBorders(responseDom)
         newElement.InnerXml = workingDirectory
     End Sub
 
-    Public Sub Invoke_GetNextSequence(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub Invoke_GetNextSequence(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Me.GetNextSequence(itemDom, responseDom)
     End Sub
 
 
-    Public Sub GetNextSequence(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub GetNextSequence(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Dim DB As InnovatorDatabase = Me.InnDatabase
-        Dim newElement As Xml.XmlElement
-        Dim itemNode As Xml.XmlElement
+        Dim newElement As System.Xml.XmlElement
+        Dim itemNode As System.Xml.XmlElement
         Dim name As String
         Dim seq_id As String
         Dim retval As String
@@ -413,7 +413,7 @@ Public Class DB : Inherits CCProxy
         newElement.InnerXml = retval
     End Sub
 
-    Public Sub ClearHistory(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub ClearHistory(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         If CCO.Permissions.set_error_if_not_superuser(responseDom, "ClearHistory", False) Then Exit Sub
         'first, let's erase cache
         CCO.Cache.ClearAllServerCaches()
@@ -427,11 +427,11 @@ Public Class DB : Inherits CCProxy
         MakeResponseMessage(responseDom, "ok")
     End Sub
 
-    Public Sub Invoke_GetCurrentUserID(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub Invoke_GetCurrentUserID(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         Me.GetCurrentUserID(itemDom, responseDom)
     End Sub
 
-    Public Sub GetCurrentUserID(ByRef itemDom As Xml.XmlDocument, ByRef responseDom As Xml.XmlDocument)
+    Public Sub GetCurrentUserID(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         MakeResponseMessage(responseDom, GetUserID())
     End Sub
 
@@ -571,7 +571,7 @@ Public Class DB : Inherits CCProxy
         End If
     End Sub
 
-    Friend Shared Sub RebuildUniqueConstraintOnTable(ByVal dbConnection As InnovatorDatabase, ByVal itemType As Xml.XmlElement)
+    Friend Shared Sub RebuildUniqueConstraintOnTable(ByVal dbConnection As InnovatorDatabase, ByVal itemType As System.Xml.XmlElement)
         If itemType Is Nothing Then Throw New ArgumentNullException("itemType")
         RebuildUniqueConstraintOnTable(dbConnection, itemType.GetAttribute("id"), itemType.GetAttribute("instance_data"), "", "")
     End Sub
@@ -586,7 +586,7 @@ Public Class DB : Inherits CCProxy
 
     Public Function BuildSelect1(ByVal selectClause As String, ByVal relationshipTypes As IEnumerable, ByVal whereClause As String) As String
         Dim sSQL As String = ""
-        Dim relElem As Xml.XmlElement
+        Dim relElem As System.Xml.XmlElement
         Dim instanceType As String
         For Each relElem In relationshipTypes
             instanceType = relElem.GetAttribute("parent_instance_data")

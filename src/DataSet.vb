@@ -41,7 +41,7 @@ Public Class InnovatorDataSet
         End Get
     End Property
 
-    Default Public Property Value(ByVal Index As Integer) As Object
+    Default Public Property Item(ByVal Index As Integer) As Object
         Get
             Return InnDataRowCollection.Item(InnCurrentRow).Item(Index)
         End Get
@@ -50,7 +50,7 @@ Public Class InnovatorDataSet
         End Set
     End Property
 
-    Default Public Property Value(ByVal Index As String) As Object
+    Default Public Property Item(ByVal Index As String) As Object
         Get
             Return InnDataRowCollection.Item(InnCurrentRow).Item(Index)
         End Get
@@ -59,7 +59,7 @@ Public Class InnovatorDataSet
         End Set
     End Property
 
-    Default Public ReadOnly Property Value(ByVal Index As Integer, ByVal IfNullValue As Object) As Object
+    Default Public ReadOnly Property Item(ByVal Index As Integer, ByVal IfNullValue As Object) As Object
         Get
             If (Me.IsNull(Index)) Then
                 Return IfNullValue
@@ -68,7 +68,7 @@ Public Class InnovatorDataSet
         End Get
     End Property
 
-    Default Public ReadOnly Property Value(ByVal Index As String, ByVal IfNullValue As Object) As Object
+    Default Public ReadOnly Property Item(ByVal Index As String, ByVal IfNullValue As Object) As Object
         Get
             If (Me.IsNull(Index)) Then
                 Return IfNullValue

@@ -89,7 +89,7 @@ Public Class EMail
       outBodyDom.LoadXml("<AML />")
       outBodyDom.DocumentElement.AppendChild(outBodyDom.ImportNode(item, True))
       ' substitution
-      apply_aml_query = CCO.Transformation.Substitution(apply_aml_query, True, "AML", outBodyDom.DocumentElement)
+      apply_aml_query = CCO.Transformation.Substitution1(apply_aml_query, True, "AML", outBodyDom.DocumentElement)
     End If
 
     outBodyDom.LoadXml("<AML />")
@@ -114,15 +114,15 @@ Public Class EMail
     End If
 
     If (htmlBody <> "") Then
-      htmlBody = CCO.Transformation.Substitution(htmlBody, True, "AML", outBodyDom.DocumentElement)
+      htmlBody = CCO.Transformation.Substitution1(htmlBody, True, "AML", outBodyDom.DocumentElement)
     End If
 
     If (plainBody <> "") Then
-      plainBody = CCO.Transformation.Substitution(plainBody, True, "AML", outBodyDom.DocumentElement)
+      plainBody = CCO.Transformation.Substitution1(plainBody, True, "AML", outBodyDom.DocumentElement)
     End If
 
     If (subject <> "") Then
-      subject = CCO.Transformation.Substitution(subject, True, "AML", outBodyDom.DocumentElement)
+      subject = CCO.Transformation.Substitution1(subject, True, "AML", outBodyDom.DocumentElement)
     End If
 
     identityName = CCO.Utilities.GetSystemIdentity(identityName, item) 'Find appropriate system identity Name according to nearest lifecycle state
@@ -181,7 +181,7 @@ Public Class EMail
       CCO.XML.SetItemProperty(item, "login_name", from_user)
     End If
 
-    CCO.GetItem.a(idom, inDom)
+    CCO.GetItem.ProcessGetItem(idom, inDom)
 
     userElm = inDom.SelectSingleNode("/Envelope/Body/Result/Item[@type='User']")
     If IsNothing(userElm) Then
@@ -208,7 +208,7 @@ Public Class EMail
 
     CCO.XML.SetItemProperty(idom.DocumentElement, "name", to_identity)
 
-    CCO.GetItem.a(idom, inDom)
+    CCO.GetItem.ProcessGetItem(idom, inDom)
     If (CCO.XML.HasFault(inDom, False)) Then
       Return
     End If
@@ -219,7 +219,7 @@ Public Class EMail
       idom.LoadXml("<Item type='Alias' select='source_id(email,first_name,last_name)'><related_id>" & identityElm.GetAttribute("id") & "</related_id></Item>")
       inDom.RemoveAll()
 
-      CCO.GetItem.a(idom, inDom) ' get aml
+      CCO.GetItem.ProcessGetItem(idom, inDom) ' get aml
 
       userElm = inDom.SelectSingleNode("/Envelope/Body/Result/Item[@type='Alias']/source_id/Item[@type='User']")
 
@@ -261,7 +261,7 @@ Public Class EMail
       CCO.XML.SetItemProperty(idom.DocumentElement, "name", to_identity)
       inDom.RemoveAll()
 
-      CCO.GetItem.a(idom, inDom) ' get aml
+      CCO.GetItem.ProcessGetItem(idom, inDom) ' get aml
 
       If (CCO.XML.HasFault(inDom, False)) Then
         Return

@@ -693,7 +693,7 @@ Partial Public Class ExportImport
 
 		Dim propertyList As String = ""
 		' select '",itemTypeProps' for SQL insert 
-		For Each node As Xml.XmlElement In itemTypeProps
+		For Each node As System.Xml.XmlElement In itemTypeProps
 			If node.GetAttribute("data_type") = "item" OrElse node.GetAttribute("is_keyed") = "1" Then
 				propertyList += node.GetAttribute("name") + ","
 			End If
@@ -837,7 +837,7 @@ Partial Public Class ExportImport
 
 			Dim whereStr As String = ""
 
-			For Each node As Xml.XmlElement In itemTypeProps
+			For Each node As System.Xml.XmlElement In itemTypeProps
 				Dim strDType As String = node.GetAttribute("data_type")
 				strName = node.GetAttribute("name")
 				Dim strDSrc As String
@@ -1528,7 +1528,7 @@ Partial Public Class ExportImport
 		Dim relDom As XmlDocument = New XmlDocument
 		Dim RelDefaultType As String = ""
 
-		For Each node As Xml.XmlElement In itemTypeProps
+		For Each node As System.Xml.XmlElement In itemTypeProps
 			data_type = node.GetAttribute("data_type")
 			propName = node.GetAttribute("name")
 

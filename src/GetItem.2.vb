@@ -12,7 +12,7 @@ Partial Public Class GetItem
         Dim relatedID As String = relatedEl.InnerText
         If Not related_type.Equals("") Then
             LoadGetRequest(tmpDom, related_type, relatedID)
-            CCO.GetItem.a(tmpDom, responseDom)
+            CCO.GetItem.ProcessGetItem(tmpDom, responseDom)
         Else
             Dim relatedItemEl As XmlElement = itemDom.SelectSingleNode("//Item")
             Dim relatedParentItemtype As String = relatedItemEl.GetAttribute("type")
@@ -32,7 +32,7 @@ Partial Public Class GetItem
                 relatedParentItemtype = relatedItemEl.GetAttribute("related_itemtype_name")
                 If Not relatedParentItemtype.Equals("") Then
                     LoadGetRequest(tmpDom, relatedParentItemtype, relatedID)
-                    CCO.GetItem.a(tmpDom, responseDom)
+                    CCO.GetItem.ProcessGetItem(tmpDom, responseDom)
                 End If
             End If
         End If

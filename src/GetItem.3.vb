@@ -104,7 +104,7 @@ Partial Public Class GetItem
                 Exit Sub
             End If
 
-            CCO.GetItem.GetItemEx_ImplPolymorphic(criteria_doc, outDom)
+            CCO.GetItem.ProcessGetItem(criteria_doc, outDom)
             Dim polyResultItem As System.Xml.XmlNode
             If Not HasFault(outDom, False) Then 'if no error log implementation itemtype name also
                 polyResultItem = outDom.SelectSingleNode("/Envelope/Body/Result/Item")
@@ -1193,7 +1193,7 @@ exitCalculation:
 
                             criteria_doc.LoadXml(relationship_item.OuterXml)
 
-                            GetItemEx_ImplPolymorphic(criteria_doc, itemXml, True)
+                            ProcessGetItem(criteria_doc, itemXml, True)
 
                             If HasFault(itemXml, True) Then
                                 'Copy fault message to the output XML

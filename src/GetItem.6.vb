@@ -5,7 +5,6 @@ Imports Aras.Server.Core.Constants
 Imports Aras.Server.Security
 Imports Cache = System.Web.Caching.Cache
 Imports CacheDependency = System.Web.Caching.CacheDependency
-Imports CacheItemRemovedCallback = System.Web.Caching.CacheItemRemovedCallback
 Imports CacheItemPriority = System.Web.Caching.CacheItemPriority
 Imports System.Text
 Imports System.IO
@@ -102,7 +101,7 @@ Partial Public Class GetItem
 
 	Private Function GetXSLTemplate(ByVal templatePath As String) As XslTransform
 		Dim templateFullPath As String = CCO.Server.MapPath(templatePath)
-		Dim webCache As Cache = CCO.Context.Cache
+		Dim webCache As System.Web.Caching.Cache = CCO.Context.Cache
 		' The cache key is the mapped full path, so each template file is loaded once.
 		Dim template As XslTransform = CType(webCache(templateFullPath), XslTransform)
 		If Not IsNothing(template) Then Return template
@@ -115,7 +114,7 @@ Partial Public Class GetItem
 			New CacheDependency(templateFullPath), _
 			DateTime.Now.AddSeconds(86400000), _
 			TimeSpan.Zero, _
-			CacheItemPriority.High, CType(Nothing, CacheItemRemovedCallback) _
+			CacheItemPriority.High, CType(Nothing, System.Web.Caching.CacheItemRemovedCallback) _
 		)
 		Return template
 	End Function

@@ -21,7 +21,7 @@ Partial Public Class GetItem
         ProcessGetItem(itemDom, responseDom, False)
     End Sub
 
-    Private Sub ProcessGetItem(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument, ByVal IsInternal As Boolean)
+    Friend Sub ProcessGetItem(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument, ByVal IsInternal As Boolean)
         Dim InnDatabase As InnovatorDatabase
         Dim export As String
         Dim itemID As String

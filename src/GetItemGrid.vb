@@ -1533,7 +1533,7 @@ Public Class GetItemGrid
 
         qry = String.Format(qry, CCO.XML.EscapeXMLAttribute(gridItemID))
         requestDoc.LoadXml(qry)
-        CCO.GetItem.Execute(requestDoc, responseDoc)
+        CCO.GetItem.ProcessGetItem(requestDoc, responseDoc)
 
         If CCO.XML.HasFault(responseDoc, False) Then
             CCO.XML.SetErrorMessage(outDom, 1, CCO.XML.GetFaultDetails(responseDoc))
@@ -2058,7 +2058,7 @@ Public Class GetItemGrid
         req_query.Append("</Item>")
         req_item = CCO.XML.CreateXMLDocument(req_query.ToString)
         Dim res As XmlDocument = CCO.XML.CreateXMLDocument()
-        CCO.GetItem.Execute(req_item, res)
+        CCO.GetItem.ProcessGetItem(req_item, res)
         If CCO.XML.HasFault(res, False) Then Exit Sub
         req_list = CCO.XML.GetResponseItem(res)
         Dim valueNodes As XmlNodeList = req_list.SelectNodes("Relationships/Item")

@@ -1200,7 +1200,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
         Me.GetItem(itemDom, responseDom)
 
         If HasFault(responseDom, False) Or responseDom.InnerXml = "" Then 'Empty Result = not found
-            CCO.AddItem.AddItemEx(itemDom, AdditionalItemInfo, responseDom)
+            CCO.AddItem.AddItem(itemDom, AdditionalItemInfo, responseDom)
 
             If HasFault(responseDom, False) Then
                 SetErrorMessage(responseDom, 3, GetFaultDetails(responseDom), "ItemMethods: CreateItem_Implementation" & GetFaultString(responseDom))
@@ -2635,7 +2635,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
         If Not IsNothing(newIDNode1) Then
             'apply the related item and put it into the response
             Dim outItemDom As System.Xml.XmlDocument = CreateXMLDocument()
-            CCO.ApplyItem.ApplyItemEx(relatedItemDom, relIdDependenticiesHash, outItemDom)
+            CCO.ApplyItem.InvokeAction(relatedItemDom, relIdDependenticiesHash, outItemDom)
             If HasFault(outItemDom, False) Then
                 SetErrorMessage(outDom, 9, GetFaultDetails(outItemDom), GetFaultString(outItemDom))
                 Exit Sub

@@ -871,7 +871,7 @@ Public Class Permissions
                                    "  <can_update>" + can_update + "</can_update>" + _
                                    "  <can_delete>" + can_delete + "</can_delete>" + _
                                    "</Item>")
-                    CCO.UpdateItem.c(outDom, resultDom)
+                    CCO.UpdateItem.UpdateItem(outDom, resultDom)
 
                     If Not (resultDom.SelectSingleNode("/Envelope/Body/Fault[faultcode!='0']") Is Nothing) Then
                         retValue = False
@@ -1930,7 +1930,7 @@ ExitImm:
         perm_inDom = CreateXMLDocument()
         perm_outDom = CreateXMLDocument()
         perm_inDom.LoadXml("<Item type='Permission' id='" + permission_id + "' levels='1' config_path='Access' />")
-        CCO.GetItem.a(perm_inDom, perm_outDom)
+        CCO.GetItem.ProcessGetItem(perm_inDom, perm_outDom)
 
         If HasFault(perm_outDom, False) Then
             SendErrorAndStop("Alert", 4, GetFaultDetails(perm_outDom))

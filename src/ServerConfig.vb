@@ -62,9 +62,9 @@ Public Class ServerConfig
 
     RootFolder = AppDomain.CurrentDomain.SetupInformation.ApplicationBase
     BasicConfigFileName = GetBasicConfigFileName()
-    BasicConfigFilePath = System.String.Concat(RootFolder, BasicConfigFileName)
+    BasicConfigFilePath = Path.Combine(RootFolder, BasicConfigFileName)
     ConfigFileName = GetConfigFileName()
-    ConfigFilePath = System.String.Concat(RootFolder, ConfigFileName)
+    ConfigFilePath = Path.Combine(RootFolder, ConfigFileName)
 
     'parse BasicConfigFilePath to find ConfigFilePath value
     XmlConfig = New XmlDocument()

@@ -84,7 +84,7 @@ Partial Public Class Transaction
       inDom.LoadXml(reqXML)
       ' The item is fetched again from the request XML so that the queued snapshot carries its
       ' current properties; on a fault nothing is queued.
-      CCO.GetItem.GetSourceItem(inDom, outDom)
+      CCO.GetItem.ProcessGetItem(inDom, outDom)
       If HasFault(outDom, False) Then
         Return False
       End If
@@ -297,9 +297,9 @@ Partial Public Class Transaction
 
 
                   'actual parsing;
-                  If subjectValue <> "" Then subjectValue = CCO.Transformation.Substitution(subjectValue, True, "Item", inDom.DocumentElement)
-                  If Body <> "" Then Body = CCO.Transformation.Substitution(Body, True, "Item", inDom.DocumentElement)
-                  If HtmlBody <> "" Then HtmlBody = CCO.Transformation.Substitution(HtmlBody, True, "Item", inDom.DocumentElement)
+                  If subjectValue <> "" Then subjectValue = CCO.Transformation.Substitution1(subjectValue, True, "Item", inDom.DocumentElement)
+                  If Body <> "" Then Body = CCO.Transformation.Substitution1(Body, True, "Item", inDom.DocumentElement)
+                  If HtmlBody <> "" Then HtmlBody = CCO.Transformation.Substitution1(HtmlBody, True, "Item", inDom.DocumentElement)
 
                   ' distributions are used to get list of email recipients
                   ' only here we can find out who will receive this e-mails
@@ -352,9 +352,9 @@ Partial Public Class Transaction
                   fromUser = outDomUser.SelectSingleNode("Envelope/Body/Result/Item/login_name").InnerText
                 End If
                 'actual parsing;
-                If subjectValue <> "" Then subjectValue = CCO.Transformation.Substitution(subjectValue, True, "Item", inDom.DocumentElement)
-                If Body <> "" Then Body = CCO.Transformation.Substitution(Body, True, "Item", inDom.DocumentElement)
-                If HtmlBody <> "" Then HtmlBody = CCO.Transformation.Substitution(HtmlBody, True, "Item", inDom.DocumentElement)
+                If subjectValue <> "" Then subjectValue = CCO.Transformation.Substitution1(subjectValue, True, "Item", inDom.DocumentElement)
+                If Body <> "" Then Body = CCO.Transformation.Substitution1(Body, True, "Item", inDom.DocumentElement)
+                If HtmlBody <> "" Then HtmlBody = CCO.Transformation.Substitution1(HtmlBody, True, "Item", inDom.DocumentElement)
                 ' distributions are used to get list of email recipients
                 ' only here we can find out who will receive this e-mails
                 IdentityId = GetItemProperty(ResultElem, "id")

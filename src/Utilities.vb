@@ -1139,7 +1139,7 @@ Public Class Utilities
         If doGetItem = "1" Then
             xml = "<Item type='Form' id='" & formGuid & "' action='get' levels='1' />"
             doc.LoadXml(xml)
-            CCO.GetItem.a(doc, outDom)
+            CCO.GetItem.ProcessGetItem(doc, outDom)
             If Me.HasFault(outDom, False) Then
                 Dim errorDetail As String = GetFaultDetails(outDom)
                 SetErrorMessage(outDom, 5, errorDetail, "Utilities: FormFromItemType: " & GetFaultString(outDom))
@@ -1388,7 +1388,7 @@ Public Class Utilities
         Me.SetItemProperty(Item, "name", newFormName)
 
         Dim tmpDom As XmlDocument = CreateXMLDocument()
-        CCO.ApplyItem.f(outDom, tmpDom)
+        CCO.ApplyItem.Invoke_ApplyItem(outDom, tmpDom)
         outDom.LoadXml(tmpDom.DocumentElement.OuterXml)
 
         tmpDom = Nothing
@@ -1598,7 +1598,7 @@ Public Class Utilities
     End Function
 
     '//////////////////////////////////////////////////////////////////////////////////////////////////
-    Public Sub DBUpdateToolApplySOAP(ByRef inv As Aras.IOM.IOMConnection, ByRef data As XmlElement, ByRef outDom As XmlDocument)
+    Public Sub DBUpdateToolApplySOAP(ByRef inv As IOMConnection, ByRef data As XmlElement, ByRef outDom As XmlDocument)
         Dim InnerDom As New XmlDocument, soapItem As XmlElement, SOAPList As XmlNodeList
         Dim SOAPAction As String, currStep As Integer, endStep As Integer, tTime As Integer, t2 As Integer, t1 As Integer
         Dim Dom2 As New XmlDocument, docName As String = "", soapBody As XmlNode, soapbase As String
@@ -1761,7 +1761,7 @@ Public Class Utilities
             amlNewDom.AppendChild(amlNewDom.ImportNode(amlItem, True))
             Select Case amlItem.LocalName
                 Case "Item"
-                    CCO.ApplyItem.f(amlNewDom, tmpDom)
+                    CCO.ApplyItem.Invoke_ApplyItem(amlNewDom, tmpDom)
                 Case Else
                     Dim errorDetail As String = CCO.ErrorLookup.Lookup("ApplyAML_MalformedXML")
                     CCO.XML.SetErrorMessage(responseDom, 2, errorDetail, "Utilities: ApplyAML: Unknown tag: " & amlItem.LocalName)
@@ -1966,13 +1966,13 @@ Public Class Utilities
                 CCO.Workflow.ActivateActivity(inDom, outDom)
             Case "additem"
                 soap_action = "AddItem"
-                CCO.AddItem.b(inDom, outDom)
+                CCO.AddItem.Main(inDom, outDom)
             Case "applyaml"
                 soap_action = "ApplyAML"
                 CCO.Utilities.ApplyAML(inDom, outDom, writer)
             Case "applyitem"
                 soap_action = "ApplyItem"
-                CCO.ApplyItem.f(inDom, outDom)
+                CCO.ApplyItem.Invoke_ApplyItem(inDom, outDom)
             Case "applymethod"
                 soap_action = "ApplyMethod"
                 CCO.ApplyItem.ApplyMethod(inDom, outDom)
@@ -2083,7 +2083,7 @@ Public Class Utilities
                     Aras.Server.CoreCS.Request.Process(inDom, writer, CCO)
                     outDom = Nothing
                 Else
-                    CCO.GetItem.a(inDom, outDom)
+                    CCO.GetItem.ProcessGetItem(inDom, outDom)
                 End If
             Case "getitemallversions"
                 soap_action = "GetItemAllVersions"
@@ -2225,7 +2225,7 @@ Public Class Utilities
                 CCO.ItemMethods.UnlockItem(inDom, outDom)
             Case "updateitem"
                 soap_action = "UpdateItem"
-                CCO.UpdateItem.c(inDom, outDom)
+                CCO.UpdateItem.UpdateItem(inDom, outDom)
             Case "validateuser"
                 soap_action = "ValidateUser"
                 CCO.Permissions.ValidateUser(inDom, outDom)

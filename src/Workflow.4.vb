@@ -481,7 +481,7 @@ Partial Public Class Workflow
 					InnDatabase.ExecuteSQL(sqlAct)
 				End If
 
-				CCO.AddItem.b(resultDom, responseDom)
+				CCO.AddItem.Main(resultDom, responseDom)
 				If HasFault(responseDom, True) = True Then
 					SetErrorMessage(responseDom, 20, GetFaultDetails(responseDom), "Workflow: ActivateActivity: " & GetFaultString(responseDom))
 					Exit Sub
@@ -628,7 +628,7 @@ Partial Public Class Workflow
 				'open relationships for new created workflow process
 				resultDom.ReplaceChild(relNode, resultDom.DocumentElement)
 				'apply changes (adds relationship)
-				CCO.ApplyItem.f(resultDom, responseDom)
+				CCO.ApplyItem.Invoke_ApplyItem(resultDom, responseDom)
 				If CCO.XML.HasFault(responseDom, False) = True Then
 					CCO.XML.SetErrorMessage(responseDom, 28, GetFaultDetails(responseDom), "Workflow: ActivateActivity: " & GetFaultString(responseDom))
 					Exit Sub

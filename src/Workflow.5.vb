@@ -142,7 +142,7 @@ Partial Public Class Workflow
 				If queryString <> "" Then
 					EmailDescriptor.LoadXml("<AML />")
 					EmailDescriptor.DocumentElement.AppendChild(EmailDescriptor.ImportNode(abstractItem, True))
-					queryString = CCO.Transformation.Substitution(queryString, True, "AML", EmailDescriptor.DocumentElement)
+					queryString = CCO.Transformation.Substitution1(queryString, True, "AML", EmailDescriptor.DocumentElement)
 				End If
 				
 				EmailDescriptor.LoadXml("<AML />")
@@ -158,15 +158,15 @@ Partial Public Class Workflow
 				End If
 				
 				If HtmlBody <> "" Then
-					HtmlBody = CCO.Transformation.Substitution(HtmlBody, True, "AML", EmailDescriptor.DocumentElement)
+					HtmlBody = CCO.Transformation.Substitution1(HtmlBody, True, "AML", EmailDescriptor.DocumentElement)
 				End If
 				
 				If PlainBody <> "" Then
-					PlainBody = CCO.Transformation.Substitution(PlainBody, True, "AML", EmailDescriptor.DocumentElement)
+					PlainBody = CCO.Transformation.Substitution1(PlainBody, True, "AML", EmailDescriptor.DocumentElement)
 				End If
 				
 				If subject <> "" Then
-					subject = CCO.Transformation.Substitution(subject, True, "AML", EmailDescriptor.DocumentElement)
+					subject = CCO.Transformation.Substitution1(subject, True, "AML", EmailDescriptor.DocumentElement)
 				End If
 				
 				' on_remind ignores the row's target and always mails the identity on
@@ -422,4 +422,15 @@ Partial Public Class Workflow
 		Return addLocationQueryDom
 	End Function
 	
+	' Runs the filled-in e-mail query as AML into resultDom (Result/Item...); the raw column value is not needed.
+	Private Sub ApplyQueryString(ByVal queryString As String, ByVal resultDom As XmlDocument, ByVal rawQueryString As Object)
+		Dim amlDom As XmlDocument = CCO.XML.CreateXMLDocument()
+		amlDom.LoadXml("<AML>" & queryString & "</AML>")
+		CCO.Utilities.ApplyAML(amlDom, resultDom)
+	End Sub
+
+	Public Sub EvaluateActivity(ByRef inDom As XmlDocument, ByRef outDom As XmlDocument)
+		Throw New NotImplementedException("Workflow.EvaluateActivity: issue 9")
+	End Sub
+
 End Class

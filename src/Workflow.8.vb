@@ -597,7 +597,7 @@ Public Class CCProxy
     'functions
     'ApplyItem functions
     Public Sub ApplyItem(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument)
-        CCO.ApplyItem.ApplyItem(itemDom, responseDom)
+        CCO.ApplyItem.InvokeAction(itemDom, responseDom)
     End Sub
     Public Function ExecuteMethodByName(ByRef inDom As XmlDocument, ByRef outDom As XmlDocument, ByRef methodName As String, ByRef MustBeCalled As Boolean) As Boolean
         Return CCO.ApplyItem.ExecuteMethodByName(inDom, outDom, methodName, MustBeCalled)
@@ -608,12 +608,12 @@ Public Class CCProxy
 
     'AddItem functions
     Public Sub AddItem(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument)
-        CCO.AddItem.AddItem(itemDom, responseDom)
+        CCO.AddItem.Main(itemDom, responseDom)
     End Sub
 
     'GetItem functions
     Public Sub GetItem(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument)
-        CCO.GetItem.GetItem(itemDom, responseDom)
+        CCO.GetItem.ProcessGetItem(itemDom, responseDom)
     End Sub
     Public Sub GetSingleItem(ByVal itemTypeName As String, ByVal itemID As String, ByRef outDom As XmlDocument)
         CCO.GetItem.GetSingleItem(itemTypeName, itemID, outDom)

@@ -357,13 +357,13 @@ Partial Public Class Workflow
 			Dim wpaNode As XmlElement
 			' The id of the relationship just created is read from responseDom and used to find
 			' the same item under the process node, which is the copy that gets saved.
-			wpaNode = workflowProcessItemNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Activity' and @id='" & responseDom.SelectSingleNode("//Item[@type='Workflow Process Activity']").GetAttribute("id") & "']")
+			wpaNode = workflowProcessItemNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Activity' and @id='" & CType(responseDom.SelectSingleNode("//Item[@type='Workflow Process Activity']"), XmlElement).GetAttribute("id") & "']")
 			SetSortOrderPropery(wpaNode, main_act_sort_order)
 
 			Dim activityNode As XmlElement
 			' No related id is passed, so the new relationship carries a new Activity whose id the
 			' response reports. The template columns are written into that related Activity.
-			activityNode = workflowProcessItemNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Activity']/related_id/Item[@id='" & responseDom.SelectSingleNode("//Item[@type='Activity']").GetAttribute("id") & "']")
+			activityNode = workflowProcessItemNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Activity']/related_id/Item[@id='" & CType(responseDom.SelectSingleNode("//Item[@type='Activity']"), XmlElement).GetAttribute("id") & "']")
 			Dim activityTemplateID As String = rs2.Item("id")
 			activityTemplateToActivityDomIDMap.Add(activityTemplateID, activityNode.GetAttribute("id"))
 			FillNodeWithNonSystemProps(rs2, activityNode)
@@ -401,7 +401,7 @@ Partial Public Class Workflow
                     Dim taskNode As XmlElement
 
                     'set is_disabled
-                    assignmentNode = activityNode.SelectSingleNode("Relationships/Item[@type='Activity Assignment' and @id='" & responseDom.SelectSingleNode("//Item[@type='Activity Assignment']").GetAttribute("id") & "']")
+                    assignmentNode = activityNode.SelectSingleNode("Relationships/Item[@type='Activity Assignment' and @id='" & CType(responseDom.SelectSingleNode("//Item[@type='Activity Assignment']"), XmlElement).GetAttribute("id") & "']")
                     SetItemProperty(assignmentNode, "is_disabled", "0")
                     FillNodeWithNonSystemProps(rs3, assignmentNode)
                     Call SetSortOrderPropery(assignmentNode, main_act_sort_order)
@@ -416,7 +416,7 @@ Partial Public Class Workflow
                             Return
                         End If
                         Dim variableValue As XmlElement
-                        variableValue = assignmentNode.SelectSingleNode("Relationships/Item[@type='Activity Variable Value' and @id='" & responseDom.SelectSingleNode("//Item[@type='Activity Variable Value']").GetAttribute("id") & "']")
+                        variableValue = assignmentNode.SelectSingleNode("Relationships/Item[@type='Activity Variable Value' and @id='" & CType(responseDom.SelectSingleNode("//Item[@type='Activity Variable Value']"), XmlElement).GetAttribute("id") & "']")
                         SetItemProperty(variableValue, "variable", variableNode.GetAttribute("id"))
                         ' Each variable value starts out with the variable's default_value.
                         SetItemProperty(variableValue, "value", GetItemProperty(variableNode, "default_value"))
@@ -433,7 +433,7 @@ Partial Public Class Workflow
                             Return
                         End If
 
-                        taskNode = assignmentNode.SelectSingleNode("Relationships/Item[@type='Activity Task Value' and @id='" & responseDom.SelectSingleNode("//Item[@type='Activity Task Value']").GetAttribute("id") & "']")
+                        taskNode = assignmentNode.SelectSingleNode("Relationships/Item[@type='Activity Task Value' and @id='" & CType(responseDom.SelectSingleNode("//Item[@type='Activity Task Value']"), XmlElement).GetAttribute("id") & "']")
                         SetItemProperty(taskNode, "task", taskAct.GetAttribute("id"))
                         Call SetSortOrderPropery(taskNode, main_act_sort_order)
                     Next
@@ -469,7 +469,7 @@ Partial Public Class Workflow
                     Return
                 End If
                 Dim pathNode As XmlElement
-                pathNode = activityNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Path' and @id='" & responseDom.SelectSingleNode("//Item[@type='Workflow Process Path']").GetAttribute("id") & "']")
+                pathNode = activityNode.SelectSingleNode("Relationships/Item[@type='Workflow Process Path' and @id='" & CType(responseDom.SelectSingleNode("//Item[@type='Workflow Process Path']"), XmlElement).GetAttribute("id") & "']")
                 FillNodeWithNonSystemProps(rs3, pathNode)
                 Call SetSortOrderPropery(pathNode, main_act_sort_order)
                 'set SOURCE_ID in pathNode, take dom id from activityTemplateToActivityDomIDMap
@@ -521,7 +521,7 @@ Partial Public Class Workflow
         End If
         ' The is_default value of the allowed-workflow row is returned on the saved item as
         ' wf_is_default.
-        responseDom.SelectSingleNode("//Item").SetAttribute("wf_is_default", is_default)
+        CType(responseDom.SelectSingleNode("//Item"), XmlElement).SetAttribute("wf_is_default", is_default)
     End Sub
 
 #End Region

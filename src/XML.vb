@@ -476,7 +476,7 @@ Public Class XML
         Return funcresult
     End Function
 
-    Public Function HasFault(ByRef dom As XmlDocument, ByRef ignoreZeroFaultcode As Boolean) As Boolean
+    Public Function HasFault(ByRef dom As XmlDocument, Optional ByRef ignoreZeroFaultcode As Boolean = False) As Boolean
         If ignoreZeroFaultcode Then
             ' This is a string comparison: a Fault whose faultcode text is "0" is ignored, and
             ' a Fault with no faultcode element also does not match.

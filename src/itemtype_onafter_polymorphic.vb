@@ -329,6 +329,6 @@ Friend Class itemtype_onafter_polymorphic
 		
 		CCO.Startup.debuglog("create_polyitem_events", methodDom)
 		''create missing event
-		CCO.AddItem.AddItem(methodDom, outDom)
+		CCO.AddItem.Main(methodDom, outDom)
 	End Sub
 End Class

@@ -1,0 +1,86 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.SessionState
+Imports System.Xml
+
+''' <summary>
+''' Runs requests the way the server page does, behind the licence check: a web context with
+''' session state, the config read (it reports the invalid licence), the database opened from the
+''' config file's DB-Connection, the operating parameters in the session, then InnovatorServer.ServeAction.
+''' </summary>
+Public Module TestServer
+    Public Const Admin As String = "admin"
+    Public AdminPassword As String = "607920B64FE136F9AB2389E371852AF2"
+
+    Private ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Public Function NewContext() As HttpContext
+        If AppDomain.CurrentDomain.GetData(".appVPath") Is Nothing Then
+            AppDomain.CurrentDomain.SetData(".appVPath", "/")
+            AppDomain.CurrentDomain.SetData(".appPath", BaseDir)
+        End If
+        Dim ctx As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
+        Dim container As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
+            New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, container)
+        HttpContext.Current = ctx
+        Dim config As New XmlDocument()
+        config.Load(Path.Combine(BaseDir, "InnovatorServerConfig.xml"))
+        For Each param As XmlElement In config.SelectNodes("/Innovator/operating_parameter")
+            ctx.Session(param.GetAttribute("key")) = param.GetAttribute("value")
+        Next
+        ctx.Session("temp_folder") = Path.Combine(BaseDir, "temp")
+        Return ctx
+    End Function
+
+    Public Function NewCallContext(Optional ByVal action As String = "ApplyItem") As CallContext
+        Dim ctx As HttpContext = NewContext()
+        Return New CallContext(ctx.Application, ctx.Session, ctx.Request, ctx.Response, ctx.Server, ctx, action)
+    End Function
+
+    ''' <summary>What DB.InitGlobalDBVariables does, with the DB-Connection read from the file.</summary>
+    Public Sub OpenDatabase(ByVal CCO As CallContext)
+        InnovatorServerConfig.GetServerConfig()
+        Dim config As New XmlDocument()
+        config.Load(Path.Combine(BaseDir, "InnovatorServerConfig.xml"))
+        Dim element As XmlElement = config.SelectSingleNode("/Innovator/DB-Connection")
+        CCO.DB.DatabaseName = element.GetAttribute("id")
+        CCO.DB.ActiveDatabases = New Hashtable()
+        CCO.DB.InnDatabase = New InnovatorSQLServerDatabase(element)
+        CCO.DB.InnDatabase.OpenConnection()
+        CCO.DB.ActiveDatabases.Add(CCO.DB.InnDatabase, 0)
+        CCO.DB.tblAlias = CCO.DB.InnDatabase.GetTableName("ALIAS")
+        CCO.DB.tblAccess = CCO.DB.InnDatabase.GetTableName("ACCESS")
+        CCO.DB.tblUser = CCO.DB.InnDatabase.GetTableName("USER")
+        CCO.DB.tblMember = CCO.DB.InnDatabase.GetTableName("MEMBER")
+        CCO.DB.tblIdentity = CCO.DB.InnDatabase.GetTableName("IDENTITY")
+        CCO.DB.tblSequence = CCO.DB.InnDatabase.GetTableName("SEQUENCE")
+        CCO.DB.tblPermission = CCO.DB.InnDatabase.GetTableName("PERMISSION")
+    End Sub
+
+    ''' <summary>One request: the SOAP body (the part inside Envelope/Body) run as action by login.</summary>
+    Public Function Serve(ByVal action As String, ByVal body As String, Optional ByVal login As String = Admin, Optional ByVal password As String = Nothing) As XmlDocument
+        Dim CCO As CallContext = NewCallContext(action)
+        Dim inDom As New XmlDocument()
+        inDom.LoadXml("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>" & body & "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
+        Dim outDom As XmlDocument = CCO.XML.CreateXMLDocument()
+        OpenDatabase(CCO)
+        Try
+            InnovatorServer.ServeAction(CCO, action, login, If(password, AdminPassword), inDom, outDom, New StringWriter())
+        Finally
+            CCO.DB.CloseDBConnections()
+        End Try
+        Return outDom
+    End Function
+
+    ''' <summary>ApplyAML of one or more Items as admin (or login).</summary>
+    Public Function Aml(ByVal items As String, Optional ByVal login As String = Admin, Optional ByVal password As String = Nothing) As XmlDocument
+        Return Serve("ApplyAML", "<AML>" & items & "</AML>", login, password)
+    End Function
+
+    Public Function Fault(ByVal dom As XmlDocument) As String
+        Dim node As XmlNode = dom.SelectSingleNode("//Fault/faultstring")
+        If node Is Nothing Then Return Nothing
+        Return node.InnerText
+    End Function
+End Module
