@@ -1,0 +1,41 @@
+Imports System.IO
+Imports System.Net
+Imports System.Xml
+Imports Xunit
+
+''' <summary>
+''' Through the real host started by web/start.sh (nginx + Mono's FastCGI server): the refusing licence
+''' stand-in makes the server page answer the licence fault and the database list report the same error.
+''' </summary>
+Public Class HostTests
+    ''' <summary>The URL start.sh wrote to .run/url of the checkout, else its default.</summary>
+    Private Shared Function HostUrl() As String
+        Dim dir As DirectoryInfo = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While dir IsNot Nothing
+            Dim urlFile As String = Path.Combine(dir.FullName, ".run", "url")
+            If File.Exists(urlFile) Then Return File.ReadAllText(urlFile).Trim()
+            dir = dir.Parent
+        End While
+        Return "http://127.0.0.1:8080/"
+    End Function
+
+    <Fact>
+    Public Sub Host_answers_the_licence_fault_and_the_DB_list_its_error()
+        Dim url As String = HostUrl()
+        Using client As New WebClient()
+            client.Headers("Content-Type") = "text/xml; charset=utf-8"
+            client.Headers("SOAPAction") = "ApplyItem"
+            client.Headers("AUTHUSER") = TestServer.Admin
+            client.Headers("AUTHPASSWORD") = TestServer.AdminPassword
+            client.Headers("DATABASE") = "innovator"
+            Dim answer As New XmlDocument()
+            answer.LoadXml(client.UploadString(url & "InnovatorServer.aspx",
+                "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/""><SOAP-ENV:Body>" &
+                "<ApplyItem><Item type=""User"" action=""get"" select=""login_name""/></ApplyItem></SOAP-ENV:Body></SOAP-ENV:Envelope>"))
+            Assert.Equal("License Key is invalid.", answer.SelectSingleNode("//*[local-name()='Fault']/faultstring").InnerText)
+        End Using
+        Using client As New WebClient()
+            Assert.Equal("<DBList>License Key is invalid.</DBList>", client.DownloadString(url & "DBList.aspx"))
+        End Using
+    End Sub
+End Class
