@@ -22,6 +22,15 @@ Public Class InnovatorSQLServerDatabase
         Me.connectionString = "database=" & dbName & ";server=" & server & ";user=" & uid & ";password=" & pwd & ";Connect Timeout=" & ct
     End Sub
 
+    Public Overrides Sub OpenConnection()
+        Me.connection = New SqlConnection(Me.connectionString)
+        Me.connection.Open()
+    End Sub
+
+    Public Overrides Sub CloseConnection()
+        Me.connection.Close()
+    End Sub
+
     Public Overrides Sub BeginTransaction()
         Me.BeginTransaction(IsolationLevel.ReadCommitted)
     End Sub

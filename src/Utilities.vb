@@ -198,7 +198,7 @@ Public Class Utilities
         Dim res As Boolean = Constants.sysValidPropNameRE.IsMatch(propertyName)
         If res Then
             If IsNothing(sysNotValidPropertyNames) Then
-                Dim addr As String = CCO.Server.MapPath(".") & "\reserved_words.txt"
+                Dim addr As String = Path.Combine(CCO.Server.MapPath("."), "reserved_words.txt")
                 Dim sr As StreamReader = New StreamReader(addr)
 
                 Dim reg As String = ""

@@ -70,6 +70,7 @@ Public Module TestServer
         Finally
             CCO.DB.CloseDBConnections()
         End Try
+        If Environment.GetEnvironmentVariable("TEST_DUMP") <> "" Then File.AppendAllText(Environment.GetEnvironmentVariable("TEST_DUMP"), action & ": " & inDom.OuterXml & vbLf & outDom.OuterXml & vbLf)
         Return outDom
     End Function
 
