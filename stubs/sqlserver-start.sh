@@ -9,7 +9,7 @@ REPO=$(cd "$(dirname "$0")/.." && pwd)
 PGBIN=/usr/lib/postgresql/15/bin
 PGDIR=$REPO/.run/pg
 PGDATA=$PGDIR/data
-PORT=54329
+PORT=${DB_PORT:-54329}
 SQLCMD=$REPO/stubs/sqlcmd/bin/Release/net48/sqlcmd.exe
 
 running_pid() {
