@@ -44,6 +44,7 @@ Public Module TestServer
         Dim config As New XmlDocument()
         config.Load(Path.Combine(BaseDir, "InnovatorServerConfig.xml"))
         Dim element As XmlElement = config.SelectSingleNode("/Innovator/DB-Connection")
+        If Environment.GetEnvironmentVariable("DB_PORT") <> "" Then element.SetAttribute("server", "127.0.0.1," & Environment.GetEnvironmentVariable("DB_PORT"))
         CCO.DB.DatabaseName = element.GetAttribute("id")
         CCO.DB.ActiveDatabases = New Hashtable()
         CCO.DB.InnDatabase = New InnovatorSQLServerDatabase(element)
