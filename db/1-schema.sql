@@ -2218,3 +2218,11 @@ CREATE TABLE [ACTIVITY_VARIABLE_VALUE] (
   sort_order INT NULL
 );
 GO
+
+-- Exclusive RelationshipTypes (source_id, related_id: RelationshipType ids), read by the end-of-request relationship check.
+CREATE TABLE [EXCLUSION] (
+  id CHAR(32) NOT NULL PRIMARY KEY,
+  source_id CHAR(32) NULL,
+  related_id CHAR(32) NULL
+);
+GO

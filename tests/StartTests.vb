@@ -17,4 +17,17 @@ Public Class StartTests
         Dim ids As String() = outDom.SelectSingleNode("//Result/ids").InnerText.Split(";"c)
         Assert.Equal(3, ids.Distinct().Count())
     End Sub
+
+    <Fact>
+    Public Sub Request_flow_gets_as_admin_and_refuses_a_wrong_password_and_an_unknown_action()
+        Dim result As XmlDocument = TestServer.Serve("GetItem", "<Item type='Identity' action='get' select='name'><name>World</name></Item>")
+        Assert.Null(TestServer.Fault(result))
+        Assert.Equal("World", result.SelectSingleNode("//Result/Item/name").InnerText)
+
+        Dim refused As XmlDocument = TestServer.Serve("GetItem", "<Item type='User' action='get'/>", TestServer.Admin, "bad")
+        Assert.Equal("Authentication failed for admin", refused.SelectSingleNode("//Fault/detail").InnerText)
+
+        Dim unknown As XmlDocument = TestServer.Serve("NoSuchAction", "<Item/>")
+        Assert.Equal("5", unknown.SelectSingleNode("//Fault/faultcode").InnerText)
+    End Sub
 End Class

@@ -1,7 +1,11 @@
 Imports System.IO
 Imports System.Web
+Imports System.Web.Hosting
 Imports System.Web.SessionState
 Imports System.Xml
+
+' The tests share one database: they run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Runs requests the way the server page does, behind the licence check: a web context with
@@ -14,12 +18,23 @@ Public Module TestServer
 
     Private ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
 
+    ''' <summary>A request to the server page, whose virtual paths map into the test folder.</summary>
+    Private Class TestWorkerRequest
+        Inherits SimpleWorkerRequest
+        Public Sub New()
+            MyBase.New("/", BaseDir, "InnovatorServer.aspx", "", New StringWriter())
+        End Sub
+        Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            Return Path.GetFullPath(Path.Combine(BaseDir, virtualPath.TrimStart("/"c)))
+        End Function
+    End Class
+
     Public Function NewContext() As HttpContext
         If AppDomain.CurrentDomain.GetData(".appVPath") Is Nothing Then
             AppDomain.CurrentDomain.SetData(".appVPath", "/")
             AppDomain.CurrentDomain.SetData(".appPath", BaseDir)
         End If
-        Dim ctx As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
+        Dim ctx As New HttpContext(New TestWorkerRequest())
         Dim container As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
         SessionStateUtility.AddHttpSessionStateToContext(ctx, container)
