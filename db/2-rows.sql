@@ -2801,3 +2801,8 @@ INSERT INTO [METHOD] (id, keyed_name, config_id, is_current, created_on, created
 ('B2000000000000000000000000000021', 'RunMassChange', 'B2000000000000000000000000000021', '1', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'RunMassChange', 'Internal', 'RunMassChange'),
 ('B2000000000000000000000000000022', 'APQPBaselineInternal', 'B2000000000000000000000000000022', '1', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'APQPBaselineInternal', 'Internal', 'APQPBaselineInternal');
 GO
+
+-- UserMessage rows for the messages of the tested error paths ({0}.. are the message parameters).
+INSERT INTO [USERMESSAGE] (id, keyed_name, config_id, is_current, created_on, created_by_id, permission_id, name, text) VALUES
+('B3000000000000000000000000000001', 'ApplySoapAction_ActionNotSupported', 'B3000000000000000000000000000001', '1', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'ApplySoapAction_ActionNotSupported', 'The action {0} is not supported.');
+GO

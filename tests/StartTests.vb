@@ -29,5 +29,6 @@ Public Class StartTests
 
         Dim unknown As XmlDocument = TestServer.Serve("NoSuchAction", "<Item/>")
         Assert.Equal("5", unknown.SelectSingleNode("//Fault/faultcode").InnerText)
+        Assert.Equal("The action nosuchaction is not supported.", unknown.SelectSingleNode("//Fault/detail").InnerText)
     End Sub
 End Class
