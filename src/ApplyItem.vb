@@ -382,6 +382,7 @@ Partial Public Class ApplyItem
         Case "BuildProcessReport" : CCO.Workflow.BuildProcessReport(inDom, outDom)
         Case "EvaluateActivity" : CCO.Workflow.EvaluateActivity(inDom, outDom)
         Case "ValidateWorkflowMap" : CCO.Workflow.ValidateWorkflowMap(inDom, outDom)
+        Case "ValidateActivityTemplate" : CCO.Workflow.ValidateActivityTemplate(inDom, outDom)
         Case "ApplyUpdate" : CCO.Utilities.ApplyUpdate(inDom, outDom)
         Case "GetMappedPath" : CCO.Utilities.GetMappedPath(inDom, outDom)
         Case "EmailItem" : CCO.Email.SendEmailExternal(inDom, outDom)

@@ -429,8 +429,163 @@ Partial Public Class Workflow
 		CCO.Utilities.ApplyAML(amlDom, resultDom)
 	End Sub
 
+	' Votes on (or completes) an Active activity. Input: <Item><Activity>id</Activity>
+	' <Variables><Variable id='variable id'>value</Variable></Variables><Tasks><Task id='task id' completed='1'/></Tasks>
+	' <Paths><Path id='path id'>name</Path></Paths><DelegateTo/><Comments/><Authentication/><Complete>1</Complete></Item>.
+	' A user votes through his open assignment (ActivityAssignment may name it); an automatic or subflow
+	' activity is completed by the system along every path given. Once the votes on a path weigh 100
+	' (or no open assignment is left) the activity is closed and the chosen path(s) are followed.
 	Public Sub EvaluateActivity(ByRef inDom As XmlDocument, ByRef outDom As XmlDocument)
-		Throw New NotImplementedException("Workflow.EvaluateActivity: issue 9")
+		Dim item As XmlElement = inDom.SelectSingleNode("//Item")
+		If item Is Nothing Then
+			SetErrorMessage(outDom, 1, CCO.ErrorLookup.Lookup("EvaluateActivity_itemNotInDom"), "Workflow: EvaluateActivity: SelectSingleNode of Item returned Nothing.")
+			Exit Sub
+		End If
+		Dim activityID As String = GetItemProperty(item, "Activity")
+		If activityID = "" Then activityID = item.GetAttribute("id")
+		Dim q As String = "'" & Replace(activityID, "'", "''") & "'"
+		Dim rs As InnovatorDataSet = InnDatabase.ExecuteSelect(" SELECT a.state, a.is_auto, a.subflow, a.can_delegate, a.wait_for_all_votes, wp.id wp_id, wp.state wp_state " & _
+			" FROM " & InnDatabase.GetTableName("ACTIVITY") & " a, " & InnDatabase.GetTableName("WORKFLOW_PROCESS_ACTIVITY") & " wpa, " & InnDatabase.GetTableName("WORKFLOW_PROCESS") & " wp " & _
+			" WHERE a.id=" & q & " AND wpa.related_id=a.id AND wp.id=wpa.source_id")
+		If rs.Eof Then
+			SetErrorMessage(outDom, 2, CCO.ErrorLookup.Lookup("EvaluateActivity_FailGetActivity"), "Workflow: EvaluateActivity: Activity not found")
+			Exit Sub
+		End If
+		If CStr(rs("state")) <> "Active" OrElse CStr(rs("wp_state")) <> "Active" Then
+			SetErrorMessage(outDom, 3, CCO.ErrorLookup.Lookup("EvaluateActivity_ActivityNotActive"), "Workflow: EvaluateActivity: the activity or its process is not Active")
+			Exit Sub
+		End If
+		Dim processID As String = rs("wp_id")
+		Dim isSystem As Boolean = (CStr(rs("is_auto", "0")) = "1" Or CStr(rs("subflow", "")) <> "")
+		Dim canDelegate As String = rs("can_delegate", "0")
+		Dim waitAll As String = rs("wait_for_all_votes", "0")
+		rs.Close()
+
+		' The user's open assignment on the activity (the given one when ActivityAssignment names it).
+		Dim userID As String = GetUserID()
+		Dim assignmentID As String = GetItemProperty(item, "ActivityAssignment")
+		Dim sql As String = " SELECT id FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " WHERE source_id=" & q & _
+			" AND " & sqlNull() & "(is_disabled,'0')='0' AND closed_on IS NULL AND related_id IN (" & GetIdentityListForUser(userID) & ")"
+		If assignmentID <> "" Then sql = sql & " AND id='" & Replace(assignmentID, "'", "''") & "'"
+		rs = InnDatabase.ExecuteSelect(sql)
+		If rs.Eof Then
+			assignmentID = ""
+		Else
+			assignmentID = rs("id")
+		End If
+		rs.Close()
+		If assignmentID = "" And Not isSystem Then
+			SetErrorMessage(outDom, 4, CCO.ErrorLookup.Lookup("EvaluateActivity_NotAssigned"), "Workflow: EvaluateActivity: no open assignment of the user on the activity")
+			Exit Sub
+		End If
+
+		Dim comments As String = GetItemProperty(item, "Comments")
+		Dim aq As String = "'" & Replace(assignmentID, "'", "''") & "'"
+		If assignmentID <> "" Then
+			Dim node As XmlElement
+			For Each node In item.SelectNodes("Variables/Variable")
+				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_VARIABLE_VALUE") & " SET value='" & Replace(node.InnerText, "'", "''") & "'" & _
+					" WHERE source_id=" & aq & " AND variable='" & Replace(node.GetAttribute("id"), "'", "''") & "'")
+			Next
+			For Each node In item.SelectNodes("Tasks/Task[@completed='1']")
+				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_TASK_VALUE") & " SET completed_on=" & sqlNow() & ", completed_by='" & Replace(userID, "'", "''") & "'" & _
+					" WHERE source_id=" & aq & " AND task='" & Replace(node.GetAttribute("id"), "'", "''") & "'")
+			Next
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET comments='" & Replace(comments, "'", "''") & "' WHERE id=" & aq)
+		End If
+
+		' Delegation: a like assignment goes to the DelegateTo identity and this one is closed.
+		Dim delegateTo As String = GetItemProperty(item, "DelegateTo")
+		If delegateTo <> "" And assignmentID <> "" Then
+			If canDelegate <> "1" Then
+				SetErrorMessage(outDom, 5, CCO.ErrorLookup.Lookup("EvaluateActivity_CannotDelegate"), "Workflow: EvaluateActivity: the activity cannot be delegated")
+				Exit Sub
+			End If
+			Dim addDom As XmlDocument = CreateSimilarActivityAssignment(activityID, assignmentID, delegateTo, "", "", outDom)
+			If addDom Is Nothing Then Exit Sub
+			ApplyItem(addDom, outDom)
+			If HasFault(outDom, True) Then Exit Sub
+			Dim newAssignmentID As String = CType(outDom.SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET is_disabled='1', closed_on=" & sqlNow() & ", closed_by='" & Replace(userID, "'", "''") & "', path='Delegate' WHERE id=" & aq)
+			ExecuteActivityMethods(activityID, "on_delegate", assignmentID, newAssignmentID, outDom)
+			If HasFault(outDom, True) Then Exit Sub
+			WorkflowEmail("on_delegate", InnDatabase, activityID, processID, assignmentID, newAssignmentID, delegateTo)
+			CCO.XML.MakeResponseMessage(outDom, "Ok")
+			Exit Sub
+		End If
+
+		If GetItemProperty(item, "Complete") <> "1" Then
+			CCO.XML.MakeResponseMessage(outDom, "Ok")
+			Exit Sub
+		End If
+
+		' The given paths must leave this activity; a user's vote takes the first one.
+		Dim paths As New ArrayList
+		Dim pathNode As XmlElement
+		For Each pathNode In item.SelectNodes("Paths/Path")
+			rs = InnDatabase.ExecuteSelect(" SELECT id, name, related_id, authentication FROM " & InnDatabase.GetTableName("WORKFLOW_PROCESS_PATH") & _
+				" WHERE id='" & Replace(pathNode.GetAttribute("id"), "'", "''") & "' AND source_id=" & q)
+			If rs.Eof Then
+				SetErrorMessage(outDom, 6, CCO.ErrorLookup.Lookup("EvaluateActivity_WrongPath"), "Workflow: EvaluateActivity: the path does not leave the activity")
+				Exit Sub
+			End If
+			Dim auth As String = rs("authentication", "")
+			If assignmentID <> "" And (auth = "password" Or auth = "esignature") Then
+				Dim rsUser As InnovatorDataSet = InnDatabase.ExecuteSelect("SELECT " & auth & " FROM " & InnDatabase.GetTableName("USER") & " WHERE id='" & Replace(userID, "'", "''") & "'")
+				If rsUser.Eof OrElse CStr(rsUser(auth, "")) <> GetItemProperty(item, "Authentication") Then
+					SetErrorMessage(outDom, 7, CCO.ErrorLookup.Lookup("EvaluateActivity_AuthenticationFailed"), "Workflow: EvaluateActivity: the " & auth & " does not match")
+					Exit Sub
+				End If
+			End If
+			paths.Add(New String() {CStr(rs("id")), CStr(rs("name", "")), CStr(rs("related_id"))})
+			rs.Close()
+			If assignmentID <> "" Then Exit For
+		Next
+		If paths.Count = 0 Then
+			SetErrorMessage(outDom, 6, CCO.ErrorLookup.Lookup("EvaluateActivity_WrongPath"), "Workflow: EvaluateActivity: no path given")
+			Exit Sub
+		End If
+
+		If assignmentID <> "" Then
+			Dim votePath As String() = paths(0)
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET closed_on=" & sqlNow() & ", closed_by='" & Replace(userID, "'", "''") & "', path='" & Replace(votePath(1), "'", "''") & "' WHERE id=" & aq)
+			ExecuteActivityMethods(activityID, "on_vote", assignmentID, "", votePath(1), outDom)
+			If HasFault(outDom, True) Then Exit Sub
+			If Not isSystem Then
+				' The activity completes when the votes on this path weigh 100, or when no open
+				' assignment is left (with wait_for_all_votes, only then).
+				rs = InnDatabase.ExecuteSelect(" SELECT COUNT(*) open_count FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & _
+					" WHERE source_id=" & q & " AND " & sqlNull() & "(is_disabled,'0')='0' AND closed_on IS NULL")
+				Dim openCount As Integer = CInt(rs("open_count"))
+				rs.Close()
+				rs = InnDatabase.ExecuteSelect(" SELECT SUM(" & sqlNull() & "(voting_weight,0)) weight FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & _
+					" WHERE source_id=" & q & " AND " & sqlNull() & "(is_disabled,'0')='0' AND path='" & Replace(votePath(1), "'", "''") & "'")
+				Dim weight As Integer = CInt(rs("weight", 0))
+				rs.Close()
+				If openCount > 0 And (waitAll = "1" Or weight < 100) Then
+					CCO.XML.MakeResponseMessage(outDom, "Ok")
+					Exit Sub
+				End If
+			End If
+		End If
+
+		' Close the activity, then follow the path(s); activating the end activity closes the process.
+		ExecuteActivityMethods(activityID, "on_close", assignmentID, "", outDom)
+		If HasFault(outDom, True) Then Exit Sub
+		WorkflowEmail("on_close", InnDatabase, activityID, processID, assignmentID, "", "")
+		InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY") & " SET closed_date=" & sqlNow() & " WHERE id=" & q)
+		Dim promoteDom As XmlDocument = CreateXMLDocument()
+		promoteDom.LoadXml("<Item type='Activity' id='" & activityID & "'><state>Closed</state></Item>")
+		PromoteItem(promoteDom, outDom)
+		If HasFault(outDom, False) Then
+			SetErrorMessage(outDom, 8, GetFaultDetails(outDom), "Workflow: EvaluateActivity: " & GetFaultString(outDom))
+			Exit Sub
+		End If
+		Dim path As String()
+		For Each path In paths
+			If Not RunThroughPathAndActivateActivity(path(0), path(1), path(2), True, outDom) Then Exit Sub
+		Next
+		CCO.XML.MakeResponseMessage(outDom, "Ok")
 	End Sub
 
 End Class
