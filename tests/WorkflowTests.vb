@@ -32,14 +32,158 @@ Public Class WorkflowTests
     ''' <summary>state of the process and of its activities as "Start=Closed,Review=Active,..."</summary>
     Private Shared Function Activity(ByVal processId As String, ByVal name As String) As XmlElement
         Dim r As XmlDocument = Ok(Sql("SELECT a.id, a.state FROM ACTIVITY a, WORKFLOW_PROCESS_ACTIVITY w WHERE w.source_id='" & processId & "' AND w.related_id=a.id AND a.name='" & name & "' AND a.cloned_as IS NULL"))
-        Return r.SelectSingleNode("//Item")
+        Return r.SelectSingleNode("//row")
+    End Function
+
+    ''' <summary>A plain user (alias identity only); returns its login.</summary>
+    Private Shared Function PlainUser() As String
+        Dim login As String = "u_" & Uniq()
+        Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
+            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
+        Return login
+    End Function
+
+    Private Shared Function Vote(ByVal activityId As String, ByVal pathId As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal extra As String = "") As XmlDocument
+        Return TestServer.Serve("EvaluateActivity", "<Item><Activity>" & activityId & "</Activity><Paths><Path id='" & pathId & "'>x</Path></Paths><Comments>fine</Comments><Complete>1</Complete>" & extra & "</Item>", login)
+    End Function
+
+    Private Shared Function PathOut(ByVal activityId As String) As String
+        Return Ok(Sql("SELECT id FROM WORKFLOW_PROCESS_PATH WHERE source_id='" & activityId & "'")).SelectSingleNode("//row/id").InnerText
+    End Function
+
+    Private Shared Function Field(ByVal sqlText As String) As String
+        Dim n As XmlNode = Ok(Sql(sqlText)).SelectSingleNode("//row/*")
+        Return If(n Is Nothing, Nothing, n.InnerText)
     End Function
 
     <Fact>
-    Public Sub Probe()
+    Public Sub Add_starts_default_workflow_and_vote_closes_it()
+        Dim p As String = ProcessOf(AddDoc())
+        Assert.Equal("Active", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        Assert.Equal("Closed", Activity(p, "Start").Item("state").InnerText)
+        Dim review As String = Activity(p, "Review").Item("id").InnerText
+        Assert.Equal("Active", Activity(p, "Review").Item("state").InnerText)
+        Dim variable As String = Field("SELECT id FROM ACTIVITY_VARIABLE WHERE source_id='" & review & "'")
+        Dim task As String = Field("SELECT id FROM ACTIVITY_TASK WHERE source_id='" & review & "'")
+        Ok(Vote(review, PathOut(review), extra:="<Variables><Variable id='" & variable & "'>v1</Variable></Variables><Tasks><Task id='" & task & "' completed='1'/></Tasks>"))
+        Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        Assert.Equal("Closed", Activity(p, "End").Item("state").InnerText)
+        Assert.Equal("Approve", Field("SELECT path FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
+        Assert.Equal("fine", Field("SELECT comments FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
+        Assert.Equal("v1", Field("SELECT value FROM ACTIVITY_VARIABLE_VALUE WHERE variable='" & variable & "'"))
+        Assert.NotNull(Field("SELECT completed_on FROM ACTIVITY_TASK_VALUE WHERE task='" & task & "'"))
+        ' the report and the graph of the closed process
+        Assert.Contains("Approve", Ok(TestServer.Serve("BuildProcessReport", "<Item id='" & p & "'/>")).OuterXml)
+        Assert.Equal(3, Ok(TestServer.Serve("LoadProcessInstance", "<Item pid='" & p & "'/>")).SelectNodes("//Node").Count)
+        ' a closed activity takes no vote
+        Assert.Contains("not Active", TestServer.Fault(Vote(review, PathOut(review))))
+    End Sub
+
+    <Fact>
+    Public Sub EvaluateActivity_refuses_wrong_user_path_and_activity()
+        Dim user As String = PlainUser()
+        Dim p As String = ProcessOf(AddDoc(user))
+        Dim review As String = Activity(p, "Review").Item("id").InnerText
+        Assert.Contains("no open assignment", TestServer.Fault(Vote(review, PathOut(review), user)))
+        Dim start As String = Activity(p, "Start").Item("id").InnerText
+        Assert.Contains("does not leave", TestServer.Fault(Vote(review, PathOut(start))))
+        Assert.Contains("not found", TestServer.Fault(Vote("C4FFFFFFFFFFFFFFFFFFFFFFFFFFFFFF", PathOut(review))))
+        ' a save without Complete keeps the activity open; delegation hands the vote to the user
+        Ok(TestServer.Serve("EvaluateActivity", "<Item><Activity>" & review & "</Activity><Comments>later</Comments></Item>"))
+        Assert.Equal("Active", Activity(p, "Review").Item("state").InnerText)
+        Dim userIdentity As String = Field("SELECT id FROM [IDENTITY] WHERE name='" & user & "'")
+        Ok(TestServer.Serve("EvaluateActivity", "<Item><Activity>" & review & "</Activity><DelegateTo>" & userIdentity & "</DelegateTo></Item>"))
+        Ok(Vote(review, PathOut(review), user))
+        Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub Instantiate_and_start_workflow()
         Dim doc As String = AddDoc()
-        Dim p As String = ProcessOf(doc)
-        Dim r As XmlDocument = Sql("SELECT a.name, a.state FROM ACTIVITY a, WORKFLOW_PROCESS_ACTIVITY w WHERE w.source_id='" & p & "' AND w.related_id=a.id")
-        Throw New Exception(r.OuterXml)
+        Dim r As XmlDocument = Ok(TestServer.Serve("InstantiateWorkflow", "<initWF><WorkflowMap>" & MapId & "</WorkflowMap><Item type='WF Doc' id='" & doc & "'/></initWF>"))
+        Dim p As String = CType(r.SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("id")
+        Assert.Equal("1", CType(r.SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("wf_is_default"))
+        Assert.Equal("Pending", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        ' without the Workflow link to its item the process cannot activate its activities
+        Assert.Contains("Source item for Workflow Process not found", TestServer.Fault(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>")))
+        Ok(TestServer.Aml("<Item type='Workflow' action='add'><source_id>" & doc & "</source_id><related_id>" & p & "</related_id><source_type>" & DocTypeId & "</source_type></Item>"))
+        Ok(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>"))
+        Assert.Equal("Active", Activity(p, "Review").Item("state").InnerText)
+        Assert.Contains("pending", TestServer.Fault(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>")))
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process'/>")))
+        ' a map not allowed for the type, and an unknown item
+        Assert.Contains("isn't allowed", TestServer.Fault(TestServer.Serve("InstantiateWorkflow", "<initWF><WorkflowMap>" & MapId & "</WorkflowMap><Item type='User' id='A5000000000000000000000000000001'/></initWF>")))
+        Assert.Contains("does not exist", TestServer.Fault(TestServer.Serve("InstantiateWorkflow", "<initWF><WorkflowMap>" & MapId & "</WorkflowMap><Item type='WF Doc' id='C4FFFFFFFFFFFFFFFFFFFFFFFFFFFFFF'/></initWF>")))
+    End Sub
+
+    <Fact>
+    Public Sub Start_default_and_named_workflow()
+        Dim doc As String = AddDoc()
+        Dim r As XmlDocument = Ok(TestServer.Serve("StartDefaultWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "'/>"))
+        Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='" & MapId & "'/>"))
+        Assert.Equal("3", Field("SELECT COUNT(*) FROM WORKFLOW WHERE source_id='" & doc & "'"))
+        Assert.Contains("No Default Workflow", TestServer.Fault(TestServer.Serve("StartDefaultWorkflow", "<Item type='Preference' id='" & doc & "' typeId='A1000000000000000000000000000034'/>")))
+        Assert.Contains("WorkflowMapId expected", TestServer.Fault(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "'/>")))
+    End Sub
+
+    <Fact>
+    Public Sub ActivateActivity_and_reassign()
+        Dim user As String = PlainUser()
+        Dim p As String = ProcessOf(AddDoc())
+        Dim review As String = Activity(p, "Review").Item("id").InnerText
+        Assert.Equal("ok", Ok(TestServer.Serve("ActivateActivity", "<Item type='Activity' id='" & review & "'/>")).SelectSingleNode("//Result").InnerText)
+        Assert.Contains("ID returned an empty", TestServer.Fault(TestServer.Serve("ActivateActivity", "<Item type='Activity'/>")))
+        Assert.Contains("not found", TestServer.Fault(TestServer.Serve("ActivateActivity", "<Item type='Activity' id='C4FFFFFFFFFFFFFFFFFFFFFFFFFFFFFF'/>")))
+        Dim userIdentity As String = Field("SELECT id FROM [IDENTITY] WHERE name='" & user & "'")
+        Ok(TestServer.Serve("ReassignActivity", "<Item activityId='" & review & "' identityId='" & userIdentity & "'/>"))
+        ' the inbox query runs, then stops at GetItemConfig (bin\GetItemConfig.xslt does not exist here)
+        Assert.Contains("url", TestServer.Fault(TestServer.Serve("GetAssignedActivities", "<Item><inBasketViewMode>Active</inBasketViewMode></Item>", user)))
+        Ok(Vote(review, PathOut(review), user))
+        Assert.Contains("closed", TestServer.Fault(TestServer.Serve("ReassignActivity", "<Item activityId='" & review & "' identityId='" & userIdentity & "'/>")).ToLower())
+        Assert.Contains("inBasketViewMode", TestServer.Fault(TestServer.Serve("GetAssignedActivities", "<Item/>")))
+    End Sub
+
+    <Fact>
+    Public Sub Cancel_and_close_workflow()
+        Dim p As String = ProcessOf(AddDoc())
+        Ok(TestServer.Serve("CancelWorkflow", "<Item type='Workflow Process' id='" & p & "'/>"))
+        Assert.Equal("Cancelled", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        Assert.Equal("Cancelled", Activity(p, "Review").Item("state").InnerText)
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("CancelWorkflow", "<Item type='Workflow Process' id='" & p & "'/>")))
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("CloseWorkflow", "<Item type='Workflow Process' id='" & p & "'/>")))
+        Dim p2 As String = ProcessOf(AddDoc())
+        Ok(TestServer.Serve("CloseWorkflow", "<Item type='Workflow Process' id='" & p2 & "'/>"))
+        Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p2 & "'"))
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("CloseWorkflow", "<Item type='Workflow Process' id='C4FFFFFFFFFFFFFFFFFFFFFFFFFFFFFF'/>")))
+    End Sub
+
+    <Fact>
+    Public Sub Escalations_and_reminders_of_an_overdue_activity()
+        Dim p As String = ProcessOf(AddDoc())
+        Dim review As String = Activity(p, "Review").Item("id").InnerText
+        Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00' WHERE id='" & review & "'"))
+        Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
+        Assert.Equal("1", Field("SELECT is_overdue FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
+        Ok(TestServer.Serve("ExecuteEscalations", "<Item/>"))
+        Assert.Equal("1", Field("SELECT is_escalated FROM ACTIVITY WHERE id='" & review & "'"))
+        Assert.Equal("2", Field("SELECT COUNT(*) FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub ValidateVote_checks_the_session_user()
+        Assert.Equal("pass", Ok(TestServer.Serve("ValidateVote", "<Item incoming='607920b64fe136f9ab2389e371852af2' mode='password'/>")).SelectSingleNode("//Result").InnerText)
+        Assert.Equal("fail", Ok(TestServer.Serve("ValidateVote", "<Item incoming='x' mode='password'/>")).SelectSingleNode("//Result").InnerText)
+        Assert.Contains("invalid mode", TestServer.Fault(TestServer.Serve("ValidateVote", "<Item incoming='x' mode='pin'/>")))
+        Assert.Contains("does not have a esignature", TestServer.Fault(TestServer.Serve("ValidateVote", "<Item incoming='x' mode='esignature'/>")))
+    End Sub
+
+    <Fact>
+    Public Sub Map_and_template_checks()
+        Assert.Equal("Ok.", Ok(TestServer.Serve("ValidateWorkflowMap", "<Item type='Workflow Map' id='" & MapId & "'/>")).SelectSingleNode("//Result").InnerText)
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("ValidateWorkflowMap", "<Item type='Workflow Map' id='C4FFFFFFFFFFFFFFFFFFFFFFFFFFFFFF'/>")))
+        Assert.Equal("Ok.", Ok(TestServer.Serve("ApplyItem", "<Item type='Activity Template' action='ValidateActivityTemplate' id='C4000000000000000000000000000032'/>")).SelectSingleNode("//Result").InnerText)
+        Ok(Sql("UPDATE ACTIVITY_TEMPLATE SET reminder_count=5, reminder_interval=2 WHERE id='C4000000000000000000000000000033'"))
+        Assert.NotNull(TestServer.Fault(TestServer.Serve("ApplyItem", "<Item type='Activity Template' action='ValidateActivityTemplate' id='C4000000000000000000000000000033'/>")))
+        Ok(Sql("UPDATE ACTIVITY_TEMPLATE SET reminder_count=0, reminder_interval=0 WHERE id='C4000000000000000000000000000033'"))
     End Sub
 End Class
