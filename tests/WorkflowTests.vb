@@ -29,7 +29,7 @@ Public Class WorkflowTests
         Return TestServer.Serve("ApplySQL", "<sql>" & text & "</sql>")
     End Function
 
-    ''' <summary>state of the process and of its activities as "Start=Closed,Review=Active,..."</summary>
+    ''' <summary>The (not cloned) activity of the process by name, as a row with id and state.</summary>
     Private Shared Function Activity(ByVal processId As String, ByVal name As String) As XmlElement
         Dim r As XmlDocument = Ok(Sql("SELECT a.id, a.state FROM ACTIVITY a, WORKFLOW_PROCESS_ACTIVITY w WHERE w.source_id='" & processId & "' AND w.related_id=a.id AND a.name='" & name & "' AND a.cloned_as IS NULL"))
         Return r.SelectSingleNode("//row")
