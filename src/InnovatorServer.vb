@@ -57,7 +57,7 @@ Public Class InnovatorServer
                 If Not CCO.XML.HasFault(stepDom) Then CCO.ExportImport.ClonePhysicalFiles(stepDom)
                 If Not CCO.XML.HasFault(stepDom) Then CCO.ExportImport.RenamePhysicalFiles(stepDom)
                 done = Not CCO.XML.HasFault(stepDom)
-                If Not done Then outDom = stepDom
+                If Not done Then outDom = CCO.XML.CreateXMLDocument(stepDom.OuterXml)
             End If
             If done Then
                 CCO.DB.CommitTransactions()

@@ -459,6 +459,10 @@ Partial Public Class UpdateItem
       BeforePropertyUpdate(requestItem, itemID, instructions, afterUpdateKeys, tempDom)
     ElseIf itemTypeName = "Allowed Permission" Then
       BeforeAllowedPermissionUpdate(requestItem, tempDom)
+    ElseIf itemTypeName = "File" AndAlso CCO.XML.IsItemPropertyExist(requestItem, "filename") Then
+      ' a new filename renames the physical file in its vault at the end of the request (ExportImport.RenamePhysicalFiles)
+      Dim oldFile As XmlElement = CType(CCO.GetItem.GetItemById(itemTypeName, itemID, 0, "", "filename").SelectSingleNode("//Item"), XmlElement)
+      If Not IsNothing(oldFile) AndAlso GetItemProperty(oldFile, "filename") <> GetItemProperty(requestItem, "filename") Then CCO.ExportImport.AddFileToRename(itemID, GetItemProperty(requestItem, "filename"), tempDom)
     End If
 
     If HasFault(tempDom, False) Then

@@ -5,7 +5,7 @@
 ' A file's content lives in <folder>/<file id>/<filename>; the folder is appSettings "vault_folder"
 ' (a virtual path under the site). The credentials must match appSettings "vault_user"/"vault_password".
 ' The answer is read by XML.HasFault: Envelope/Body/Fault(faultcode, faultstring, detail) on an error,
-' else Envelope/Body/Result "OK"; always with HTTP status 200.
+' else Envelope/Body/Result "OK"; always with HTTP status 200. Each Item of a request is tried.
 Imports System.Configuration
 Imports System.IO
 Imports System.Web
@@ -31,9 +31,16 @@ Namespace Vault
                 Dim folder As String = context.Server.MapPath(settings("vault_folder"))
                 Dim request As New XmlDocument()
                 request.Load(context.Request.InputStream)
+                ' every Item is tried (a rollback restores what it can); the first error is the answer
+                Dim firstError As Exception = Nothing
                 For Each item As XmlElement In request.SelectNodes("/Envelope/Body/*/Item")
-                    DoAction(folder, item)
+                    Try
+                        DoAction(folder, item)
+                    Catch ex As Exception
+                        If firstError Is Nothing Then firstError = ex
+                    End Try
                 Next
+                If firstError IsNot Nothing Then Throw firstError
             Catch ex As Exception
                 answer = "<Fault><faultcode>1</faultcode><faultstring>" & Global.System.Security.SecurityElement.Escape(ex.Message) & "</faultstring><detail>" & Global.System.Security.SecurityElement.Escape(ex.Message) & "</detail></Fault>"
             End Try
