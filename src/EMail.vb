@@ -313,7 +313,7 @@ Public Class EMail
         dir_name = CStr(InnovatorApplication.GetOperatingParameter("temp_folder", CCO.Server.MapPath("temp")))
         cur_time = System.DateTime.Now
         fname = cur_time.ToString("yyyy-MM-dd-HH-mm-ss-ff", DateTimeFormatInfo.InvariantInfo) & "-" & CCO.Utilities.NewID & ".txt"
-        path = dir_name & "\" & fname
+        path = System.IO.Path.Combine(dir_name, fname)
         CCO.Startup.debuglog("file", path)
         sw = Nothing
         Try

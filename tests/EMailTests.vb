@@ -1,0 +1,142 @@
+Imports System.IO
+Imports System.Xml
+Imports Xunit
+
+''' <summary>
+''' E-mail: the EmailItem action and the promote e-mails, with email_debug_option=file (the message is written to
+''' temp_folder) and supress. email_debug_option=send reads the SMTP server from the server config, which behind the
+''' licence check answers "License Key is invalid.", so no message reaches an SMTP server here.
+''' Shares the collection of LifeCycleTests: the State/Transition EMail rows made here act on every promotion.
+''' </summary>
+<Collection("life cycle")>
+Public Class EMailTests
+    Private Const T As String = "LifeCycle Test"
+    Private Const UserPassword As String = "5F4DCC3B5AA765D61D8327DEB882CF99"
+
+    Private Shared Function Uniq() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>TestServer.Serve with the session's email_debug_option set.</summary>
+    Private Shared Function Serve(ByVal emailOption As String, ByVal action As String, ByVal body As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal password As String = Nothing) As XmlDocument
+        Dim CCO As CallContext = TestServer.NewCallContext(action)
+        CCO.Session("email_debug_option") = emailOption
+        Directory.CreateDirectory(CStr(CCO.Session("temp_folder")))
+        Dim inDom As New XmlDocument()
+        inDom.LoadXml("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>" & body & "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
+        Dim outDom As XmlDocument = CCO.XML.CreateXMLDocument()
+        TestServer.OpenDatabase(CCO)
+        Try
+            InnovatorServer.ServeAction(CCO, action, login, If(password, TestServer.AdminPassword), inDom, outDom, New StringWriter())
+        Finally
+            CCO.DB.CloseDBConnections()
+        End Try
+        Return outDom
+    End Function
+
+    ''' <summary>The messages written to temp_folder that contain text.</summary>
+    Private Shared Function Mails(ByVal text As String) As String()
+        Dim dir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "temp")
+        Return Directory.GetFiles(dir, "*.txt").Select(Function(f) File.ReadAllText(f)).Where(Function(m) m.Contains(text)).ToArray()
+    End Function
+
+    ''' <summary>A user with an e-mail address and its alias identity: {login, user id, identity id}.</summary>
+    Private Shared Function NewUser(Optional ByVal email As Boolean = True) As String()
+        Dim login As String = "m_" & Uniq()
+        Dim r As XmlDocument = TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & UserPassword &
+            "</password><logon_enabled>1</logon_enabled><first_name>F" & login & "</first_name><last_name>L</last_name><email>" & If(email, login & "@example.org", "") & "</email></Item>" &
+            "<Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item>")
+        Dim ids As String() = {login, r.SelectSingleNode("//Result/Item[@type='User']/@id").Value, r.SelectSingleNode("//Result/Item[@type='Identity']/@id").Value}
+        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Alias' action='add'><source_id>" & ids(1) & "</source_id><related_id>" & ids(2) & "</related_id></Item>")))
+        Return ids
+    End Function
+
+    Private Shared Function AddItem(ByVal name As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal password As String = Nothing) As String
+        Return TestServer.Aml("<Item type='" & T & "' action='add'><name>" & name & "</name></Item>", login, password).SelectSingleNode("//Result/Item/@id").Value
+    End Function
+
+    Private Shared Function EmailItem(ByVal id As String, ByVal identity As String, ByVal message As String) As String
+        Return "<AML><Item type='" & T & "' id='" & id & "' action='EmailItem'><___aras_email_identity_name___>" & identity & "</___aras_email_identity_name___>" &
+            "<___aras_email_item___>" & message & "</___aras_email_item___></Item></AML>"
+    End Function
+
+    <Fact>
+    Public Sub EmailItem_writes_the_message_with_its_templates_filled()
+        Dim sender As String() = NewUser(), recipient As String() = NewUser()
+        Dim name As String = "lc" & Uniq()
+        Dim id As String = AddItem(name)
+        Dim message As String = "<Item type='EMail Message'><subject>About ${Item/name} from $[USER]</subject><body_plain>State ${Item/state}</body_plain>" &
+            "<from_user>" & sender(1) & "</from_user><query_string>&lt;Item type='" & T & "' action='get' id='${Item/@id}'/&gt;</query_string></Item>"
+        Dim r As XmlDocument = Serve("file", "ApplyAML", EmailItem(id, recipient(0), message))
+        Assert.Null(TestServer.Fault(r))
+        Dim mail As String = Assert.Single(Mails("About " & name & " from admin"))
+        Assert.Contains("TO: ""F" & recipient(0) & " L"" <" & recipient(0) & "@example.org>", mail)
+        Assert.Contains("FROM: ""F" & sender(0) & " L"" <" & sender(0) & "@example.org>", mail)
+        Assert.EndsWith("State Preliminary", mail)
+
+        ' supress: nothing written; send: the SMTP server comes from the server config (licence check)
+        message = "<Item type='EMail Message'><subject>Quiet " & name & "</subject><from_user>" & sender(1) & "</from_user></Item>"
+        Assert.Null(TestServer.Fault(Serve("supress", "ApplyAML", EmailItem(id, recipient(0), message))))
+        Assert.Empty(Mails("Quiet " & name))
+        Assert.Equal("License Key is invalid.", TestServer.Fault(Serve("send", "ApplyAML", EmailItem(id, recipient(0), message))))
+    End Sub
+
+    <Fact>
+    Public Sub EmailItem_to_a_group_reaches_every_member_and_refuses_bad_requests()
+        Dim sender As String() = NewUser(), a As String() = NewUser(), b As String() = NewUser()
+        Dim group As String = "g_" & Uniq()
+        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Identity' action='add'><name>" & group & "</name><is_alias>0</is_alias><Relationships>" &
+            "<Item type='Member' action='add'><related_id>" & a(2) & "</related_id></Item><Item type='Member' action='add'><related_id>" & b(2) & "</related_id></Item></Relationships></Item>")))
+        Dim id As String = AddItem("lc" & Uniq())
+        Dim subject As String = "Group " & Uniq()
+        Dim message As String = "<Item type='EMail Message'><subject>" & subject & "</subject><body_plain>x</body_plain><from_user>" & sender(1) & "</from_user></Item>"
+        Dim r As XmlDocument = Serve("file", "ApplyAML", EmailItem(id, group, message))
+        Assert.Null(TestServer.Fault(r))
+        Dim sent As String() = Mails(subject)
+        Assert.Equal(2, sent.Length)
+        Assert.Single(sent, Function(m) m.Contains("<" & a(0) & "@example.org>"))
+        Assert.Single(sent, Function(m) m.Contains("<" & b(0) & "@example.org>"))
+
+        ' a recipient without an address stops the request
+        Dim noMail As String() = NewUser(False)
+        r = Serve("file", "ApplyAML", EmailItem(id, noMail(0), message))
+        Assert.Equal("InnovatorException", TestServer.Fault(r))
+        Assert.Equal("Email address for to_identity not found or invalid", r.SelectSingleNode("//Fault/detail").InnerText)
+        ' an unknown sender, no identity name, no EMail Message
+        Dim unknownSender As String = "<Item type='EMail Message'><subject>s</subject><from_user>" & Guid.NewGuid().ToString("N").ToUpper() & "</from_user></Item>"
+        Assert.Equal("1", Serve("file", "ApplyAML", EmailItem(id, a(0), unknownSender)).SelectSingleNode("//faultcode").InnerText)
+        Dim noIdentity As String = "<AML><Item type='" & T & "' id='" & id & "' action='EmailItem'><___aras_email_item___>" & message & "</___aras_email_item___></Item></AML>"
+        Assert.Equal("2", Serve("file", "ApplyAML", noIdentity).SelectSingleNode("//faultcode").InnerText)
+        Assert.Equal("3", Serve("file", "ApplyAML", EmailItem(id, a(0), "")).SelectSingleNode("//faultcode").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub Promote_sends_the_state_and_transition_emails_after_commit()
+        Dim sender As String() = NewUser(), watcher As String() = NewUser(), creator As String() = NewUser()
+        Dim tag As String = Uniq()
+        Dim r As XmlDocument = TestServer.Aml(
+            "<Item type='EMail Message' action='add'><name>s" & tag & "</name><subject>State ${name} is ${state} " & tag & "</subject><body_plain>by $[USER]</body_plain><from_user>" & sender(1) & "</from_user></Item>" &
+            "<Item type='EMail Message' action='add'><name>t" & tag & "</name><subject>Transition ${name} " & tag & "</subject><body_plain>t</body_plain><from_user>" & sender(1) & "</from_user></Item>")
+        Dim stateMsg As String = r.SelectSingleNode("//Result/Item[1]/@id").Value, transMsg As String = r.SelectSingleNode("//Result/Item[2]/@id").Value
+        r = TestServer.Aml("<Item type='State EMail' action='add'><source_id>C3000000000000000000000000000012</source_id><related_id>" & stateMsg & "</related_id></Item>" &
+            "<Item type='Transition EMail' action='add'><source_id>C3000000000000000000000000000021</source_id><related_id>" & transMsg & "</related_id></Item>")
+        Assert.Null(TestServer.Fault(r))
+        Dim stateEmail As String = r.SelectSingleNode("//Result/Item[1]/@id").Value, transEmail As String = r.SelectSingleNode("//Result/Item[2]/@id").Value
+        Try
+            Assert.Null(TestServer.Fault(TestServer.Aml(
+                "<Item type='State Distribution' action='add'><source_id>" & stateEmail & "</source_id><related_id>" & watcher(2) & "</related_id></Item>" &
+                "<Item type='Transition Distribution' action='add'><source_id>" & transEmail & "</source_id><related_id>A4000000000000000000000000000004</related_id></Item>")))
+            Dim name As String = "lc" & tag
+            Dim id As String = AddItem(name, creator(0), UserPassword)
+            r = Serve("file", "PromoteItem", "<PromoteItem><Item type='" & T & "' id='" & id & "'><state>Review</state></Item></PromoteItem>", creator(0), UserPassword)
+            Assert.Null(TestServer.Fault(r))
+            Dim mail As String = Assert.Single(Mails("State " & name & " is Review " & tag))
+            Assert.Contains("<" & watcher(0) & "@example.org>", mail)
+            Assert.EndsWith("by " & creator(0), mail)
+            ' the Creator distribution goes to the item's creator
+            Assert.Contains("<" & creator(0) & "@example.org>", Assert.Single(Mails("Transition " & name & " " & tag)))
+        Finally
+            TestServer.Aml("<Item type='State EMail' action='delete' id='" & stateEmail & "'/><Item type='Transition EMail' action='delete' id='" & transEmail & "'/>")
+        End Try
+    End Sub
+End Class
