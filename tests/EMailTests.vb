@@ -6,9 +6,8 @@ Imports Xunit
 ''' E-mail: the EmailItem action and the promote e-mails, with email_debug_option=file (the message is written to
 ''' temp_folder) and supress. email_debug_option=send reads the SMTP server from the server config, which behind the
 ''' licence check answers "License Key is invalid.", so no message reaches an SMTP server here.
-''' Shares the collection of LifeCycleTests: the State/Transition EMail rows made here act on every promotion.
+''' The State/Transition EMail rows made here act on every promotion, so the test deletes them again.
 ''' </summary>
-<Collection("life cycle")>
 Public Class EMailTests
     Private Const T As String = "LifeCycle Test"
     Private Const UserPassword As String = "5F4DCC3B5AA765D61D8327DEB882CF99"

@@ -5,9 +5,7 @@ Imports Xunit
 ''' Life cycles on the type 'LifeCycle Test' of db/3-lifecycle.sql: states Preliminary (start), Review, Released;
 ''' transitions Preliminary->Review (World), Review->Released (Administrators), Review->Preliminary (Creator),
 ''' Released->Preliminary (Administrators, with a pre- and a post-method).
-''' Needs the table EXCLUSION (db/3-core.sql) for the Alias rows of NewUser.
 ''' </summary>
-<Collection("life cycle")>
 Public Class LifeCycleTests
     Private Const T As String = "LifeCycle Test"
     Private Const UserPassword As String = "5F4DCC3B5AA765D61D8327DEB882CF99" ' md5('password')
