@@ -1046,8 +1046,8 @@ Partial Public Class ApplyItem
         If Not (itemDom.SelectSingleNode("/Envelope/Body/Fault[faultcode!='0']") Is Nothing) Then
             responseDom.LoadXml(itemDom.OuterXml)
         Else
-            outBorders.AppendChild(itemDom.SelectSingleNode( _
-                        "//Item"))
+            outBorders.AppendChild(responseDom.ImportNode(itemDom.SelectSingleNode( _
+                        "//Item"), True))
         End If
     End Sub
 
@@ -1082,8 +1082,8 @@ Partial Public Class ApplyItem
         If Not (itemDom.SelectSingleNode("/Envelope/Body/Fault[faultcode!='0']") Is Nothing) Then
             responseDom.LoadXml(itemDom.OuterXml)
         Else
-            outBorders.AppendChild(defaultItemNodeDOM.SelectSingleNode( _
-                        "//Item"))
+            outBorders.AppendChild(responseDom.ImportNode(defaultItemNodeDOM.SelectSingleNode( _
+                        "//Item"), True))
         End If
     End Sub
 

@@ -19,7 +19,7 @@ Public Module TestServer
             AppDomain.CurrentDomain.SetData(".appVPath", "/")
             AppDomain.CurrentDomain.SetData(".appPath", BaseDir)
         End If
-        Dim ctx As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
+        Dim ctx As New HttpContext(New TestWorkerRequest())
         Dim container As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
         SessionStateUtility.AddHttpSessionStateToContext(ctx, container)
@@ -32,6 +32,26 @@ Public Module TestServer
         ctx.Session("temp_folder") = Path.Combine(BaseDir, "temp")
         Return ctx
     End Function
+
+    ''' <summary>A request on the site root whose Server.MapPath resolves under the test output folder.</summary>
+    Private Class TestWorkerRequest
+        Inherits System.Web.Hosting.SimpleWorkerRequest
+        Public Sub New()
+            MyBase.New("/", BaseDir, "default.aspx", "", New StringWriter())
+        End Sub
+        Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            Return Path.Combine(BaseDir, virtualPath.TrimStart("/"c))
+        End Function
+        Public Overrides Function GetAppPath() As String
+            Return "/"
+        End Function
+        Public Overrides Function GetAppPathTranslated() As String
+            Return BaseDir
+        End Function
+        Public Overrides Function GetFilePath() As String
+            Return "/default.aspx"
+        End Function
+    End Class
 
     Public Function NewCallContext(Optional ByVal action As String = "ApplyItem") As CallContext
         Dim ctx As HttpContext = NewContext()
