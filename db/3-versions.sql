@@ -1,7 +1,7 @@
 -- Rows for versions, copies, queries over versions and relations, templates, ids and sequences
 -- (VersionTests): the versionable ItemType 'C2 Doc' (save_history, revisions 'Default'; a sequence,
 -- a list and a float item property) and its relationship 'C2 Doc Part' (float, related 'C2 Doc'),
--- the Sequence 'C2 Doc Number', the List 'C2 Status', and a released Life Cycle State.
+-- the Sequence 'C2 Doc Number', the List 'C2 Status', and the Life Cycle Map 'C2 Release' whose start state is released.
 -- Ids: ItemTypes C2..01/02, RelationshipType C21..01, Properties C23<type 2 digits><column 3 digits>,
 -- List C2C.., Values C2D.., Sequence C2E.., Life Cycle State C2F.., Allowed Permission / Can Add C2A.. / C2B...
 
@@ -102,8 +102,12 @@ INSERT INTO [VALUE] (id, keyed_name, config_id, created_on, created_by_id, permi
 ('C2D00000000000000000000000000002', 'Done', 'C2D00000000000000000000000000002', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 2, 'C2C00000000000000000000000000001', 'Done', 'Done');
 GO
 
-INSERT INTO [LIFE_CYCLE_STATE] (id, keyed_name, config_id, created_on, created_by_id, permission_id, name, set_is_released) VALUES
-('C2F00000000000000000000000000001', 'C2 Released', 'C2F00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'C2 Released', '1');
+INSERT INTO [LIFE_CYCLE_MAP] (id, keyed_name, config_id, created_on, created_by_id, permission_id, name, start_state) VALUES
+('C2F00000000000000000000000000002', 'C2 Release', 'C2F00000000000000000000000000002', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'C2 Release', 'C2F00000000000000000000000000001');
+GO
+
+INSERT INTO [LIFE_CYCLE_STATE] (id, keyed_name, config_id, created_on, created_by_id, permission_id, name, set_is_released, source_id) VALUES
+('C2F00000000000000000000000000001', 'C2 Released', 'C2F00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'C2 Released', '1', 'C2F00000000000000000000000000002');
 GO
 
 -- Relationship exclusions, read with the relationship lists (the History relationship of save_history types).
