@@ -110,13 +110,6 @@ INSERT INTO [LIFE_CYCLE_STATE] (id, keyed_name, config_id, created_on, created_b
 ('C2F00000000000000000000000000001', 'C2 Released', 'C2F00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'C2 Released', '1', 'C2F00000000000000000000000000002');
 GO
 
--- Relationship exclusions, read with the relationship lists (the History relationship of save_history types).
-CREATE TABLE [EXCLUSION] (
-  id CHAR(32) NOT NULL PRIMARY KEY,
-  source_id CHAR(32) NULL,
-  related_id CHAR(32) NULL
-);
-GO
 
 
 INSERT INTO [PROPERTY] (id, keyed_name, config_id, created_on, created_by_id, permission_id, sort_order, name, label, data_type, stored_length, is_required, is_keyed, is_indexed, is_hidden, readonly, keyed_name_order, source_id, data_source, default_value, is_hidden2, pattern, item_behavior) VALUES

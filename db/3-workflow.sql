@@ -6,14 +6,6 @@
 -- Fixed ids: WF Doc C4..01, map C4..30, templates Start/Review/End C4..31-33, paths Submit C4..37,
 -- Approve C4..38, Review assignment C4..39, variable C4..40, task C4..41.
 
--- Relationship exclusions, read by Transaction.TransactionCheckItemsRelationships after every request
--- that adds relationships (none are defined).
-CREATE TABLE [EXCLUSION] (
-  id CHAR(32) NOT NULL PRIMARY KEY,
-  source_id CHAR(32) NULL,
-  related_id CHAR(32) NULL
-);
-GO
 
 CREATE TABLE [WF_DOC] (
   id CHAR(32) NOT NULL PRIMARY KEY,

@@ -60,6 +60,10 @@ Public MustInherit Class InnovatorDatabase
     Public Overridable Function ExecuteSelect(ByVal sql As String) As InnovatorDataSet
     End Function
 
+    ' params: parameter name (@name in sql) -> value
+    Public Overridable Function ExecuteSelect(ByVal sql As String, ByVal params As Hashtable) As InnovatorDataSet
+    End Function
+
     Public Overridable Function CallSelect(ByVal procName As String, ByRef params As Hashtable) As InnovatorDataSet
 
     End Function
@@ -71,6 +75,9 @@ Public MustInherit Class InnovatorDatabase
     End Function
 
     Public Overridable Function ExecuteSQL(ByVal sql As String) As Integer
+    End Function
+
+    Public Overridable Function ExecuteSQL(ByVal sql As String, ByVal params As Hashtable) As Integer
     End Function
 
     Public Overridable Function ExecuteDDL(ByVal sql As String) As Boolean

@@ -285,6 +285,38 @@ Public Class InnovatorSQLServerDatabase
         End Try
     End Function
 
+    Public Overrides Function ExecuteSelect(ByVal SelectQuery As String, ByVal params As Hashtable) As InnovatorDataSet
+        Try
+            Dim da As New SqlDataAdapter
+            da.SelectCommand = NewCommand(SelectQuery, params)
+            Dim dSet As New DataSet
+            da.Fill(dSet)
+            Return New InnovatorDataSet(dSet)
+        Catch ex As Exception
+            Me.RollbackAndClose()
+            Throw New InnovatorDatabaseException(ex.Message & " in SQL: " & SelectQuery)
+        End Try
+    End Function
+
+    Public Overrides Function ExecuteSQL(ByVal sql As String, ByVal params As Hashtable) As Integer
+        Try
+            Return NewCommand(sql, params).ExecuteNonQuery()
+        Catch ex As Exception
+            Me.RollbackAndClose()
+            Throw New InnovatorDatabaseException(ex.Message & " in SQL: " & sql)
+        End Try
+    End Function
+
+    ' A command on this connection and transaction whose parameters are the entries of params.
+    Private Function NewCommand(ByVal sql As String, ByVal params As Hashtable) As SqlCommand
+        Dim Command As New SqlCommand(sql, connection, transaction)
+        Command.CommandTimeout = CommandTimeout
+        For Each pname As String In params.Keys
+            Command.Parameters.Add(New SqlParameter(pname, params.Item(pname)))
+        Next
+        Return Command
+    End Function
+
     Public Overrides Function ExecuteSQL(ByVal sql As String) As Integer
         Try
             Dim Command As New SqlCommand(sql, connection, Me.transaction)

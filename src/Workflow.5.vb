@@ -443,10 +443,11 @@ Partial Public Class Workflow
 		End If
 		Dim activityID As String = GetItemProperty(item, "Activity")
 		If activityID = "" Then activityID = item.GetAttribute("id")
-		Dim q As String = "'" & Replace(activityID, "'", "''") & "'"
+		Dim params As New Hashtable
+		params("@activity") = activityID
 		Dim rs As InnovatorDataSet = InnDatabase.ExecuteSelect(" SELECT a.state, a.is_auto, a.subflow, a.can_delegate, a.wait_for_all_votes, wp.id wp_id, wp.state wp_state " & _
 			" FROM " & InnDatabase.GetTableName("ACTIVITY") & " a, " & InnDatabase.GetTableName("WORKFLOW_PROCESS_ACTIVITY") & " wpa, " & InnDatabase.GetTableName("WORKFLOW_PROCESS") & " wp " & _
-			" WHERE a.id=" & q & " AND wpa.related_id=a.id AND wp.id=wpa.source_id")
+			" WHERE a.id=@activity AND wpa.related_id=a.id AND wp.id=wpa.source_id", params)
 		If rs.Eof Then
 			SetErrorMessage(outDom, 2, CCO.ErrorLookup.Lookup("EvaluateActivity_FailGetActivity"), "Workflow: EvaluateActivity: Activity not found")
 			Exit Sub
@@ -464,10 +465,12 @@ Partial Public Class Workflow
 		' The user's open assignment on the activity (the given one when ActivityAssignment names it).
 		Dim userID As String = GetUserID()
 		Dim assignmentID As String = GetItemProperty(item, "ActivityAssignment")
-		Dim sql As String = " SELECT id FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " WHERE source_id=" & q & _
+		Dim sql As String = " SELECT id FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " WHERE source_id=@activity" & _
 			" AND " & sqlNull() & "(is_disabled,'0')='0' AND closed_on IS NULL AND related_id IN (" & GetIdentityListForUser(userID) & ")"
-		If assignmentID <> "" Then sql = sql & " AND id='" & Replace(assignmentID, "'", "''") & "'"
-		rs = InnDatabase.ExecuteSelect(sql)
+		params("@assignment") = assignmentID
+		params("@user") = userID
+		If assignmentID <> "" Then sql = sql & " AND id=@assignment"
+		rs = InnDatabase.ExecuteSelect(sql, params)
 		If rs.Eof Then
 			assignmentID = ""
 		Else
@@ -480,18 +483,20 @@ Partial Public Class Workflow
 		End If
 
 		Dim comments As String = GetItemProperty(item, "Comments")
-		Dim aq As String = "'" & Replace(assignmentID, "'", "''") & "'"
+		params("@assignment") = assignmentID
+		params("@comments") = comments
 		If assignmentID <> "" Then
 			Dim node As XmlElement
 			For Each node In item.SelectNodes("Variables/Variable")
-				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_VARIABLE_VALUE") & " SET value='" & Replace(node.InnerText, "'", "''") & "'" & _
-					" WHERE source_id=" & aq & " AND variable='" & Replace(node.GetAttribute("id"), "'", "''") & "'")
+				params("@value") = node.InnerText
+				params("@variable") = node.GetAttribute("id")
+				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_VARIABLE_VALUE") & " SET value=@value WHERE source_id=@assignment AND variable=@variable", params)
 			Next
 			For Each node In item.SelectNodes("Tasks/Task[@completed='1']")
-				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_TASK_VALUE") & " SET completed_on=" & sqlNow() & ", completed_by='" & Replace(userID, "'", "''") & "'" & _
-					" WHERE source_id=" & aq & " AND task='" & Replace(node.GetAttribute("id"), "'", "''") & "'")
+				params("@task") = node.GetAttribute("id")
+				InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_TASK_VALUE") & " SET completed_on=" & sqlNow() & ", completed_by=@user WHERE source_id=@assignment AND task=@task", params)
 			Next
-			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET comments='" & Replace(comments, "'", "''") & "' WHERE id=" & aq)
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET comments=@comments WHERE id=@assignment", params)
 		End If
 
 		' Delegation: a like assignment goes to the DelegateTo identity and this one is closed.
@@ -506,7 +511,7 @@ Partial Public Class Workflow
 			ApplyItem(addDom, outDom)
 			If HasFault(outDom, True) Then Exit Sub
 			Dim newAssignmentID As String = CType(outDom.SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
-			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET is_disabled='1', closed_on=" & sqlNow() & ", closed_by='" & Replace(userID, "'", "''") & "', path='Delegate' WHERE id=" & aq)
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET is_disabled='1', closed_on=" & sqlNow() & ", closed_by=@user, path='Delegate' WHERE id=@assignment", params)
 			ExecuteActivityMethods(activityID, "on_delegate", assignmentID, newAssignmentID, outDom)
 			If HasFault(outDom, True) Then Exit Sub
 			WorkflowEmail("on_delegate", InnDatabase, activityID, processID, assignmentID, newAssignmentID, delegateTo)
@@ -523,15 +528,16 @@ Partial Public Class Workflow
 		Dim paths As New ArrayList
 		Dim pathNode As XmlElement
 		For Each pathNode In item.SelectNodes("Paths/Path")
+			params("@path") = pathNode.GetAttribute("id")
 			rs = InnDatabase.ExecuteSelect(" SELECT id, name, related_id, authentication FROM " & InnDatabase.GetTableName("WORKFLOW_PROCESS_PATH") & _
-				" WHERE id='" & Replace(pathNode.GetAttribute("id"), "'", "''") & "' AND source_id=" & q)
+				" WHERE id=@path AND source_id=@activity", params)
 			If rs.Eof Then
 				SetErrorMessage(outDom, 6, CCO.ErrorLookup.Lookup("EvaluateActivity_WrongPath"), "Workflow: EvaluateActivity: the path does not leave the activity")
 				Exit Sub
 			End If
 			Dim auth As String = rs("authentication", "")
 			If assignmentID <> "" And (auth = "password" Or auth = "esignature") Then
-				Dim rsUser As InnovatorDataSet = InnDatabase.ExecuteSelect("SELECT " & auth & " FROM " & InnDatabase.GetTableName("USER") & " WHERE id='" & Replace(userID, "'", "''") & "'")
+				Dim rsUser As InnovatorDataSet = InnDatabase.ExecuteSelect("SELECT " & auth & " FROM " & InnDatabase.GetTableName("USER") & " WHERE id=@user", params)
 				If rsUser.Eof OrElse CStr(rsUser(auth, "")) <> GetItemProperty(item, "Authentication") Then
 					SetErrorMessage(outDom, 7, CCO.ErrorLookup.Lookup("EvaluateActivity_AuthenticationFailed"), "Workflow: EvaluateActivity: the " & auth & " does not match")
 					Exit Sub
@@ -548,18 +554,19 @@ Partial Public Class Workflow
 
 		If assignmentID <> "" Then
 			Dim votePath As String() = paths(0)
-			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET closed_on=" & sqlNow() & ", closed_by='" & Replace(userID, "'", "''") & "', path='" & Replace(votePath(1), "'", "''") & "' WHERE id=" & aq)
+			params("@pathname") = votePath(1)
+			InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & " SET closed_on=" & sqlNow() & ", closed_by=@user, path=@pathname WHERE id=@assignment", params)
 			ExecuteActivityMethods(activityID, "on_vote", assignmentID, "", votePath(1), outDom)
 			If HasFault(outDom, True) Then Exit Sub
 			If Not isSystem Then
 				' The activity completes when the votes on this path weigh 100, or when no open
 				' assignment is left (with wait_for_all_votes, only then).
 				rs = InnDatabase.ExecuteSelect(" SELECT COUNT(*) open_count FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & _
-					" WHERE source_id=" & q & " AND " & sqlNull() & "(is_disabled,'0')='0' AND closed_on IS NULL")
+					" WHERE source_id=@activity AND " & sqlNull() & "(is_disabled,'0')='0' AND closed_on IS NULL", params)
 				Dim openCount As Integer = CInt(rs("open_count"))
 				rs.Close()
 				rs = InnDatabase.ExecuteSelect(" SELECT SUM(" & sqlNull() & "(voting_weight,0)) weight FROM " & InnDatabase.GetTableName("ACTIVITY_ASSIGNMENT") & _
-					" WHERE source_id=" & q & " AND " & sqlNull() & "(is_disabled,'0')='0' AND path='" & Replace(votePath(1), "'", "''") & "'")
+					" WHERE source_id=@activity AND " & sqlNull() & "(is_disabled,'0')='0' AND path=@pathname", params)
 				Dim weight As Integer = CInt(rs("weight", 0))
 				rs.Close()
 				If openCount > 0 And (waitAll = "1" Or weight < 100) Then
@@ -573,7 +580,7 @@ Partial Public Class Workflow
 		ExecuteActivityMethods(activityID, "on_close", assignmentID, "", outDom)
 		If HasFault(outDom, True) Then Exit Sub
 		WorkflowEmail("on_close", InnDatabase, activityID, processID, assignmentID, "", "")
-		InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY") & " SET closed_date=" & sqlNow() & " WHERE id=" & q)
+		InnDatabase.ExecuteSQL(" UPDATE " & InnDatabase.GetTableName("ACTIVITY") & " SET closed_date=" & sqlNow() & " WHERE id=@activity", params)
 		Dim promoteDom As XmlDocument = CreateXMLDocument()
 		promoteDom.LoadXml("<Item type='Activity' id='" & activityID & "'><state>Closed</state></Item>")
 		PromoteItem(promoteDom, outDom)

@@ -48,26 +48,6 @@ Public Module TestServer
         Return ctx
     End Function
 
-    ''' <summary>A request on the site root whose Server.MapPath resolves under the test output folder.</summary>
-    Private Class TestWorkerRequest
-        Inherits System.Web.Hosting.SimpleWorkerRequest
-        Public Sub New()
-            MyBase.New("/", BaseDir, "default.aspx", "", New StringWriter())
-        End Sub
-        Public Overrides Function MapPath(ByVal virtualPath As String) As String
-            Return Path.Combine(BaseDir, virtualPath.TrimStart("/"c))
-        End Function
-        Public Overrides Function GetAppPath() As String
-            Return "/"
-        End Function
-        Public Overrides Function GetAppPathTranslated() As String
-            Return BaseDir
-        End Function
-        Public Overrides Function GetFilePath() As String
-            Return "/default.aspx"
-        End Function
-    End Class
-
     Public Function NewCallContext(Optional ByVal action As String = "ApplyItem") As CallContext
         Dim ctx As HttpContext = NewContext()
         Return New CallContext(ctx.Application, ctx.Session, ctx.Request, ctx.Response, ctx.Server, ctx, action)

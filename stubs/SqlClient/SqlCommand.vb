@@ -145,7 +145,10 @@ Namespace Global.System.Data.SqlClient
             If active IsNot Nothing Then c.Transaction = active.Pg
             c.CommandTimeout = CommandTimeout
             For Each p As SqlParameter In params
-                c.Parameters.Add(New NpgsqlParameter(p.ParameterName.TrimStart("@"c), If(p.Value, DBNull.Value)))
+                ' a string goes untyped, so the server reads it as the type of its place (citext, timestamp, ...)
+                Dim np As New NpgsqlParameter(p.ParameterName.TrimStart("@"c), If(p.Value, DBNull.Value))
+                If TypeOf p.Value Is String Then np.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown
+                c.Parameters.Add(np)
             Next
             Return c
         End Function
