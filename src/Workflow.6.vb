@@ -310,8 +310,7 @@ Partial Public Class Workflow
 					
 					pathsSql = " SELECT id, name, authentication " & _
 					" FROM " & InnDatabase.GetTableName("WORKFLOW_PROCESS_PATH") & _
-					" WHERE source_id='" & activityID & "' " & _
-					" AND source_id='" & workflowID & "'"
+					" WHERE source_id='" & activityID & "' "
 					
 					pathsDS = inDb.ExecuteSelect(pathsSql)
 					

@@ -138,6 +138,7 @@ Public Class WorkflowTests
         Ok(TestServer.Serve("ReassignActivity", "<Item activityId='" & review & "' identityId='" & userIdentity & "'/>"))
         Dim inbox As XmlDocument = Ok(TestServer.Serve("GetAssignedActivities", "<Item><inBasketViewMode>Active</inBasketViewMode></Item>", user))
         Assert.NotNull(inbox.SelectSingleNode("//Result/Item[@type='Activity'][@id='" & review & "']"))
+        Assert.NotNull(inbox.SelectSingleNode("//Item[@id='" & review & "']/WorkflowProcess/Item/Relationships/Item[@type='Workflow Process Path']"))
         Ok(Vote(review, PathOut(review), user))
         Assert.Contains("closed", TestServer.Fault(TestServer.Serve("ReassignActivity", "<Item activityId='" & review & "' identityId='" & userIdentity & "'/>")).ToLower())
         Assert.Contains("inBasketViewMode", TestServer.Fault(TestServer.Serve("GetAssignedActivities", "<Item/>")))
