@@ -71,6 +71,18 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub Apply_AML_many_items_in_one_transaction()
+        Dim n As String = U()
+        Dim r As XmlDocument = Ok(Aml("<Item type='Core Part' action='add'><item_number>" & n & "a</item_number></Item><Item type='Core Part' action='add'><item_number>" & n & "b</item_number></Item>"))
+        Assert.Equal(2, r.SelectNodes("//Result/Item").Count)
+        ' a failing item rolls back the items before it
+        Bad(Aml("<Item type='Core Part' action='add'><item_number>" & n & "c</item_number></Item><Item type='Core Part' action='bogus_action'/>"))
+        Bad(Aml("<Item type='Core Part' action='get'><item_number>" & n & "c</item_number></Item>"))
+        Assert.Contains("Unknown tag", Bad(Aml("<Thing/>")))
+        Assert.Contains("AML", Bad(Soap("ApplyAML", "<Item type='Core Part' action='get'/>")))
+    End Sub
+
+    <Fact>
     Public Sub Soap_actions()
         Dim n As String = U()
         Dim add As XmlDocument = Ok(Soap("AddItem", "<Item type='Core Part'><item_number>" & n & "</item_number></Item>"))
@@ -236,6 +248,11 @@ Public Class CoreTests
         Assert.Equal(uid, Prop(r, "created_by_id"))
         ' run as admin may add what the user may not
         Ok(Aml("<Item type='Permission' action='add' runAs='admin:" & Pwd & "'><name>p" & U() & "</name></Item>", login))
+        ' runAs on a relationship child
+        Dim mine As String = AddPart(U(), login)
+        r = Ok(Aml("<Item type='Core Part' action='edit' id='" & mine & "'><Relationships><Item type='Core Part BOM' action='add' runAs='admin:" & Pwd & "'><quantity>1</quantity></Item></Relationships></Item>", login))
+        Assert.Equal(AdminId, Prop(Ok(Aml("<Item type='Core Part BOM' action='get' select='created_by_id'><source_id>" & mine & "</source_id></Item>")), "created_by_id"))
+        Bad(Aml("<Item type='Core Part' action='edit' id='" & mine & "'><Relationships><Item type='Core Part BOM' action='add' runAs='admin:wrong'/></Relationships></Item>", login))
         Bad(Aml("<Item type='Core Part' action='add' runAs='admin:wrong'><item_number>" & U() & "</item_number></Item>", login))
         Bad(Aml("<Item type='Core Part' action='add' runAs='nobody_" & U() & ":x'><item_number>" & U() & "</item_number></Item>", login))
     End Sub
