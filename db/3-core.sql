@@ -6,14 +6,6 @@
 --                             polymorphic_item_onBeforeAdd/onBeforeUpdate (a read-only type); Can Add: Administrators
 -- Property ids C13<type no.><counter>.
 
--- EXCLUSION: read by the relationship check at the end of every request (Transactions.vb:454-495).
-CREATE TABLE [EXCLUSION] (
-  id CHAR(32) NOT NULL PRIMARY KEY,
-  source_id CHAR(32) NULL,
-  related_id CHAR(32) NULL
-);
-GO
-
 CREATE TABLE [CORE_PART] (
   id CHAR(32) NOT NULL PRIMARY KEY,
   item_number VARCHAR(64) NULL,
