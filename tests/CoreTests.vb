@@ -195,7 +195,6 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='edit' id='" & adminPart & "'><cost>4</cost></Item>", login))
         Bad(Aml("<Item type='Core Part' action='delete' id='" & adminPart & "'/>", login))
         Bad(Aml("<Item type='Permission' action='add'><name>p" & U() & "</name></Item>", login))
-        Bad(Soap("UnlockAll", "<Item/>", login))
         Ok(Aml("<Item type='Core Part' action='delete' id='" & mine & "'/>", login))
         Bad(Aml("<Item type='Core Part' action='get'/>", "nobody_" & U()))
     End Sub
@@ -214,6 +213,11 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='delete' id='" & id & "'/>"))
         Ok(Aml("<Item type='Core Part' action='unlock' id='" & id & "'/>", login))
         Bad(Aml("<Item type='LockedItems' action='get'><source_id>" & id & "</source_id></Item>"))
+        ' UnlockAll (admins only) clears every lock
+        Ok(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>", login))
+        Bad(Soap("UnlockAll", "<Item/>", login))
+        Ok(Soap("UnlockAll", "<Item/>"))
+        Assert.Equal("", Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id") & "")
         Bad(Aml("<Item type='Core Part' action='lock' id='" & "0000000000000000000000000000DEAD" & "'/>"))
         Bad(Aml("<Item type='Core Part' action='delete'/>"))
         Bad(Soap("UpdateItem", "<Item type='Core Part' id='0000000000000000000000000000DEAD'><cost>1</cost></Item>"))
