@@ -83,6 +83,16 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub Add_checks_the_given_id()
+        Dim id As String = Guid.NewGuid().ToString("N").ToUpper()
+        Dim r As XmlDocument = Ok(Aml("<Item type='Core Part' action='add' id='" & id & "'><item_number>" & U() & "</item_number></Item>"))
+        Assert.Equal(id, r.SelectSingleNode("//Result/Item/@id").Value)
+        Assert.Contains("not a valid id", Bad(Aml("<Item type='Core Part' action='add' id='" & id.ToLower() & "'><item_number>x</item_number></Item>")))
+        ' the same id again: the insert fails (the database layer rolls back and closes on a SQL error)
+        Bad(Aml("<Item type='Core Part' action='add' id='" & id & "'><item_number>" & U() & "</item_number></Item>"))
+    End Sub
+
+    <Fact>
     Public Sub Soap_actions()
         Dim n As String = U()
         Dim add As XmlDocument = Ok(Soap("AddItem", "<Item type='Core Part'><item_number>" & n & "</item_number></Item>"))
