@@ -228,6 +228,13 @@ Public Class CoreTests
         Bad(Soap("UnlockAll", "<Item/>", login))
         Ok(Soap("UnlockAll", "<Item/>"))
         Assert.Equal("", Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id") & "")
+        ' unlock_on_logout: LogOff unlocks what the user locked, unless skip_unlock='1'
+        Ok(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>", login))
+        Ok(Soap("LogOff", "", login))
+        Assert.Equal("", Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id") & "")
+        Ok(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>", login))
+        Ok(TestServer.Serve("LogOff", "<logoff skip_unlock='1'/>", login, Pwd))
+        Assert.Equal(UserId(login), Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id"))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & "0000000000000000000000000000DEAD" & "'/>"))
         Bad(Aml("<Item type='Core Part' action='delete'/>"))
         Bad(Soap("UpdateItem", "<Item type='Core Part' id='0000000000000000000000000000DEAD'><cost>1</cost></Item>"))
