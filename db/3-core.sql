@@ -2,7 +2,7 @@
 --   ItemType 'Core Part'      C1000000000000000000000000000001  table CORE_PART, save_history and unlock_on_logout on,
 --                             keyed_name = item_number + name; default permission 'Owner Access'; Can Add: Administrators, World
 --   ItemType 'Core Part BOM'  C1000000000000000000000000000002  relationship Core Part -> Core Part (reltype C2000000000000000000000000000001)
---   ItemType 'Core View'      C1000000000000000000000000000003  Server Events onBeforeAdd/onBeforeUpdate -> the Internal methods
+--   ItemType 'Core View'      C1000000000000000000000000000003  (one row C1F00000000000000000000000000001) Server Events onBeforeAdd/onBeforeUpdate -> the Internal methods
 --                             polymorphic_item_onBeforeAdd/onBeforeUpdate (a read-only type); Can Add: Administrators
 -- Property ids C13<type no.><counter>.
 
@@ -204,4 +204,8 @@ GO
 INSERT INTO [SERVER_EVENT] (id, keyed_name, config_id, created_on, created_by_id, permission_id, sort_order, source_id, related_id, server_event) VALUES
 ('C1E00000000000000000000000000001', 'onBeforeAdd', 'C1E00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C1000000000000000000000000000003', 'B2000000000000000000000000000013', 'onBeforeAdd'),
 ('C1E00000000000000000000000000002', 'onBeforeUpdate', 'C1E00000000000000000000000000002', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C1000000000000000000000000000003', 'B2000000000000000000000000000018', 'onBeforeUpdate');
+GO
+
+INSERT INTO [CORE_VIEW] (id, keyed_name, config_id, created_on, created_by_id, permission_id, name) VALUES
+('C1F00000000000000000000000000001', 'Core View One', 'C1F00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'Core View One');
 GO

@@ -257,6 +257,11 @@ Public Class CoreTests
         Dim f As String = Bad(Aml("<Item type='Core View' action='add'><name>v" & U() & "</name></Item>"))
         Assert.Contains("polymorphic", f.ToLower())
         Bad(Aml("<Item type='Core View' action='get'><name>v%</name></Item>"))
+        ' onBeforeUpdate stops the edit after its lock; the request is rolled back, so the row stays unlocked
+        Assert.Contains("polymorphic_item_onBeforeUpdate", Bad(Aml("<Item type='Core View' action='edit' id='C1F00000000000000000000000000001'><name>x</name></Item>")))
+        Dim row As XmlDocument = Ok(Aml("<Item type='Core View' action='get' id='C1F00000000000000000000000000001' select='name,locked_by_id'/>"))
+        Assert.Equal("Core View One", Prop(row, "name"))
+        Assert.Null(Prop(row, "locked_by_id"))
     End Sub
 
     <Fact>
