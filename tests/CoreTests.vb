@@ -205,6 +205,9 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='edit' id='" & adminPart & "'><cost>4</cost></Item>", login))
         Bad(Aml("<Item type='Core Part' action='delete' id='" & adminPart & "'/>", login))
         Bad(Aml("<Item type='Permission' action='add'><name>p" & U() & "</name></Item>", login))
+        ' relationships take the parent's access (use_src_access)
+        Bad(Aml("<Item type='Core Part' action='skip' id='" & adminPart & "'><Relationships><Item type='Core Part BOM' action='add'><quantity>1</quantity></Item></Relationships></Item>", login))
+        Ok(Aml("<Item type='Core Part' action='skip' id='" & mine & "'><Relationships><Item type='Core Part BOM' action='add'><quantity>1</quantity></Item></Relationships></Item>", login))
         Ok(Aml("<Item type='Core Part' action='delete' id='" & mine & "'/>", login))
         Bad(Aml("<Item type='Core Part' action='get'/>", "nobody_" & U()))
     End Sub
