@@ -186,6 +186,13 @@ Public Class CoreTests
         Assert.Equal(b, r.SelectSingleNode("//Result/Item/Relationships/Item[@type='Core Part BOM']/related_id/Item/@id").Value)
         r = Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='in'>'" & n & "a','" & n & "c'</item_number></Item>"))
         Assert.Equal(2, r.SelectNodes("//Result/Item").Count)
+        Ok(Aml("<Item type='Core Part' action='edit' id='" & c & "'><cost is_null='1'/></Item>"))
+        r = Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='like'>" & n & "%</item_number><cost condition='is null'/></Item>"))
+        Assert.Equal(n & "c", Prop(r, "item_number"))
+        r = Ok(Aml("<Item type='Core Part' action='get' select='item_number'><OR><item_number>" & n & "a</item_number><item_number>" & n & "b</item_number></OR></Item>"))
+        Assert.Equal(2, r.SelectNodes("//Result/Item").Count)
+        r = Ok(Aml("<Item type='Core Part' action='get' select='created_by_id(login_name)' id='" & a & "'/>"))
+        Assert.Equal("admin", r.SelectSingleNode("//Result/Item/created_by_id/Item/login_name").InnerText)
         Bad(Aml("<Item type='Core Part' action='get'><item_number>" & n & "zz</item_number></Item>"))
     End Sub
 
