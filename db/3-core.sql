@@ -1,7 +1,7 @@
 -- Rows for the core item jobs (tests/CoreTests.vb). Id prefix C1.
 --   ItemType 'Core Part'      C1000000000000000000000000000001  table CORE_PART, save_history and unlock_on_logout on,
 --                             keyed_name = item_number + name; default permission 'Owner Access'; Can Add: Administrators, World
---   ItemType 'Core Part BOM'  C1000000000000000000000000000002  relationship Core Part -> Core Part (reltype C2000000000000000000000000000001)
+--   ItemType 'Core Part BOM'  C1000000000000000000000000000002  relationship Core Part -> Core Part (reltype C1200000000000000000000000000001)
 --   ItemType 'Core View'      C1000000000000000000000000000003  (one row C1F00000000000000000000000000001) Server Events onBeforeAdd/onBeforeUpdate -> the Internal methods
 --                             polymorphic_item_onBeforeAdd/onBeforeUpdate (a read-only type); Can Add: Administrators
 -- Property ids C13<type no.><counter>.
@@ -184,7 +184,7 @@ INSERT INTO [PROPERTY] (id, keyed_name, config_id, created_on, created_by_id, pe
 GO
 
 INSERT INTO [RELATIONSHIPTYPE] (id, keyed_name, config_id, created_on, created_by_id, permission_id, behavior, sort_order, name, relationship_id, source_id, related_id, label, min_occurs, max_occurs, is_list_type, auto_search, hide_in_all, core, use_src_access) VALUES
-('C2000000000000000000000000000001', 'Core Part BOM', 'C2000000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'float', 128, 'Core Part BOM', 'C1000000000000000000000000000002', 'C1000000000000000000000000000001', 'C1000000000000000000000000000001', 'Core Part BOM', NULL, NULL, '0', '0', '0', '0', '1');
+('C1200000000000000000000000000001', 'Core Part BOM', 'C1200000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'float', 128, 'Core Part BOM', 'C1000000000000000000000000000002', 'C1000000000000000000000000000001', 'C1000000000000000000000000000001', 'Core Part BOM', NULL, NULL, '0', '0', '0', '0', '1');
 GO
 
 INSERT INTO [ALLOWED_PERMISSION] (id, keyed_name, config_id, created_on, created_by_id, permission_id, sort_order, source_id, related_id, is_default) VALUES
