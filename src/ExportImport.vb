@@ -1381,7 +1381,7 @@ Partial Public Class ExportImport
 				idName = item_TypeName & "_" & expandItemTypeID
 			End If
 
-			Dim path As String = CCO.Server.MapPath("Logs") & "\\" & idName
+			Dim path As String = System.IO.Path.Combine(CCO.Server.MapPath("Logs"), idName)
 			If Not System.IO.Directory.Exists(path) Then
 				System.IO.Directory.CreateDirectory(path)
 			End If
@@ -1409,7 +1409,7 @@ Partial Public Class ExportImport
 				fileItem.LoadXml(sonElement.OuterXml)
 
 				If (fileName <> "") Then
-					fileItem.Save(path & "\\" & fileName)
+					fileItem.Save(System.IO.Path.Combine(path, fileName))
 				End If
 			Next sonElement
 		End If

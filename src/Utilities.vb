@@ -2248,10 +2248,10 @@ Public Class Utilities
                 soap_action = "CompileMethod"
                 CCO.ApplyItem.CompileMethod(inDom, outDom)
             Case "cachediag"
+                soap_action = "CacheDiag"
                 If sec_chk Then
                     CCO.Permissions.error_if_not_superuser(soap_action)
                 End If
-                soap_action = "CacheDiag"
                 CCO.Cache.CacheDiag(inDom, outDom)
             Case "transformvaultserverurl"
                 soap_action = "TransformVaultServerURL"
