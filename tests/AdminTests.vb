@@ -32,6 +32,12 @@ Public Module AdminTestHelpers
     End Function
 End Module
 
+''' <summary>Runs alone: LoadCache, ClearCache, ResetServerCache and ClearHistory replace or empty the cache every request shares.</summary>
+<CollectionDefinition("Cache administration", DisableParallelization:=True)>
+Public Class CacheAdministrationCollection
+End Class
+
+<Collection("Cache administration")>
 Public Class AdminTests
     Private Shared Function Uid() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
