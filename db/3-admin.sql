@@ -7,7 +7,7 @@
 --   properties those queries select.
 -- Fixture rows C75..: Form 'C7 User Form' 01 with Body 03 and Field 04, View 02 (User -> that Form),
 --   Grid 'C7 Users' 05 with a Grid Column 06, TOC_ACCESS 07 (User, Administrators) and 08 (Identity, World).
--- PACKAGEELEMENT (element_id) is what RebuildView re-points. EXCLUSION comes from db/3-core.sql.
+-- PACKAGEELEMENT (element_id) is what RebuildView re-points. EXCLUSION is in db/1-schema.sql.
 CREATE TABLE [HIDE_IN] (id CHAR(32) NOT NULL PRIMARY KEY, source_id CHAR(32) NULL, hide_in VARCHAR(32) NULL)
 GO
 CREATE TABLE [PACKAGEELEMENT] (id CHAR(32) NOT NULL PRIMARY KEY, element_id CHAR(32) NULL)
