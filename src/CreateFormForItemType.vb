@@ -58,7 +58,7 @@ Friend Class CreateFormForItemType
             CCO.GetItem.ProcessGetItem(ItemToConnect, outDom)
             ' A real fault ends the method. An empty result passes here and is told apart by the
             ' second HasFault call with False.
-            If CCO.XML.HasFault(outDom) Then Exit Sub
+            If CCO.XML.HasFault(outDom, True) Then Exit Sub
             If Not CCO.XML.HasFault(outDom, False) Then
                 Dim nlProperty As XmlNodeList
                 Dim nodeProperty As XmlNode
@@ -95,7 +95,7 @@ Friend Class CreateFormForItemType
 
         ' This overwrites the Property result left in outDom above.
         CCO.GetItem.ProcessGetItem(ItemToConnect, outDom)
-        If CCO.XML.HasFault(outDom) Then Exit Sub
+        If CCO.XML.HasFault(outDom, True) Then Exit Sub
         'the item not found
         If CCO.XML.HasFault(outDom, False) Then
             ' The form is given the type's name, which is the name the view lookup above searches

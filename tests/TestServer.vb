@@ -19,7 +19,7 @@ Public Module TestServer
             AppDomain.CurrentDomain.SetData(".appVPath", "/")
             AppDomain.CurrentDomain.SetData(".appPath", BaseDir)
         End If
-        Dim ctx As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
+        Dim ctx As New HttpContext(New AppWorkerRequest())
         Dim container As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
         SessionStateUtility.AddHttpSessionStateToContext(ctx, container)
@@ -32,6 +32,17 @@ Public Module TestServer
         ctx.Session("temp_folder") = Path.Combine(BaseDir, "temp")
         Return ctx
     End Function
+
+    ''' <summary>A request in the test folder: Server.MapPath maps into it (Mono's unhosted requests map nothing).</summary>
+    Private Class AppWorkerRequest
+        Inherits System.Web.Hosting.SimpleWorkerRequest
+        Public Sub New()
+            MyBase.New("/", BaseDir, "", "", New StringWriter())
+        End Sub
+        Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            Return Path.Combine(BaseDir, virtualPath.TrimStart("~"c, "/"c))
+        End Function
+    End Class
 
     Public Function NewCallContext(Optional ByVal action As String = "ApplyItem") As CallContext
         Dim ctx As HttpContext = NewContext()
