@@ -73,7 +73,7 @@ Namespace Global.System.Data.SqlClient
         ' words PostgreSQL reserves but T-SQL does not: as names they must be quoted
         Private ReadOnly pgOnlyReserved As String() = {"LIMIT", "OFFSET", "WINDOW", "ARRAY", "DO", "ONLY", "BOTH", "LEADING", "TRAILING",
             "ANALYSE", "ANALYZE", "VERBOSE", "SIMILAR", "RETURNING", "PLACING", "SYMMETRIC", "ASYMMETRIC", "VARIADIC", "LATERAL",
-            "ILIKE", "NOTNULL", "FREEZE", "CONCURRENTLY", "OVERLAPS"}
+            "ILIKE", "NOTNULL", "FREEZE", "CONCURRENTLY", "OVERLAPS", "FILTER"}
         Private ReadOnly startWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DROP", "CREATE", "ALTER", "EXEC", "EXECUTE",
             "DECLARE", "IF", "TRUNCATE"}
         Private ReadOnly objectWords As String() = {"TABLE", "VIEW", "INDEX", "UNIQUE", "CLUSTERED", "NONCLUSTERED", "FUNCTION",
