@@ -197,7 +197,7 @@ Public Class FileLogWriter
             If Not System.IO.Directory.Exists(ResultDirectory) Then
                 System.IO.Directory.CreateDirectory(ResultDirectory)
             End If
-            Return ResultDirectory & "\" & FileName
+            Return System.IO.Path.Combine(ResultDirectory, FileName)
         End With
     End Function
 

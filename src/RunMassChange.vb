@@ -232,14 +232,14 @@ Public Class RunMassChange
 		newSummary = Now
 
 		' Time fields are not zero-padded; milliseconds separate runs within one second.
-		logFilePath = GetLogsFolderPath() & "\" & "MassChange " &
+		logFilePath = IO.Path.Combine(GetLogsFolderPath(), "MassChange " &
 		  newSummary.Month & "-" &
 		  newSummary.Day & "-" &
 		  newSummary.Year & " " &
 		  newSummary.Hour & "." &
 		  newSummary.Minute & "." &
 		  newSummary.Second & "." &
-		  newSummary.Millisecond & ".log.html"
+		  newSummary.Millisecond & ".log.html")
 
 		SaveTextData(logFilePath, itemsChangedMsg, True)
 

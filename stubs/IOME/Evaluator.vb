@@ -5,7 +5,8 @@
 ' Method code convention: the code is the body of a C# method `Item methodCode()` of a class derived from
 ' Aras.IOM.Item, so `this` is the request Item (the first <Item> of inDom, worked on in place, with the
 ' evaluator's IServerConnection), this.getInnovator() gives an Innovator, and the code returns an Item.
-' Usings: System, System.Xml, Aras.IOM. References: System, System.Xml, IOM.
+' Usings: System, System.Xml, Aras.IOM. References: System, System.Xml, IOM and the assembly of the server
+' connection, so the code reaches the server's public classes (e.g. Aras.Server.Core.Log).
 ' The result goes into outDom as the server's answer: /Envelope/Body/Result holding the returned item(s),
 ' the Fault when the returned Item is an error, an empty Result when the code returns null.
 ' Compile errors throw an Exception listing them (lines counted in the method code); an exception thrown by
@@ -50,13 +51,13 @@ Namespace IOME
             SyncLock compileLock
                 Dim known As KeyValuePair(Of String, Type) = Nothing
                 If compiled.TryGetValue(methodId, known) AndAlso known.Key = checksum Then Return known.Value
-                Dim t As Type = compile(code)
+                Dim t As Type = compile(code, serverConnection.GetType().Assembly.Location)
                 compiled(methodId) = New KeyValuePair(Of String, Type)(checksum, t)
                 Return t
             End SyncLock
         End Function
 
-        Private Shared Function compile(ByVal code As String) As Type
+        Private Shared Function compile(ByVal code As String, ByVal serverAssembly As String) As Type
             Dim source As String = String.Join(vbLf, New String() { _
                 "using System;", "using System.Xml;", "using Aras.IOM;", _
                 "namespace IOMEMethods {", "public class MethodItem : Item {", _
@@ -68,6 +69,7 @@ Namespace IOME
                 parameters.ReferencedAssemblies.Add("System.dll")
                 parameters.ReferencedAssemblies.Add("System.Xml.dll")
                 parameters.ReferencedAssemblies.Add(GetType(Aras.IOM.Item).Assembly.Location)
+                parameters.ReferencedAssemblies.Add(serverAssembly)
                 Dim results As CompilerResults = provider.CompileAssemblyFromSource(parameters, source)
                 Dim errors As New StringBuilder()
                 For Each e As CompilerError In results.Errors
