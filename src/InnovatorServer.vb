@@ -49,6 +49,8 @@ Public Class InnovatorServer
         Try
             CCO.DB.InnDatabase.BeginTransaction()
             CCO.Permissions.Authenticate(login, password)
+            ' An empty value makes the get resolve the Variable "Relationship Access Control" once per session.
+            If IsNothing(CCO.Session("relationshipLevelAccessControl")) Then CCO.Session("relationshipLevelAccessControl") = ""
             CCO.Utilities.ApplySoapAction(action, inDom, outDom, True, writer)
             If IsNothing(outDom) Then
                 done = True

@@ -14,6 +14,10 @@ Public Module TestServer
 
     Private ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
 
+    ''' <summary>The last request's web context and the writer it was given (what a streamed answer went to).</summary>
+    <ThreadStatic> Public LastContext As HttpContext
+    <ThreadStatic> Public LastWriter As StringWriter
+
     Public Function NewContext() As HttpContext
         If AppDomain.CurrentDomain.GetData(".appVPath") Is Nothing Then
             AppDomain.CurrentDomain.SetData(".appVPath", "/")
@@ -48,6 +52,7 @@ Public Module TestServer
         CCO.DB.DatabaseName = element.GetAttribute("id")
         CCO.DB.ActiveDatabases = New Hashtable()
         CCO.DB.InnDatabase = New InnovatorSQLServerDatabase(element)
+        Aras.Server.CoreCS.SQLServerDatabase.InitDatabase(element)
         CCO.DB.InnDatabase.OpenConnection()
         CCO.DB.ActiveDatabases.Add(CCO.DB.InnDatabase, 0)
         CCO.DB.tblAlias = CCO.DB.InnDatabase.GetTableName("ALIAS")
@@ -62,12 +67,14 @@ Public Module TestServer
     ''' <summary>One request: the SOAP body (the part inside Envelope/Body) run as action by login.</summary>
     Public Function Serve(ByVal action As String, ByVal body As String, Optional ByVal login As String = Admin, Optional ByVal password As String = Nothing) As XmlDocument
         Dim CCO As CallContext = NewCallContext(action)
+        LastContext = HttpContext.Current
+        LastWriter = New StringWriter()
         Dim inDom As New XmlDocument()
         inDom.LoadXml("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>" & body & "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
         Dim outDom As XmlDocument = CCO.XML.CreateXMLDocument()
         OpenDatabase(CCO)
         Try
-            InnovatorServer.ServeAction(CCO, action, login, If(password, AdminPassword), inDom, outDom, New StringWriter())
+            InnovatorServer.ServeAction(CCO, action, login, If(password, AdminPassword), inDom, outDom, LastWriter)
         Finally
             CCO.DB.CloseDBConnections()
         End Try
