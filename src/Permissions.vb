@@ -1360,7 +1360,7 @@ ExitImm:
             rs = .ExecuteSelect(sql)
             Do While Not rs.Eof()
                 permission_id = rs(0)
-                If Not IsPermissionUsed(permission_id, False, "", itemTypeName) And Not default_permission_id = "" Then
+                If Not IsPermissionUsed(permission_id, False, "", "'" & Replace(itemTypeName, "'", "''") & "'") And Not default_permission_id = "" Then
                     sql = " UPDATE " & InnDatabase.GetTableName(instance_data) & _
                         " SET permission_id='" & default_permission_id & "' " & _
                         " WHERE permission_id='" & permission_id & "' "

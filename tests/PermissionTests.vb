@@ -1,4 +1,5 @@
 Imports System.Web
+Imports System.Web.SessionState
 Imports System.Xml
 Imports Xunit
 
@@ -38,6 +39,10 @@ Public Class PermissionTests
         Return dom.SelectSingleNode("//Result").InnerText
     End Function
 
+    Private Shared Function Detail(ByVal dom As XmlDocument) As String
+        Return dom.SelectSingleNode("//Fault/detail").InnerText
+    End Function
+
     Private Shared Function CanAccess(ByVal itemXml As String, ByVal login As String) As String
         Return ResultText(TestServer.Serve("GetPermissionsForClient", itemXml, login))
     End Function
@@ -58,8 +63,7 @@ Public Class PermissionTests
         ' can_delete is given to Creator, can_change_access is not
         Assert.Equal("0", CanAccess("<Item typeId='" & TestTypeId & "' id='" & ownItem & "' access_type='can_delete|can_change_access'/>", u(0)))
         ' the item action getPermissions is the same
-        Dim viaAml As XmlDocument = TestServer.Aml("<Item type='" & TestType & "' id='" & ownItem & "' action='getPermissions' access_type='can_get'/>", u(0))
-        Assert.Equal("1", ResultText(viaAml))
+        Assert.Equal("1", ResultText(TestServer.Serve("ApplyItem", "<Item type='" & TestType & "' id='" & ownItem & "' action='getPermissions' access_type='can_get'/>", u(0))))
         ' no id, or a type that does not exist: "0"
         Assert.Equal("0", CanAccess("<Item type='" & TestType & "' access_type='can_get'/>", TestServer.Admin))
         Assert.Equal("0", CanAccess("<Item type='No Such Type' id='" & ownItem & "' access_type='can_get'/>", u(0)))
@@ -91,7 +95,7 @@ Public Class PermissionTests
         Assert.Null(TestServer.Aml("<Item type='Permission' action='get' id='" & permId & "'/>").SelectSingleNode("//Result/Item"))
 
         ' the item action resetItemAccess does the same; the error paths the code checks
-        Assert.Equal("ok", ResultText(TestServer.Aml("<Item type='" & TestType & "' id='" & id & "' action='resetItemAccess'/>")))
+        Assert.Equal("ok", ResultText(TestServer.Serve("ApplyItem", "<Item type='" & TestType & "' id='" & id & "' action='resetItemAccess'/>")))
         Assert.Equal("2", TestServer.Serve("ResetItemAccess", "<Item type='" & TestType & "'/>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("3", TestServer.Serve("ResetItemAccess", "<Item id='" & id & "'/>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("4", TestServer.Serve("ResetItemAccess", "<Item type='No Such Type' id='" & id & "'/>").SelectSingleNode("//faultcode").InnerText)
@@ -109,7 +113,7 @@ Public Class PermissionTests
         Assert.Equal(DefaultPermission, PermissionOf(b))
         Assert.Null(TestServer.Aml("<Item type='Permission' action='get' id='" & permId & "'/>").SelectSingleNode("//Result/Item"))
 
-        Assert.Equal("ok", ResultText(TestServer.Aml("<Item type='" & TestType & "' action='resetAllItemsAccess'/>")))
+        Assert.Equal("ok", ResultText(TestServer.Serve("ApplyItem", "<Item type='" & TestType & "' action='resetAllItemsAccess'/>")))
         Assert.Equal("2", TestServer.Serve("ResetAllItemsAccess", "<Item/>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("3", TestServer.Serve("ResetAllItemsAccess", "<Item type='No Such Type'/>").SelectSingleNode("//faultcode").InnerText)
     End Sub
@@ -124,11 +128,12 @@ Public Class PermissionTests
         Assert.Equal(u(1), plain.SelectSingleNode("//Result/id").InnerText)
         Assert.Equal("user", plain.SelectSingleNode("//Result/user_type").InnerText)
         Assert.Equal(u(1), ResultText(TestServer.Serve("GetCurrentUserID", "<Item/>", u(0))))
-        ' a wrong password or a user without any identity is refused at login
-        Assert.Contains("Authentication failed", TestServer.Fault(TestServer.Serve("ValidateUser", "<Item/>", u(0), "00")))
+        ' a wrong password is refused at login
+        Assert.Contains("Authentication failed", Detail(TestServer.Serve("ValidateUser", "<Item/>", u(0), "00")))
         Dim lonely As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='User' action='add'><login_name>" & lonely & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled></Item>")))
-        Assert.Contains("does not belong to any Identity", TestServer.Fault(TestServer.Serve("ValidateUser", "<Item/>", lonely)))
+        ' every user has World, so a user without an alias still logs in, with World alone
+        Assert.Equal(WorldId, ResultText(TestServer.Serve("GetIdentityList", "<Item/>", lonely)))
     End Sub
 
     <Fact>
@@ -169,17 +174,12 @@ Public Class PermissionTests
         Dim id As String = AddTestItem(u(0))
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='" & TestType & "' id='" & id & "' action='lock'/>", u(0))))
         Dim app As HttpApplicationState = TestServer.NewContext().Application
-        app.Lock()
-        Try
-            Dim before As Integer = CInt(app("lic_count"))
-            Dim result As XmlDocument = TestServer.Serve("LogOff", "<logoff/>", u(0))
-            Assert.Equal("ok", ResultText(result))
-            Assert.Equal(before, CInt(app("lic_count")))
-            Assert.True(CType(System.Web.SessionState.SessionStateUtility.GetHttpSessionStateFromContext(TestServer.LastContext), System.Web.SessionState.HttpSessionStateContainer).IsAbandoned)
-            Assert.Null(app("aras_user_" & TestServer.LastContext.Session("arasSESSID")))
-        Finally
-            app.UnLock()
-        End Try
+        Dim before As Integer = CInt(app("lic_count"))
+        Assert.Equal("ok", ResultText(TestServer.Serve("LogOff", "<logoff/>", u(0))))
+        ' the login of this request took a licence, the log off gave it back
+        Assert.Equal(before, CInt(app("lic_count")))
+        Assert.True(CType(SessionStateUtility.GetHttpSessionStateFromContext(TestServer.LastContext), HttpSessionStateContainer).IsAbandoned)
+        Assert.Null(app("aras_user_" & TestServer.LastContext.Session("arasSESSID")))
         Dim got As XmlDocument = TestServer.Aml("<Item type='" & TestType & "' action='get' id='" & id & "' select='locked_by_id'/>")
         Assert.Equal("", got.SelectSingleNode("//Item/locked_by_id")?.InnerText & "")
 
@@ -212,7 +212,7 @@ Public Class PermissionTests
     <Fact>
     Public Sub Superuser_SOAP_actions_refuse_a_plain_user()
         Dim u As String() = NewUser()
-        Assert.Contains("Privileged [ClearCache] not allowed", TestServer.Fault(TestServer.Serve("ClearCache", "<Item/>", u(0))))
+        Assert.Contains("Privileged [ClearCache] not allowed", Detail(TestServer.Serve("ClearCache", "<Item/>", u(0))))
         Assert.Null(TestServer.Fault(TestServer.Serve("ClearCache", "<Item/>")))
     End Sub
 
