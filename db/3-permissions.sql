@@ -1,6 +1,7 @@
 -- Rows for the permission and session jobs (tests/PermissionTests.vb, tests/CoreCSTests.vb):
 -- ItemType 'Permission Test' (table PERMISSION_TEST, the Variable type's columns) that is unlocked on
--- log off and allows private permissions; its default permission 'Permission Test Access' gives
+-- log off and allows private permissions, with an onBeforeGet and an onAfterGet C# method (a get of the
+-- name 'forbidden' is refused, an item named 'after' comes back with the value 'changed by onAfterGet'); its default permission 'Permission Test Access' gives
 -- Administrators get/update/delete/change access and Creator get/update/delete; World may add it.
 --   ItemType C5000000000000000000000000000001, Permission C5800000000000000000000000000001
 
@@ -81,4 +82,14 @@ GO
 INSERT INTO [CAN_ADD] (id, keyed_name, config_id, created_on, created_by_id, permission_id, sort_order, source_id, related_id, can_add) VALUES
 ('C5B00000000000000000000000000001', 'Administrators', 'C5B00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C5000000000000000000000000000001', 'A4000000000000000000000000000002', '1'),
 ('C5B00000000000000000000000000002', 'World', 'C5B00000000000000000000000000002', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C5000000000000000000000000000001', 'A4000000000000000000000000000003', '1');
+GO
+
+INSERT INTO [METHOD] (id, keyed_name, config_id, is_current, created_on, created_by_id, permission_id, name, method_type, method_code) VALUES
+('C5C00000000000000000000000000001', 'Permission Test onBeforeGet', 'C5C00000000000000000000000000001', '1', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'Permission Test onBeforeGet', 'C#', 'if (this.getProperty("name", "") == "forbidden") { Item e = this.getInnovator().newItem("Permission Test", "get"); e.loadAML("<Envelope><Body><Fault><faultcode>1</faultcode><faultstring>forbidden by onBeforeGet</faultstring></Fault></Body></Envelope>"); return e; } return null;'),
+('C5C00000000000000000000000000002', 'Permission Test onAfterGet', 'C5C00000000000000000000000000002', '1', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 'Permission Test onAfterGet', 'C#', 'if (this.getProperty("name", "") == "after") { this.setProperty("value", "changed by onAfterGet"); return this; } return null;');
+GO
+
+INSERT INTO [SERVER_EVENT] (id, keyed_name, config_id, created_on, created_by_id, permission_id, sort_order, source_id, related_id, server_event) VALUES
+('C5D00000000000000000000000000001', 'onBeforeGet', 'C5D00000000000000000000000000001', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C5000000000000000000000000000001', 'C5C00000000000000000000000000001', 'onBeforeGet'),
+('C5D00000000000000000000000000002', 'onAfterGet', 'C5D00000000000000000000000000002', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001', 128, 'C5000000000000000000000000000001', 'C5C00000000000000000000000000002', 'onAfterGet');
 GO

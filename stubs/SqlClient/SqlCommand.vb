@@ -145,7 +145,10 @@ Namespace Global.System.Data.SqlClient
             If active IsNot Nothing Then c.Transaction = active.Pg
             c.CommandTimeout = CommandTimeout
             For Each p As SqlParameter In params
-                c.Parameters.Add(New NpgsqlParameter(p.ParameterName.TrimStart("@"c), If(p.Value, DBNull.Value)))
+                Dim np As New NpgsqlParameter(p.ParameterName.TrimStart("@"c), If(p.Value, DBNull.Value))
+                ' a string value is character data as the columns are (citext), so it also fits their function parameters
+                If TypeOf p.Value Is String Then np.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Citext
+                c.Parameters.Add(np)
             Next
             Return c
         End Function
