@@ -382,6 +382,7 @@ Partial Public Class ApplyItem
         Case "BuildProcessReport" : CCO.Workflow.BuildProcessReport(inDom, outDom)
         Case "EvaluateActivity" : CCO.Workflow.EvaluateActivity(inDom, outDom)
         Case "ValidateWorkflowMap" : CCO.Workflow.ValidateWorkflowMap(inDom, outDom)
+        Case "ValidateActivityTemplate" : CCO.Workflow.ValidateActivityTemplate(inDom, outDom)
         Case "ApplyUpdate" : CCO.Utilities.ApplyUpdate(inDom, outDom)
         Case "GetMappedPath" : CCO.Utilities.GetMappedPath(inDom, outDom)
         Case "EmailItem" : CCO.Email.SendEmailExternal(inDom, outDom)
@@ -1046,8 +1047,8 @@ Partial Public Class ApplyItem
         If Not (itemDom.SelectSingleNode("/Envelope/Body/Fault[faultcode!='0']") Is Nothing) Then
             responseDom.LoadXml(itemDom.OuterXml)
         Else
-            outBorders.AppendChild(itemDom.SelectSingleNode( _
-                        "//Item"))
+            outBorders.AppendChild(responseDom.ImportNode(itemDom.SelectSingleNode( _
+                        "//Item"), True))
         End If
     End Sub
 
@@ -1082,8 +1083,8 @@ Partial Public Class ApplyItem
         If Not (itemDom.SelectSingleNode("/Envelope/Body/Fault[faultcode!='0']") Is Nothing) Then
             responseDom.LoadXml(itemDom.OuterXml)
         Else
-            outBorders.AppendChild(defaultItemNodeDOM.SelectSingleNode( _
-                        "//Item"))
+            outBorders.AppendChild(responseDom.ImportNode(defaultItemNodeDOM.SelectSingleNode( _
+                        "//Item"), True))
         End If
     End Sub
 
