@@ -18,6 +18,10 @@ Public Module TestServer
 
     Private ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
 
+    ''' <summary>The last request's web context and the writer it was given (what a streamed answer went to).</summary>
+    Public LastContext As HttpContext
+    Public LastWriter As StringWriter
+
     ''' <summary>A request to the server page, whose virtual paths map into the test folder.</summary>
     Private Class TestWorkerRequest
         Inherits SimpleWorkerRequest
@@ -63,6 +67,7 @@ Public Module TestServer
         CCO.DB.DatabaseName = element.GetAttribute("id")
         CCO.DB.ActiveDatabases = New Hashtable()
         CCO.DB.InnDatabase = New InnovatorSQLServerDatabase(element)
+        Aras.Server.CoreCS.SQLServerDatabase.InitDatabase(element)
         CCO.DB.InnDatabase.OpenConnection()
         CCO.DB.ActiveDatabases.Add(CCO.DB.InnDatabase, 0)
         CCO.DB.tblAlias = CCO.DB.InnDatabase.GetTableName("ALIAS")
@@ -77,12 +82,14 @@ Public Module TestServer
     ''' <summary>One request: the SOAP body (the part inside Envelope/Body) run as action by login.</summary>
     Public Function Serve(ByVal action As String, ByVal body As String, Optional ByVal login As String = Admin, Optional ByVal password As String = Nothing) As XmlDocument
         Dim CCO As CallContext = NewCallContext(action)
+        LastContext = HttpContext.Current
+        LastWriter = New StringWriter()
         Dim inDom As New XmlDocument()
         inDom.LoadXml("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>" & body & "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
         Dim outDom As XmlDocument = CCO.XML.CreateXMLDocument()
         OpenDatabase(CCO)
         Try
-            InnovatorServer.ServeAction(CCO, action, login, If(password, AdminPassword), inDom, outDom, New StringWriter())
+            InnovatorServer.ServeAction(CCO, action, login, If(password, AdminPassword), inDom, outDom, LastWriter)
         Finally
             CCO.DB.CloseDBConnections()
         End Try
