@@ -43,11 +43,10 @@ Public Class EMailTests
     Private Shared Function NewUser(Optional ByVal email As Boolean = True) As String()
         Dim login As String = "m_" & Uniq()
         Dim r As XmlDocument = TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & UserPassword &
-            "</password><logon_enabled>1</logon_enabled><first_name>F" & login & "</first_name><last_name>L</last_name><email>" & If(email, login & "@example.org", "") & "</email></Item>" &
-            "<Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item>")
-        Dim ids As String() = {login, r.SelectSingleNode("//Result/Item[@type='User']/@id").Value, r.SelectSingleNode("//Result/Item[@type='Identity']/@id").Value}
-        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Alias' action='add'><source_id>" & ids(1) & "</source_id><related_id>" & ids(2) & "</related_id></Item>")))
-        Return ids
+            "</password><logon_enabled>1</logon_enabled><first_name>F" & login & "</first_name><last_name>L</last_name><email>" & If(email, login & "@example.org", "") & "</email>" &
+            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>")
+        Dim identity As XmlDocument = TestServer.Aml("<Item type='Identity' action='get' select='id'><name>" & login & "</name></Item>")
+        Return {login, r.SelectSingleNode("//Result/Item[@type='User']/@id").Value, identity.SelectSingleNode("//Result/Item/@id").Value}
     End Function
 
     Private Shared Function AddItem(ByVal name As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal password As String = Nothing) As String

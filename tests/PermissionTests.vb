@@ -132,8 +132,10 @@ Public Class PermissionTests
         Assert.Contains("Authentication failed", Detail(TestServer.Serve("ValidateUser", "<Item/>", u(0), "00")))
         Dim lonely As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='User' action='add'><login_name>" & lonely & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled></Item>")))
-        ' every user has World, so a user without an alias still logs in, with World alone
-        Assert.Equal(WorldId, ResultText(TestServer.Serve("GetIdentityList", "<Item/>", lonely)))
+        ' a user added without an alias gets one (AddAliasIdentity on onBeforeAdd); World is in every list
+        Dim list As String() = ResultText(TestServer.Serve("GetIdentityList", "<Item/>", lonely)).Split(","c)
+        Assert.Equal(2, list.Length)
+        Assert.Contains(WorldId, list)
     End Sub
 
     <Fact>

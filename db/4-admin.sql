@@ -1,4 +1,5 @@
 -- Rows and tables for the admin and client-UI jobs (J32-J34), ids with the prefix C7:
+-- Loaded after db/3-methods.sql, which defines the Body, Field, Report and Item Report types used below.
 --   ItemTypes C71..01-17 (RelationshipTypes C72.., Property rows C73<type no.><no.>, Allowed Permission C74..):
 --   Grid 01, Grid Column 02, Column Event 03, Configurable Grid Event 04, Grid Event 05, TOC View 06,
 --   Action 07, Item Action 08, (Report, Item Report: db/3-methods.sql), Client Event 11, Relationship View 12,
