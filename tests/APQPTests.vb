@@ -64,4 +64,71 @@ Public Class APQPTests
         Assert.Equal("0", Val("Characteristic", p(2), "is_current"))
         Assert.Equal(newCh, Rel("Part Characteristic", part)(0))
     End Sub
+    Private Shared Function Attrs(ByVal mode As String, ByVal toId As String, ByVal copyChars As String, ByVal oldPart As String) As String
+        Return "mode='" & mode & "'><copy_clone_attrs to_type_name='Part' to_id='" & toId & "' do_copy_chars='" & copyChars & "' old_part_or_part_family='" & oldPart & "'/>"
+    End Function
+
+    ' a Part with Characteristics (characteristic_id, target) added through Part Characteristic; returns the part id
+    Private Shared Function Part(ByVal k As String, ParamArray chars() As String) As String
+        Dim rels As String = ""
+        For Each c As String In chars
+            rels &= "<Item type='Part Characteristic' action='add'><target>5</target><related_id>" & If(c.Length = 32, c, "<Item type='Characteristic' action='add'><characteristic_id>" & c & "</characteristic_id></Item>") & "</related_id></Item>"
+        Next
+        Return Add("<Item type='Part' action='add'><name>t" & k & "</name><Relationships>" & rels & "</Relationships></Item>")
+    End Function
+
+    <Fact>
+    Public Sub Copy_copies_the_operations_and_keeps_the_characteristics()
+        Dim k As String = Uniq()
+        Dim p() As String = Planner(k)
+        Ok(Run("<Item type='Process Planner' id='" & p(0) & "' " & Attrs("copy", Part(k), "1", "") & "</Item>"))
+        Dim newOp As String = Rel("Process Planner Operation", p(0))(0)
+        Assert.NotEqual(p(1), newOp)
+        Assert.Equal(newOp, Val("Operation", newOp, "config_id"))
+        Assert.Equal("1", Val("Operation", p(1), "is_current"))
+        Assert.Equal(p(2), Rel("Operation Characteristic", newOp)(0))
+    End Sub
+
+    <Fact>
+    Public Sub Clone_links_the_characteristics_of_the_target_part()
+        Dim k As String = Uniq()
+        Dim p() As String = Planner(k)
+        Dim target As String = Part(k, "x" & k, k)
+        Dim mine As String = Rel("Part Characteristic", target).First(Function(c) Val("Characteristic", c, "characteristic_id") = k)
+        Ok(Run("<Item type='Process Planner' id='" & p(0) & "' " & Attrs("clone", target, "0", "") & "</Item>"))
+        Dim newOp As String = Rel("Process Planner Operation", p(0))(0)
+        Assert.NotEqual(p(1), newOp)
+        Assert.Equal(mine, Rel("Operation Characteristic", newOp)(0))
+    End Sub
+
+    <Fact>
+    Public Sub Clone_with_characteristics_copies_them_to_the_target_part()
+        Dim k As String = Uniq()
+        Dim p() As String = Planner(k)
+        Dim old As String = Part(k, p(2), "y" & k)
+        Dim own As String = Rel("Part Characteristic", old).First(Function(c) c <> p(2))
+        Dim target As String = Part("n" & k)
+        Ok(Run("<Item type='Process Planner' id='" & p(0) & "' " & Attrs("clone", target, "1", old) & "</Item>"))
+        Dim newCh As String = Rel("Operation Characteristic", Rel("Process Planner Operation", p(0))(0))(0)
+        Assert.NotEqual(p(2), newCh)
+        Dim copied() As String = Rel("Part Characteristic", target)
+        Assert.Equal(2, copied.Length)
+        Assert.Contains(newCh, copied)
+        Dim other As String = copied.First(Function(c) c <> newCh)
+        Assert.NotEqual(own, other)
+        Assert.Equal("y" & k, Val("Characteristic", other, "characteristic_id"))
+        Assert.Null(Ok(TestServer.Aml("<Item type='Part Characteristic' action='get' select='target'><source_id>" & target & "</source_id></Item>")).SelectSingleNode("//Result/Item/target"))
+    End Sub
+
+    <Fact>
+    Public Sub Errors_of_the_input_and_of_the_structure()
+        Dim k As String = Uniq()
+        Dim p() As String = Planner(k)
+        Dim r As XmlDocument = Run("<Item type='Process Planner' mode='version'/>")
+        Assert.Equal("124", r.SelectSingleNode("//faultcode").InnerText)
+        r = Run("<Item type='Process Planner' id='" & p(0) & "' mode='clone'/>")
+        Assert.Equal("125", r.SelectSingleNode("//faultcode").InnerText)
+        r = Run("<Item type='Process Planner' id='D1000000000000000000000000009999' mode='version'/>")
+        Assert.Equal("x", r.OuterXml)
+    End Sub
 End Class
