@@ -63,6 +63,9 @@ Public Class APQPTests
         Assert.NotEqual(p(2), newCh)
         Assert.Equal("0", Val("Characteristic", p(2), "is_current"))
         Assert.Equal(newCh, Rel("Part Characteristic", part)(0))
+        ' a DFMEA (no relationship views here) is taken as it is
+        Dim d As String = Add("<Item type='DFMEA' action='add'><name>d" & k & "</name></Item>")
+        Assert.Equal("ok", Ok(Run("<Item type='DFMEA' id='" & d & "' mode='version'/>")).SelectSingleNode("//Result/Item").InnerText)
     End Sub
     Private Shared Function Attrs(ByVal mode As String, ByVal toId As String, ByVal copyChars As String, ByVal oldPart As String) As String
         Return "mode='" & mode & "'><copy_clone_attrs to_type_name='Part' to_id='" & toId & "' do_copy_chars='" & copyChars & "' old_part_or_part_family='" & oldPart & "'/>"
@@ -122,13 +125,12 @@ Public Class APQPTests
 
     <Fact>
     Public Sub Errors_of_the_input_and_of_the_structure()
-        Dim k As String = Uniq()
-        Dim p() As String = Planner(k)
+        Dim p() As String = Planner(Uniq())
         Dim r As XmlDocument = Run("<Item type='Process Planner' mode='version'/>")
         Assert.Equal("124", r.SelectSingleNode("//faultcode").InnerText)
         r = Run("<Item type='Process Planner' id='" & p(0) & "' mode='clone'/>")
         Assert.Equal("125", r.SelectSingleNode("//faultcode").InnerText)
-        r = Run("<Item type='Process Planner' id='D1000000000000000000000000009999' mode='version'/>")
-        Assert.Equal("x", r.OuterXml)
+        ' an unknown id: the get answers no item (a fault with code 0, which the check lets pass), so the job fails on it
+        Assert.NotNull(TestServer.Fault(Run("<Item type='Process Planner' id='D1000000000000000000000000009999' mode='version'/>")))
     End Sub
 End Class

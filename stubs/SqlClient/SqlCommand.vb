@@ -94,6 +94,8 @@ Namespace Global.System.Data.SqlClient
         Public Overrides Function ExecuteNonQuery() As Integer
             Dim r As RewriteResult = Nothing
             Dim c As NpgsqlCommand = PgCommand(r)
+            ' SQL Server runs a batch of blanks as an empty batch
+            If CommandText <> "" AndAlso c.CommandText.Trim() = "" Then Return -1
             Try
                 Return c.ExecuteNonQuery()
             Catch ex As PostgresException
