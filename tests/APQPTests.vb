@@ -51,7 +51,7 @@ Public Class APQPTests
     Public Sub Version_copies_the_dependent_items_and_repoints_the_links()
         Dim k As String = Uniq()
         Dim p() As String = Planner(k)
-        Dim part As String = Add("<Item type='Part' action='add'><name>t" & k & "</name><Relationships><Item type='Part Characteristic' action='add'><related_id>" & p(2) & "</related_id></Item></Relationships></Item>")
+        Dim pt As String = Part(k, p(2))
         Dim r As XmlDocument = Run("<Item type='Process Planner' id='" & p(0) & "' mode='version'/>")
         Ok(r)
         Assert.Equal("ok", r.SelectSingleNode("//Result/Item").InnerText)
@@ -62,13 +62,14 @@ Public Class APQPTests
         Dim newCh As String = Rel("Operation Characteristic", newOp)(0)
         Assert.NotEqual(p(2), newCh)
         Assert.Equal("0", Val("Characteristic", p(2), "is_current"))
-        Assert.Equal(newCh, Rel("Part Characteristic", part)(0))
+        Assert.Equal(newCh, Rel("Part Characteristic", pt)(0))
         ' a DFMEA (no relationship views here) is taken as it is
         Dim d As String = Add("<Item type='DFMEA' action='add'><name>d" & k & "</name></Item>")
         Assert.Equal("ok", Ok(Run("<Item type='DFMEA' id='" & d & "' mode='version'/>")).SelectSingleNode("//Result/Item").InnerText)
     End Sub
-    Private Shared Function Attrs(ByVal mode As String, ByVal toId As String, ByVal copyChars As String, ByVal oldPart As String) As String
-        Return "mode='" & mode & "'><copy_clone_attrs to_type_name='Part' to_id='" & toId & "' do_copy_chars='" & copyChars & "' old_part_or_part_family='" & oldPart & "'/>"
+
+    Private Shared Function Attrs(ByVal mode As String, ByVal toId As String, ByVal copyChars As String, ByVal oldPart As String, Optional ByVal toType As String = "Part") As String
+        Return "mode='" & mode & "'><copy_clone_attrs to_type_name='" & toType & "' to_id='" & toId & "' do_copy_chars='" & copyChars & "' old_part_or_part_family='" & oldPart & "'/>"
     End Function
 
     ' a Part with Characteristics (characteristic_id, target) added through Part Characteristic; returns the part id
@@ -93,12 +94,13 @@ Public Class APQPTests
     End Sub
 
     <Fact>
-    Public Sub Clone_links_the_characteristics_of_the_target_part()
+    Public Sub Clone_links_the_characteristics_of_the_target_part_family()
         Dim k As String = Uniq()
         Dim p() As String = Planner(k)
         Dim target As String = Part(k, "x" & k, k)
         Dim mine As String = Rel("Part Characteristic", target).First(Function(c) Val("Characteristic", c, "characteristic_id") = k)
-        Ok(Run("<Item type='Process Planner' id='" & p(0) & "' " & Attrs("clone", target, "0", "") & "</Item>"))
+        Dim family As String = Add("<Item type='Part Family' action='add'><name>f" & k & "</name><Relationships><Item type='Part Family Part' action='add'><related_id>" & target & "</related_id></Item></Relationships></Item>")
+        Ok(Run("<Item type='Process Planner' id='" & p(0) & "' " & Attrs("clone", family, "0", "", "Part Family") & "</Item>"))
         Dim newOp As String = Rel("Process Planner Operation", p(0))(0)
         Assert.NotEqual(p(1), newOp)
         Assert.Equal(mine, Rel("Operation Characteristic", newOp)(0))
