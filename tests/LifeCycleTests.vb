@@ -149,4 +149,32 @@ Public Class LifeCycleTests
         ' a type without a default life cycle
         Assert.Equal("0", FaultCode(TestServer.Serve("SetDefaultLifeCycle", "<SetDefaultLifeCycle><Item type='Method' id='" & id & "'/></SetDefaultLifeCycle>")))
     End Sub
+
+    <Fact>
+    Public Sub PromoteItem_writes_history_and_sets_the_relationship_behavior_of_the_state()
+        ' a 'C2 Doc' (versionable, save_history) put into Draft of the map 'D2 Behavior' (db/3-mails.sql)
+        Dim s As String = Uniq()
+        Dim child As String = TestServer.Aml("<Item type='C2 Doc' action='add'><name>c" & s & "</name></Item>").SelectSingleNode("//Result/Item/@id").Value
+        Dim parent As String = TestServer.Aml("<Item type='C2 Doc' action='add'><name>p" & s & "</name><Relationships><Item type='C2 Doc Part' action='add'><related_id>" & child & "</related_id></Item></Relationships></Item>").SelectSingleNode("//Result/Item/@id").Value
+        Dim sql As Func(Of String, XmlElement) = Function(q) CType(TestServer.Serve("ApplySQL", "<sql>" & q & "</sql>").SelectSingleNode("//row"), XmlElement)
+        sql("UPDATE [C2_DOC] SET current_state='D2000000000000000000000000000011', state='Draft' WHERE id='" & parent & "'")
+        Dim promote As Func(Of String, XmlDocument) = Function(state) TestServer.Serve("PromoteItem", "<PromoteItem><Item type='C2 Doc' id='" & parent & "'><state>" & state & "</state><comments>to " & state & "</comments></Item></PromoteItem>")
+
+        ' Frozen (item_behavior fixed): the relationship is fixed, a History row records the promotion
+        Assert.Null(TestServer.Fault(promote("Frozen")))
+        Dim part As XmlElement = sql("SELECT related_id, behavior FROM [C2_DOC_PART] WHERE source_id='" & parent & "'")
+        Assert.Equal("fixed", part("behavior").InnerText)
+        Dim h As XmlElement = sql("SELECT h.item_state, h.comments FROM [HISTORY] h, [C2_DOC] d WHERE d.id='" & parent & "' AND h.source_id=d.history_id AND h.action='Promote'")
+        Assert.Equal("Frozen", h("item_state").InnerText)
+        Assert.Equal("to Frozen", h("comments").InnerText)
+
+        ' a new generation of the child leaves the fixed relationship where it was
+        Dim child2 As String = TestServer.Aml("<Item type='C2 Doc' action='version' id='" & child & "'/>").SelectSingleNode("//Result/Item/@id").Value
+        Assert.Equal(child, sql("SELECT related_id FROM [C2_DOC_PART] WHERE source_id='" & parent & "'")("related_id").InnerText)
+        ' Floating (item_behavior float): the relationship floats to the current generation
+        Assert.Null(TestServer.Fault(promote("Floating")))
+        part = sql("SELECT related_id, behavior FROM [C2_DOC_PART] WHERE source_id='" & parent & "'")
+        Assert.Equal(child2, part("related_id").InnerText)
+        Assert.Equal("float", part("behavior").InnerText)
+    End Sub
 End Class
