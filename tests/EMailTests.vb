@@ -137,4 +137,43 @@ Public Class EMailTests
             TestServer.Aml("<Item type='State EMail' action='delete' id='" & stateEmail & "'/><Item type='Transition EMail' action='delete' id='" & transEmail & "'/>")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Workflow_activity_emails_are_sent_on_activate_and_close()
+        ' Activity Template EMail rows on the Review template of 'WF Simple' (db/3-workflow.sql), copied to each new
+        ' process; they act on every process of the map, so the test deletes them again.
+        Dim sender As String() = NewUser(), watcher As String() = NewUser()
+        Dim tag As String = Uniq()
+        Dim r As XmlDocument = TestServer.Aml(
+            "<Item type='EMail Message' action='add'><name>a" & tag & "</name><subject>Act ${Item/name} in ${Item/Activity/Item/name} " & tag & "</subject><body_plain>event ${Item/WorkflowEvent}</body_plain><from_user>" & sender(1) & "</from_user></Item>" &
+            "<Item type='EMail Message' action='add'><name>c" & tag & "</name><subject>Closed ${Item/name} " & tag & "</subject><body_plain>was ${Item/state}</body_plain><from_user>" & sender(1) & "</from_user>" &
+            "<query_string>&lt;Item type='Activity' action='get' id='${Item/ActivityId}' select='name,state'/&gt;</query_string></Item>")
+        Dim actMsg As String = r.SelectSingleNode("//Result/Item[1]/@id").Value, closeMsg As String = r.SelectSingleNode("//Result/Item[2]/@id").Value
+        Const Review As String = "C4000000000000000000000000000032"
+        r = TestServer.Aml("<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & actMsg & "</related_id><event>on_activate</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>" &
+            "<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & closeMsg & "</related_id><event>on_close</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>")
+        Assert.Null(TestServer.Fault(r))
+        Dim rows As String() = r.SelectNodes("//Result/Item/@id").Cast(Of XmlNode).Select(Function(x) x.Value).ToArray()
+        Try
+            ' adding a WF Doc starts its default workflow: Review activates
+            Dim name As String = "d" & tag
+            r = Serve("file", "ApplyAML", "<AML><Item type='WF Doc' action='add'><name>" & name & "</name></Item></AML>")
+            Assert.Null(TestServer.Fault(r))
+            Dim mail As String = Assert.Single(Mails("Act " & name & " in Review " & tag))
+            Assert.Contains("TO: ""F" & watcher(0) & " L"" <" & watcher(0) & "@example.org>", mail)
+            Assert.EndsWith("event on_activate", mail)
+
+            ' the vote closes Review: the close message is filled from its query (the activity, still Active)
+            Dim sql As Func(Of String, String) = Function(q) TestServer.Serve("ApplySQL", "<sql>" & q & "</sql>").SelectSingleNode("//row/id").InnerText
+            Dim activity As String = sql("SELECT a.id FROM ACTIVITY a, WORKFLOW_PROCESS_ACTIVITY w, WORKFLOW f, WF_DOC d WHERE d.name='" & name & "' AND f.source_id=d.id AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Review' AND a.cloned_as IS NULL")
+            Dim path As String = sql("SELECT id FROM WORKFLOW_PROCESS_PATH WHERE source_id='" & activity & "'")
+            r = Serve("file", "EvaluateActivity", "<Item><Activity>" & activity & "</Activity><Paths><Path id='" & path & "'>Approve</Path></Paths><Complete>1</Complete></Item>")
+            Assert.Null(TestServer.Fault(r))
+            mail = Assert.Single(Mails("Closed Review " & tag))
+            Assert.Contains("<" & watcher(0) & "@example.org>", mail)
+            Assert.EndsWith("was Active", mail)
+        Finally
+            TestServer.Aml(String.Join("", rows.Select(Function(x) "<Item type='Activity Template EMail' action='delete' id='" & x & "'/>")))
+        End Try
+    End Sub
 End Class
