@@ -115,11 +115,11 @@ Partial Public Class Workflow
             Exit Sub
         End If
 
-        ' attrItemType still refers to the attribute of the original request element, which the
+        ' attrItemTypeID still refers to the attribute of the original request element, which the
         ' LoadXml calls on itemDom have detached; its text is read from that node, not from the
         ' current itemDom.
         strSql = "<Item type='Workflow' action='add'><source_id>" & CCO.XML.Escape4XML(strItemID) &
-                  "</source_id><related_id>" & CCO.XML.Escape4XML(strProcID) & "</related_id><source_type>" & CCO.XML.Escape4XML(attrItemType.InnerText) & "</source_type></Item>"
+                  "</source_id><related_id>" & CCO.XML.Escape4XML(strProcID) & "</related_id><source_type>" & CCO.XML.Escape4XML(attrItemTypeID.InnerText) & "</source_type></Item>"
 
         itemDom.LoadXml(strSql)
         ApplyItem(itemDom, responseDom)

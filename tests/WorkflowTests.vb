@@ -187,4 +187,25 @@ Public Class WorkflowTests
         Assert.NotNull(TestServer.Fault(TestServer.Serve("ApplyItem", "<Item type='Activity Template' action='ValidateActivityTemplate' id='C4000000000000000000000000000033'/>")))
         Ok(Sql("UPDATE ACTIVITY_TEMPLATE SET reminder_count=0, reminder_interval=0 WHERE id='C4000000000000000000000000000033'"))
     End Sub
+
+    <Fact>
+    Public Sub Subflow_activity_runs_a_sub_process_and_closes_with_it()
+        ' 'WF Sub' (db/3-mails.sql): Start -> Sub (subflow 'WF Simple') -> End
+        Dim doc As String = AddDoc()
+        Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='D2000000000000000000000000000030'/>"))
+        Dim row As XmlElement = CType(Ok(Sql("SELECT w.source_id pid, a.id FROM WORKFLOW f, WORKFLOW_PROCESS_ACTIVITY w, ACTIVITY a WHERE f.source_id='" & doc & "' AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Sub'")).SelectSingleNode("//row"), XmlElement)
+        Dim p As String = row("pid").InnerText, subAct As String = row("id").InnerText
+        Ok(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>"))
+        Assert.Equal("Active", Activity(p, "Sub").Item("state").InnerText)
+        ' the sub-process of the map 'WF Simple', started on the same item
+        Dim sp As String = Field("SELECT id FROM WORKFLOW_PROCESS WHERE sub_of='" & subAct & "'")
+        Assert.Equal("Active", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
+        Assert.Equal(doc, Field("SELECT source_id FROM WORKFLOW WHERE related_id='" & sp & "'"))
+        ' the vote on its Review closes the sub-process, which completes Sub and so the parent process
+        Dim review As String = Activity(sp, "Review").Item("id").InnerText
+        Ok(Vote(review, PathOut(review)))
+        Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
+        Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
+        Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+    End Sub
 End Class
