@@ -469,7 +469,7 @@ Partial Public Class Workflow
 
     ''' <summary>
     ''' The request needs id, type (the item type name) and typeId (the item type id). typeId
-    ''' selects the default map, and type becomes source_type of the new Workflow relationship.
+    ''' selects the default map and becomes source_type of the new Workflow relationship.
     ''' </summary>
     Public Sub StartDefaultWorkflow(ByRef itemDom As System.Xml.XmlDocument, ByRef responseDom As System.Xml.XmlDocument)
         '<Item type='itemtype' id='itemid' />
@@ -565,7 +565,7 @@ Partial Public Class Workflow
 
         ' The Workflow relationship links the item (source) to the newly instantiated process
         ' (related). All values are escaped because they are placed inside XML text.
-        strResponse = "<Item type='Workflow' action='add'><source_id>" & System.Security.SecurityElement.Escape(itemID.InnerText) & "</source_id><related_id>" & System.Security.SecurityElement.Escape(itemWorkflowMapID) & "</related_id><source_type>" & System.Security.SecurityElement.Escape(itemTypeID.InnerText) & "</source_type></Item>"
+        strResponse = "<Item type='Workflow' action='add'><source_id>" & System.Security.SecurityElement.Escape(itemID.InnerText) & "</source_id><related_id>" & System.Security.SecurityElement.Escape(itemWorkflowMapID) & "</related_id><source_type>" & System.Security.SecurityElement.Escape(targetItemTypeID.InnerText) & "</source_type></Item>"
         itemDom.LoadXml(strResponse)
         Me.ApplyItem(itemDom, responseDom)
     End Sub

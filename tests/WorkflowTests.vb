@@ -121,7 +121,7 @@ Public Class WorkflowTests
         Dim doc As String = AddDoc()
         Dim r As XmlDocument = Ok(TestServer.Serve("StartDefaultWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "'/>"))
         Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='" & MapId & "'/>"))
-        Assert.Equal("3", Field("SELECT COUNT(*) FROM WORKFLOW WHERE source_id='" & doc & "'"))
+        Assert.Equal("3", Field("SELECT COUNT(*) FROM WORKFLOW WHERE source_id='" & doc & "' AND source_type='" & DocTypeId & "'"))
         Assert.Contains("No Default Workflow", TestServer.Fault(TestServer.Serve("StartDefaultWorkflow", "<Item type='Preference' id='" & doc & "' typeId='A1000000000000000000000000000034'/>")))
         Assert.Contains("WorkflowMapId expected", TestServer.Fault(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "'/>")))
     End Sub
