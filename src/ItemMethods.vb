@@ -1186,7 +1186,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
 
         If requestItemNode.GetAttribute("file") <> "" Then
             itemDom = CreateXMLDocument()
-            itemDom.Load(CCO.Server.MapPath("../export") & Left("\\", 1) & requestItemNode.GetAttribute("file") & ".xml")
+            itemDom.Load(System.IO.Path.Combine(CCO.Server.MapPath("../export"), requestItemNode.GetAttribute("file") & ".xml"))
 
             requestItemNode = GetRequestItem(itemDom)
 

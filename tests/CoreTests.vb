@@ -292,4 +292,13 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='add' runAs='admin:wrong'><item_number>" & U() & "</item_number></Item>", login))
         Bad(Aml("<Item type='Core Part' action='add' runAs='nobody_" & U() & ":x'><item_number>" & U() & "</item_number></Item>", login))
     End Sub
+    <Fact>
+    Public Sub Get_exports_to_a_file_that_create_reads()
+        Dim file As String = "ex_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Identity' action='get' select='name' export='1' file='" & file & "'><name>World</name></Item>")))
+        Assert.True(System.IO.File.Exists(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "export", file & ".xml")))
+        Dim created As XmlDocument = TestServer.Aml("<Item type='Identity' action='create' file='" & file & "'/>")
+        Assert.Equal("A4000000000000000000000000000003", created.SelectSingleNode("//Result/Item/@id").Value)
+    End Sub
+
 End Class

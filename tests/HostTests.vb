@@ -29,7 +29,7 @@ Public Class HostTests
             client.Headers("AUTHPASSWORD") = TestServer.AdminPassword
             client.Headers("DATABASE") = "innovator"
             Dim answer As New XmlDocument()
-            answer.LoadXml(client.UploadString(url & "InnovatorServer.aspx",
+            answer.LoadXml(client.UploadString(url & "Server/InnovatorServer.aspx",
                 "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/""><SOAP-ENV:Body>" &
                 "<ApplyItem><Item type=""User"" action=""get"" select=""login_name""/></ApplyItem></SOAP-ENV:Body></SOAP-ENV:Envelope>"))
             Assert.Equal("License Key is invalid.", answer.SelectSingleNode("//*[local-name()='Fault']/faultstring").InnerText)

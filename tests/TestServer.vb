@@ -22,13 +22,14 @@ Public Module TestServer
     Public LastContext As HttpContext
     Public LastWriter As StringWriter
 
-    ''' <summary>A request to the server page, whose virtual paths map into the test folder.</summary>
+    ''' <summary>A request to the server page (/Server/InnovatorServer.aspx); the server folder maps to the test folder.</summary>
     Private Class TestWorkerRequest
         Inherits SimpleWorkerRequest
         Public Sub New()
-            MyBase.New("/", BaseDir, "InnovatorServer.aspx", "", New StringWriter())
+            MyBase.New("/Server", BaseDir, "InnovatorServer.aspx", "", New StringWriter())
         End Sub
         Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            If virtualPath.StartsWith("/Server", StringComparison.OrdinalIgnoreCase) Then virtualPath = virtualPath.Substring(7)
             Return Path.GetFullPath(Path.Combine(BaseDir, virtualPath.TrimStart("/"c)))
         End Function
     End Class
