@@ -19,7 +19,8 @@ Public Class ErrorLookup : Inherits CCProxy
   End Sub
 
   Public Function Lookup(ByVal name As String) As String
-    Return LookupMessage(name)
+    Lookup = LookupMessage(name)
+    lookupFailed = False
   End Function
 
   Public Function Lookup(ByVal name As String, ByVal par1 As String) As String
