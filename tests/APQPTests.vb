@@ -4,11 +4,6 @@ Imports Xunit
 ' APQPBaselineInternal: an Internal Method row run by ApplyMethod (action='APQPBaselineInternal'), on the types of
 ' db/5-apqp.sql: Process Planner -> Operation -> Characteristic, and Part (Family) with their Characteristics.
 Public Class APQPTests
-    Private Shared Function Ok(ByVal r As XmlDocument) As XmlDocument
-        Assert.Null(TestServer.Fault(r))
-        Return r
-    End Function
-
     Private Shared Function Add(ByVal aml As String) As String
         Return Ok(TestServer.Aml(aml)).SelectSingleNode("//Result/Item/@id").Value
     End Function
@@ -41,10 +36,6 @@ Public Class APQPTests
         Dim op As String = Rel("Process Planner Operation", pp)(0)
         Dim ch As String = Rel("Operation Characteristic", op)(0)
         Return New String() {pp, op, ch}
-    End Function
-
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     <Fact>

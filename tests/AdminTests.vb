@@ -6,7 +6,7 @@ Imports Xunit
 Public Module AdminTestHelpers
     ''' <summary>Adds a login with its own alias identity (no admin rights) and returns its name.</summary>
     Public Function NewPlainUser() As String
-        Dim login As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim login As String = "u_" & Uniq()
         Dim r As XmlDocument = TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword &
             "</password><logon_enabled>1</logon_enabled><Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login &
             "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>")
@@ -39,13 +39,9 @@ End Class
 
 <Collection("Cache administration")>
 Public Class AdminTests
-    Private Shared Function Uid() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     <Fact>
     Public Sub Schema_ItemType_Property_RelationshipType_are_created_altered_and_dropped()
-        Dim t As String = "C7T" & Uid()
+        Dim t As String = "C7T" & Uniq()
         Dim tl As String = t.ToLower()
         Dim r As XmlDocument = TestServer.Aml("<Item type='ItemType' action='add'><name>" & t & "</name><Relationships>" &
             "<Item type='Property' action='add'><name>Code</name><data_type>string</data_type><stored_length>16</stored_length><is_keyed>1</is_keyed><keyed_name_order>1</keyed_name_order></Item>" &
@@ -80,7 +76,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Property_with_a_reserved_or_invalid_name_is_refused()
-        Dim r As XmlDocument = TestServer.Aml("<Item type='ItemType' action='add'><name>C7T" & Uid() & "</name><Relationships>" &
+        Dim r As XmlDocument = TestServer.Aml("<Item type='ItemType' action='add'><name>C7T" & Uniq() & "</name><Relationships>" &
             "<Item type='Property' action='add'><name>select</name><data_type>string</data_type></Item></Relationships></Item>")
         Assert.NotNull(TestServer.Fault(r))
     End Sub
@@ -98,7 +94,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ApplyUpdate_runs_once_and_is_recorded()
-        Dim number As String = "C7U" & Uid()
+        Dim number As String = "C7U" & Uniq()
         Dim body As String = "<Item><Number>" & number & "</Number><Name>upd_" & number & "</Name><Generation>1</Generation><Update><Type>C#</Type><Body>return this;</Body><Data/></Update></Item>"
         Dim r As XmlDocument = TestServer.Serve("ApplyUpdate", body)
         Assert.Null(TestServer.Fault(r))
@@ -122,7 +118,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub RebuildView_makes_a_new_form_for_the_view()
-        Dim name As String = "C7F" & Uid()
+        Dim name As String = "C7F" & Uniq()
         Dim formId As String = Guid.NewGuid().ToString("N").ToUpper()
         Dim viewId As String = Guid.NewGuid().ToString("N").ToUpper()
         Dim common As String = "'2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000001'"

@@ -31,7 +31,7 @@ Public Class ClientUITests
 
     <Fact>
     Public Sub GetItemTypeForClient_returns_the_type_and_hides_actions_the_user_cannot_get()
-        Dim name As String = "C7C" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim name As String = "C7C" & Uniq()
         Dim r As XmlDocument = TestServer.Aml("<Item type='ItemType' action='add'><name>" & name & "</name></Item>")
         Dim typeId As String = r.SelectSingleNode("//Result/Item/@id").Value
         Dim actionId As String = NewId()
@@ -66,7 +66,7 @@ Public Class ClientUITests
 
     <Fact>
     Public Sub Tabbar_and_parameters_grid_of_a_classified_type()
-        Dim name As String = "C7B" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim name As String = "C7B" & Uniq()
         Dim typeId As String = NewTypeWithTabs(name)
         Dim rel As New Dictionary(Of String, String)
         For Each row As XmlNode In AdminTestHelpers.Sql("<sql>SELECT id, name FROM [RELATIONSHIPTYPE] WHERE source_id='" & typeId & "'</sql>")

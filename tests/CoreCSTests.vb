@@ -27,11 +27,11 @@ Public Class CoreCSTests
     End Function
 
     Private Shared Function NewName() As String
-        Return "cs" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Return "cs" & Uniq()
     End Function
 
     Private Shared Function NewUser() As String
-        Dim login As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8), identity As String = Guid.NewGuid().ToString("N").ToUpper()
+        Dim login As String = "u_" & Uniq(), identity As String = Guid.NewGuid().ToString("N").ToUpper()
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Identity' action='add' id='" & identity & "'><name>" & login & "</name></Item>" &
             "<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
             "<Relationships><Item type='Alias' action='add'><related_id>" & identity & "</related_id></Item></Relationships></Item>")))

@@ -10,12 +10,7 @@ Public Class CoreTests
     Private Const AdminId As String = "A5000000000000000000000000000001"
 
     Private Shared Function U() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Function Ok(ByVal dom As XmlDocument) As XmlDocument
-        Assert.True(TestServer.Fault(dom) Is Nothing, dom.OuterXml)
-        Return dom
+        Return Uniq()
     End Function
 
     Private Shared Function Bad(ByVal dom As XmlDocument) As String
@@ -294,7 +289,7 @@ Public Class CoreTests
     End Sub
     <Fact>
     Public Sub Get_exports_to_a_file_that_create_reads()
-        Dim file As String = "ex_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim file As String = "ex_" & Uniq()
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Identity' action='get' select='name' export='1' file='" & file & "'><name>World</name></Item>")))
         Assert.True(System.IO.File.Exists(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "export", file & ".xml")))
         Dim created As XmlDocument = TestServer.Aml("<Item type='Identity' action='create' file='" & file & "'/>")

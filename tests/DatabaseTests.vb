@@ -2,13 +2,9 @@ Imports System.Xml
 Imports Xunit
 
 Public Class DatabaseTests
-    Private Shared Function Unique(ByVal prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     <Fact>
     Public Sub Admin_and_a_user_made_through_AML_log_in()
-        Dim login As String = Unique("u_")
+        Dim login As String = "u_" & Uniq()
         Dim added As XmlDocument = TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword &
             "</password><logon_enabled>1</logon_enabled><Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login &
             "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>")
@@ -40,7 +36,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub Adding_an_ItemType_creates_its_table()
-        Dim name As String = Unique("T_")
+        Dim name As String = "T_" & Uniq()
         Dim added As XmlDocument = TestServer.Aml("<Item type='ItemType' action='add'><name>" & name & "</name><Relationships><Item type='Property' action='add'><name>title</name><data_type>string</data_type><stored_length>32</stored_length></Item>" &
             "<Item type='Allowed Permission' action='add'><related_id>A8000000000000000000000000000001</related_id><is_default>1</is_default></Item></Relationships></Item>")
         Assert.Null(TestServer.Fault(added))

@@ -12,10 +12,6 @@ Public Class EMailTests
     Private Const T As String = "LifeCycle Test"
     Private Const UserPassword As String = "5F4DCC3B5AA765D61D8327DEB882CF99"
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>TestServer.Serve with the session's email_debug_option set.</summary>
     Private Shared Function Serve(ByVal emailOption As String, ByVal action As String, ByVal body As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal password As String = Nothing) As XmlDocument
         Dim CCO As CallContext = TestServer.NewCallContext(action)

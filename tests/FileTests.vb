@@ -32,10 +32,6 @@ Public Class FileTests
         TestServer.Aml("<Item type='Vault' action='edit' id='" & VaultId & "'><vault_url>" & url & "</vault_url></Item>")
     End Sub
 
-    Private Shared Function Unique() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>A File item in the vault and its physical file; returns its id.</summary>
     Private Shared Function NewFile(ByVal filename As String) As String
         Dim dom As XmlDocument = TestServer.Aml("<Item type='File' action='add'><filename>" & filename & "</filename><Relationships><Item type='Located' action='add'><related_id>" & VaultId & "</related_id></Item></Relationships></Item>")
@@ -50,13 +46,8 @@ Public Class FileTests
         Return File.Exists(Path.Combine(VaultFolder(), fileId, filename))
     End Function
 
-    Private Shared Function Ok(ByVal dom As XmlDocument) As XmlDocument
-        Assert.Null(TestServer.Fault(dom))
-        Return dom
-    End Function
-
     Private Shared Function NewDrawing(ByVal fileId As String) As String
-        Return CType(Ok(TestServer.Aml("<Item type='Drawing' action='add'><name>d" & Unique() & "</name><native_file>" & fileId & "</native_file></Item>")).SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
+        Return CType(Ok(TestServer.Aml("<Item type='Drawing' action='add'><name>d" & Uniq() & "</name><native_file>" & fileId & "</native_file></Item>")).SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
     End Function
 
     Private Shared Function Exists(ByVal type As String, ByVal id As String) As Boolean
@@ -65,7 +56,7 @@ Public Class FileTests
 
     ''' <summary>A plain user: its alias identity only (World), so it may get a File but not change one.</summary>
     Private Shared Function NewUser() As String
-        Dim login As String = "u_" & Unique()
+        Dim login As String = "u_" & Uniq()
         Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
             "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
         Return login
@@ -73,7 +64,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub Purge_of_an_item_deletes_its_file_in_the_vault()
-        Dim name As String = "p" & Unique() & ".txt"
+        Dim name As String = "p" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim drawingId As String = NewDrawing(fileId)
         Ok(TestServer.Aml("<Item type='Drawing' action='purge' id='" & drawingId & "'/>"))
@@ -84,7 +75,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub Delete_of_an_item_deletes_its_file_in_the_vault()
-        Dim name As String = "d" & Unique() & ".txt"
+        Dim name As String = "d" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim drawingId As String = NewDrawing(fileId)
         Ok(TestServer.Aml("<Item type='Drawing' action='delete' id='" & drawingId & "'/>"))
@@ -95,7 +86,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub Copy_of_a_file_clones_it_in_the_vault()
-        Dim name As String = "c" & Unique() & ".txt"
+        Dim name As String = "c" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim copy As XmlElement = CType(Ok(TestServer.Aml("<Item type='File' action='copyAsNew' id='" & fileId & "'/>")).SelectSingleNode("//Result/Item"), XmlElement)
         Dim copyId As String = copy.GetAttribute("id")
@@ -106,7 +97,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub Version_of_an_item_copies_its_file()
-        Dim name As String = "v" & Unique() & ".txt"
+        Dim name As String = "v" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim drawingId As String = NewDrawing(fileId)
         Dim version As XmlElement = CType(Ok(TestServer.Aml("<Item type='Drawing' action='version' id='" & drawingId & "'/>")).SelectSingleNode("//Result/Item"), XmlElement)
@@ -119,7 +110,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub Rename_of_a_file_renames_it_in_the_vault()
-        Dim name As String = "r" & Unique() & ".txt"
+        Dim name As String = "r" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Ok(TestServer.Aml("<Item type='File' action='edit' id='" & fileId & "'><filename>new " & name & "</filename></Item>"))
         Assert.True(Stored(fileId, "new " & name))
@@ -130,10 +121,10 @@ Public Class FileTests
     Public Sub Vault_errors_roll_back_the_request_and_undo_the_vault_steps()
         ' two items purged in one request, the second one's file missing in the vault: Prepare fails,
         ' the database rolls back and RestoreFile brings the first file back
-        Dim name As String = "k" & Unique() & ".txt"
+        Dim name As String = "k" & Uniq() & ".txt"
         Dim keptId As String = NewFile(name)
         Dim keptDrawing As String = NewDrawing(keptId)
-        Dim lostId As String = NewFile("l" & Unique() & ".txt")
+        Dim lostId As String = NewFile("l" & Uniq() & ".txt")
         Dim lostDrawing As String = NewDrawing(lostId)
         Directory.Delete(Path.Combine(VaultFolder(), lostId), True)
         Dim dom As XmlDocument = TestServer.Aml("<Item type='Drawing' action='purge' id='" & keptDrawing & "'/><Item type='Drawing' action='purge' id='" & lostDrawing & "'/>")
@@ -155,7 +146,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub A_user_without_access_can_neither_delete_nor_copy_nor_rename_a_file()
-        Dim name As String = "u" & Unique() & ".txt"
+        Dim name As String = "u" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim drawingId As String = NewDrawing(fileId)
         Dim login As String = NewUser()
@@ -169,7 +160,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub A_file_in_no_vault_is_not_purged()
-        Dim loose As String = CType(Ok(TestServer.Aml("<Item type='File' action='add'><filename>n" & Unique() & ".txt</filename></Item>")).SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
+        Dim loose As String = CType(Ok(TestServer.Aml("<Item type='File' action='add'><filename>n" & Uniq() & ".txt</filename></Item>")).SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='File' action='purge' id='" & loose & "'/>")))
         Assert.True(Exists("File", loose))
     End Sub

@@ -10,10 +10,6 @@ Public Class LifeCycleTests
     Private Const T As String = "LifeCycle Test"
     Private Const UserPassword As String = "5F4DCC3B5AA765D61D8327DEB882CF99" ' md5('password')
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     ''' <summary>A plain user (not an administrator) with its alias identity; returns the login.</summary>
     Friend Shared Function NewUser(Optional ByVal email As String = "") As String
         Dim login As String = "u_" & Uniq()

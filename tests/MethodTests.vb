@@ -6,10 +6,6 @@ Imports Xunit
 Public Class MethodTests
     Private Const Pwd As String = "0123456789abcdef0123456789abcdef"
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     Private Shared Function IdOf(ByVal r As XmlDocument) As String
         Assert.Null(TestServer.Fault(r))
         Return CType(r.SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("id")

@@ -16,7 +16,7 @@ Public Class PermissionTests
 
     ''' <summary>A plain user with an alias identity; returns {login, user id, identity id}.</summary>
     Private Shared Function NewUser(Optional ByVal aliasXml As String = "") As String()
-        Dim login As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim login As String = "u_" & Uniq()
         Dim userId As String = NewId(), identityId As String = NewId()
         Dim result As XmlDocument = TestServer.Aml(
             "<Item type='Identity' action='add' id='" & identityId & "'><name>" & login & "</name><is_alias>1</is_alias></Item>" &
@@ -130,7 +130,7 @@ Public Class PermissionTests
         Assert.Equal(u(1), ResultText(TestServer.Serve("GetCurrentUserID", "<Item/>", u(0))))
         ' a wrong password is refused at login
         Assert.Contains("Authentication failed", Detail(TestServer.Serve("ValidateUser", "<Item/>", u(0), "00")))
-        Dim lonely As String = "u_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim lonely As String = "u_" & Uniq()
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='User' action='add'><login_name>" & lonely & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled></Item>")))
         ' a user added without an alias gets one (AddAliasIdentity on onBeforeAdd); World is in every list
         Dim list As String() = ResultText(TestServer.Serve("GetIdentityList", "<Item/>", lonely)).Split(","c)
@@ -140,7 +140,7 @@ Public Class PermissionTests
 
     <Fact>
     Public Sub GetIdentityList_follows_aliases_members_World_and_dates()
-        Dim suffix As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim suffix As String = Uniq()
         Dim futureAlias As String = NewId(), group As String = NewId(), outer As String = NewId(), expired As String = NewId()
         Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Identity' action='add' id='" & futureAlias & "'><name>fa" & suffix & "</name></Item>")))
         Dim u As String() = NewUser("<Item type='Alias' action='add'><related_id>" & futureAlias & "</related_id><from_date>2999-01-01T00:00:00</from_date></Item>")

@@ -6,10 +6,6 @@ Imports Xunit
 ' APQPBaselineInternal are Method rows (Internal) run by ApplyMethod; the Log classes are reached from
 ' method code; TransformVaultServerURL is a SOAP action, GetMappedPath an item action.
 Public Class ReportTests
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
     Private Shared Function Text(ByVal r As XmlDocument, ByVal xpath As String) As String
         Dim n As XmlNode = r.SelectSingleNode(xpath)
         Return If(n Is Nothing, Nothing, n.InnerText)

@@ -103,6 +103,17 @@ Public Module TestServer
         Return Serve("ApplyAML", "<AML>" & items & "</AML>", login, password)
     End Function
 
+    ''' <summary>Eight hex digits, to make names unique across test runs on one database.</summary>
+    Public Function Uniq() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>Asserts that the answer has no Fault and returns it.</summary>
+    Public Function Ok(ByVal dom As XmlDocument) As XmlDocument
+        Xunit.Assert.True(Fault(dom) Is Nothing, dom.OuterXml)
+        Return dom
+    End Function
+
     Public Function Fault(ByVal dom As XmlDocument) As String
         Dim node As XmlNode = dom.SelectSingleNode("//Fault/faultstring")
         If node Is Nothing Then Return Nothing

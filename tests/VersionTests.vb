@@ -3,15 +3,6 @@ Imports Xunit
 
 ''' <summary>Versions, copies, queries over versions and relations, new-item templates, ids and sequences (db/3-versions.sql).</summary>
 Public Class VersionTests
-    Private Shared Function Uid() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Function Ok(ByVal r As XmlDocument) As XmlDocument
-        Assert.Null(TestServer.Fault(r))
-        Return r
-    End Function
-
     Private Shared Function Id(ByVal r As XmlDocument) As String
         Return Ok(r).SelectSingleNode("//Result/Item/@id").Value
     End Function
@@ -26,7 +17,7 @@ Public Class VersionTests
 
     ''' <summary>A plain user (alias identity only: World access, no Can Add on C2 Doc).</summary>
     Private Shared Function PlainUser() As String
-        Dim login As String = "u_" & Uid()
+        Dim login As String = "u_" & Uniq()
         Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
             "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
         Return login
@@ -34,7 +25,7 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Version_makes_a_new_generation_and_moves_float_references()
-        Dim s As String = Uid()
+        Dim s As String = Uniq()
         Dim d As String = AddDoc("d" & s)
         Dim p As String = AddDoc("p" & s, "<ref_id>" & d & "</ref_id><Relationships><Item type='C2 Doc Part' action='add'><related_id>" & d & "</related_id></Item></Relationships>")
         Dim v As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='version' id='" & d & "'/>"))
@@ -57,10 +48,10 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Version_refuses_missing_items_other_types_and_users_without_update()
-        Dim d As String = AddDoc("r" & Uid())
+        Dim d As String = AddDoc("r" & Uniq())
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='C2 Doc' action='version' id='C2000000000000000000000000009999'/>")))
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='No Such Type' action='version' id='" & d & "'/>")))
-        Dim form As String = Id(TestServer.Aml("<Item type='Form' action='add'><name>vf" & Uid() & "</name></Item>"))
+        Dim form As String = Id(TestServer.Aml("<Item type='Form' action='add'><name>vf" & Uniq() & "</name></Item>"))
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='Form' action='version' id='" & form & "'/>")))
         Dim user As String = PlainUser()
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='C2 Doc' action='version' id='" & d & "'/>", user)))
@@ -70,7 +61,7 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Editing_a_versionable_item_versions_it_and_a_released_one_gets_the_next_revision()
-        Dim d As String = AddDoc("e" & Uid())
+        Dim d As String = AddDoc("e" & Uniq())
         Dim e As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='edit' id='" & d & "'><status>Done</status></Item>"))
         Dim d2 As String = e.SelectSingleNode("//Result/Item/@id").Value
         Assert.NotEqual(d, d2)
@@ -85,7 +76,7 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Queries_over_relations_history_and_lists()
-        Dim s As String = Uid()
+        Dim s As String = Uniq()
         Dim d As String = AddDoc("q" & s)
         Dim p As String = AddDoc("qp" & s, "<ref_id>" & d & "</ref_id><Relationships><Item type='C2 Doc Part' action='add'><related_id>" & d & "</related_id></Item></Relationships>")
         Dim wu As XmlDocument = Ok(TestServer.Serve("GetItemWhereUsed", "<Item type='C2 Doc' id='" & d & "'/>"))
@@ -110,7 +101,7 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Item_config_queries_go_through_the_xslt()
-        Dim s As String = Uid()
+        Dim s As String = Uniq()
         Dim d As String = AddDoc("c" & s)
         Dim p As String = AddDoc("cp" & s, "<Relationships><Item type='C2 Doc Part' action='add'><related_id>" & d & "</related_id></Item></Relationships>")
         Dim c As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='getItemConfig' id='" & p & "' select='name'><Relationships><Item type='C2 Doc Part' select='related_id'/></Relationships></Item>"))
@@ -123,7 +114,7 @@ Public Class VersionTests
 
     <Fact>
     Public Sub Copies_take_new_ids_and_sequence_values()
-        Dim s As String = Uid()
+        Dim s As String = Uniq()
         Dim d As String = AddDoc("k" & s)
         Dim src As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='get' id='" & d & "' select='doc_no'/>"))
         Dim c1 As XmlDocument = Ok(TestServer.Serve("CopyItem", "<Item type='C2 Doc' id='" & d & "'/>"))
@@ -147,7 +138,7 @@ Public Class VersionTests
         Dim n As XmlDocument = Ok(TestServer.Serve("NewItem", "<Item type='C2 Doc'/>"))
         Assert.Equal("add", n.SelectSingleNode("//Result/Item[@type='C2 Doc']/@action").Value)
         Assert.NotNull(TestServer.Fault(TestServer.Serve("NewItem", "<Item type='No Such Type'/>")))
-        Dim d As String = AddDoc("n" & Uid())
+        Dim d As String = AddDoc("n" & Uniq())
         Dim r As XmlDocument = Ok(TestServer.Serve("NewRelationship", "<Item type='C2 Doc' id='" & d & "' relName='C2 Doc Part' relatedID='" & d & "'/>"))
         Assert.Equal(d, r.SelectSingleNode("//Result/Item/Relationships/Item[@type='C2 Doc Part']/related_id").InnerText)
         Assert.NotNull(TestServer.Fault(TestServer.Serve("NewRelationship", "<Item type='C2 Doc' id='" & d & "'/>")))

@@ -5,15 +5,6 @@ Public Class WorkflowTests
     Private Const MapId As String = "C4000000000000000000000000000030"
     Private Const DocTypeId As String = "C4000000000000000000000000000001"
 
-    Private Shared Function Uniq() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Function Ok(ByVal dom As XmlDocument) As XmlDocument
-        Assert.Null(TestServer.Fault(dom))
-        Return dom
-    End Function
-
     ''' <summary>Adds a WF Doc (its default workflow starts on add); returns the doc id.</summary>
     Private Shared Function AddDoc(Optional ByVal login As String = TestServer.Admin) As String
         Dim r As XmlDocument = Ok(TestServer.Aml("<Item type='WF Doc' action='add'><name>d" & Uniq() & "</name></Item>", login))
