@@ -1,6 +1,4 @@
 Imports Aras.Server.Core
-Imports System.Data.Common
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Web
@@ -49,11 +47,9 @@ Namespace Global.Aras.Server.CoreCS
             If item Is Nothing OrElse item.LocalName <> "Item" Then item = CType(aml.SelectSingleNode("//Item"), XmlElement)
             Dim typeName As String = item.GetAttribute("type")
             Dim answer As New XmlDocument()
-            Dim c As String = SQLServerDatabase.Connection.GetAttribute("connect_timeout")
-            If c = "" Then c = "300"
-            Using conn As New SqlConnection("database=" & SQLServerDatabase.Connection.GetAttribute("database") & ";server=" & SQLServerDatabase.Connection.GetAttribute("server") &
-                                            ";user=" & SQLServerDatabase.Connection.GetAttribute("uid") & ";password=" & DBUTIL1.getpwd(SQLServerDatabase.Connection) & ";Connect Timeout=" & c)
-                conn.Open()
+            Dim conn As New InnovatorSQLServerDatabase(SQLServerDatabase.Connection)
+            conn.OpenConnection()
+            Try
                 Dim typeRow As Hashtable = Rows(conn, "SELECT id, instance_data FROM [ITEMTYPE] WHERE name=@p0", typeName).FirstOrDefault()
                 If typeRow Is Nothing Then
                     WriteFault(answer, "1", "ItemType " & typeName & " not found", "ItemType " & typeName & " not found", writer)
@@ -117,6 +113,13 @@ Namespace Global.Aras.Server.CoreCS
                     Return
                 End If
 
+                ' the ItemType (name, instance_data) of each item property's data_source, for its keyed_name
+                Dim sources As New Dictionary(Of String, Hashtable)
+                For Each name As String In columns
+                    If CStr(props(name)("data_type")) = "item" AndAlso Not IsDBNull(props(name)("data_source")) Then
+                        sources(name) = Rows(conn, "SELECT name, instance_data FROM [ITEMTYPE] WHERE id=@p0", CStr(props(name)("data_source"))).FirstOrDefault()
+                    End If
+                Next
                 Dim result As XmlElement = Body(answer).AppendChild(answer.CreateElement("Result"))
                 For Each row As Hashtable In found
                     Dim node As XmlElement = result.AppendChild(answer.CreateElement("Item"))
@@ -135,8 +138,8 @@ Namespace Global.Aras.Server.CoreCS
                             Case "float", "decimal" : value.InnerText = CType(row(name), Double).ToString("R")
                             Case Else : value.InnerText = CStr(row(name))
                         End Select
-                        If CStr(prop("data_type")) = "item" AndAlso Not IsDBNull(prop("data_source")) Then
-                            Dim source As Hashtable = Rows(conn, "SELECT name, instance_data FROM [ITEMTYPE] WHERE id=@p0", CStr(prop("data_source"))).FirstOrDefault()
+                        If sources.ContainsKey(name) Then
+                            Dim source As Hashtable = sources(name)
                             If source IsNot Nothing Then
                                 Dim keyed As Hashtable = Rows(conn, "SELECT keyed_name FROM [" & CStr(source("instance_data")) & "] WHERE id=@p0", value.InnerText).FirstOrDefault()
                                 If keyed IsNot Nothing AndAlso Not IsDBNull(keyed("keyed_name")) Then value.SetAttribute("keyed_name", CStr(keyed("keyed_name")))
@@ -148,7 +151,9 @@ Namespace Global.Aras.Server.CoreCS
                 Dim after As XmlDocument = callback.ExecuteServerEventForValue(answer.DocumentElement, typeId, "onAfterGet")
                 If after.SelectSingleNode("//Fault|/Envelope/Body/Result/Item") IsNot Nothing Then answer = after
                 answer.Save(writer)
-            End Using
+            Finally
+                conn.CloseConnection()
+            End Try
         End Sub
 
         Private Shared Function Body(ByVal answer As XmlDocument) As XmlElement
@@ -167,22 +172,22 @@ Namespace Global.Aras.Server.CoreCS
         End Sub
 
         ''' <summary>The rows of a query whose values are the parameters @p0, @p1, ...; columns by name.</summary>
-        Private Shared Function Rows(ByVal conn As SqlConnection, ByVal sql As String, ByVal ParamArray values As Object()) As List(Of Hashtable)
+        Private Shared Function Rows(ByVal conn As InnovatorDatabase, ByVal sql As String, ByVal ParamArray values As Object()) As List(Of Hashtable)
+            Dim params As New Hashtable
+            For i As Integer = 0 To values.Length - 1
+                params("@p" & i) = values(i)
+            Next
+            Dim rs As InnovatorDataSet = conn.ExecuteSelect(sql, params)
             Dim list As New List(Of Hashtable)
-            Using cmd As New SqlCommand(sql, conn, Nothing)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.Add(New SqlParameter("@p" & i, values(i)))
+            While Not rs.Eof
+                Dim row As New Hashtable(StringComparer.OrdinalIgnoreCase)
+                For i As Integer = 0 To rs.FieldCount - 1
+                    row(rs.GetName(i)) = rs(i)
                 Next
-                Using reader As DbDataReader = cmd.ExecuteReader()
-                    While reader.Read()
-                        Dim row As New Hashtable(StringComparer.OrdinalIgnoreCase)
-                        For i As Integer = 0 To reader.FieldCount - 1
-                            row(reader.GetName(i)) = reader.GetValue(i)
-                        Next
-                        list.Add(row)
-                    End While
-                End Using
-            End Using
+                list.Add(row)
+                rs.MoveNext()
+            End While
+            rs.Close()
             Return list
         End Function
     End Class
