@@ -2,18 +2,8 @@ Imports System.IO
 Imports System.Xml
 Imports Xunit
 
-''' <summary>Helpers of the admin and client-UI tests: a plain user and the fault detail.</summary>
+''' <summary>Helpers of the admin and client-UI tests: the fault detail and ApplySQL rows.</summary>
 Public Module AdminTestHelpers
-    ''' <summary>Adds a login with its own alias identity (no admin rights) and returns its name.</summary>
-    Public Function NewPlainUser() As String
-        Dim login As String = "u_" & Uniq()
-        Dim r As XmlDocument = TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword &
-            "</password><logon_enabled>1</logon_enabled><Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login &
-            "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>")
-        Assert.Null(TestServer.Fault(r))
-        Return login
-    End Function
-
     Public Function Detail(ByVal dom As XmlDocument) As String
         Dim node As XmlNode = dom.SelectSingleNode("//Fault/detail")
         If node Is Nothing Then Return Nothing
@@ -88,7 +78,7 @@ Public Class AdminTests
         Assert.Equal("admin", r.SelectSingleNode("//Result/sql[1]/recordset/row/login_name").InnerText)
         Assert.Equal("Life Cycle State", r.SelectSingleNode("//Result/sql[2]/recordset/row/name").InnerText)
         Assert.Equal("", r.SelectSingleNode("//Result/sql[3]").InnerXml)
-        Dim user As String = NewPlainUser()
+        Dim user As String = PlainUser()
         Assert.Equal("Privileged [ApplySQL] not allowed for user", Detail(TestServer.Serve("ApplySQL", "<sql>SELECT 1 x</sql>", user)))
     End Sub
 
@@ -102,12 +92,12 @@ Public Class AdminTests
         Assert.Equal("10", TestServer.Serve("ApplyUpdate", body).SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("2", TestServer.Serve("ApplyUpdate", "<Item><Name>x</Name></Item>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("13", TestServer.Serve("ApplyUpdate", body.Replace(number, number & "v").Replace("C#", "VB")).SelectSingleNode("//faultcode").InnerText)
-        Assert.Equal("Privileged [ApplyUpdate] not allowed for user", Detail(TestServer.Serve("ApplyUpdate", body, NewPlainUser())))
+        Assert.Equal("Privileged [ApplyUpdate] not allowed for user", Detail(TestServer.Serve("ApplyUpdate", body, PlainUser())))
     End Sub
 
     <Fact>
     Public Sub RebuildKeyedName_SetNullBooleanTo0_restore_columns()
-        Dim user As String = NewPlainUser()
+        Dim user As String = PlainUser()
         Sql("<sql>UPDATE [USER] SET keyed_name='stale', logon_enabled=NULL WHERE login_name='" & user & "'</sql>")
         Assert.Equal("ok", Result(TestServer.Serve("RebuildKeyedName", "<Item><ItemTypes>User</ItemTypes></Item>")))
         Assert.Equal("Ok", TestServer.Serve("SetNullBooleanTo0", "<Item/>").DocumentElement.InnerText)
@@ -137,7 +127,7 @@ Public Class AdminTests
     Public Sub ClearHistory_is_root_only()
         Assert.Equal("ok", Result(TestServer.Serve("ClearHistory", "<Item/>")))
         Assert.Equal(0, Sql("<sql>SELECT id FROM [HISTORY]</sql>").Count)
-        Assert.Equal("9", TestServer.Serve("ClearHistory", "<Item/>", NewPlainUser()).SelectSingleNode("//faultcode").InnerText)
+        Assert.Equal("9", TestServer.Serve("ClearHistory", "<Item/>", PlainUser()).SelectSingleNode("//faultcode").InnerText)
     End Sub
 
     <Fact>
@@ -180,7 +170,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Cache_and_diagnostic_actions_refuse_plain_users()
-        Dim user As String = NewPlainUser()
+        Dim user As String = PlainUser()
         For Each action As String In {"ClearCache", "ResetServerCache", "LoadCache", "SaveCache", "CacheDiag", "ServerErrorTest"}
             Assert.Equal("Privileged [" & action & "] not allowed for user", Detail(TestServer.Serve(action, "<Item/>", user)))
         Next

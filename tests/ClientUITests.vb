@@ -37,7 +37,7 @@ Public Class ClientUITests
         Dim actionId As String = NewId()
         AdminTestHelpers.Sql("<sql>INSERT INTO [ACTION] (id, keyed_name, config_id, created_on, created_by_id, permission_id, name) VALUES ('" & actionId & "', 'a', '" & actionId & "', '2024-01-01T00:00:00', 'A5000000000000000000000000000001', 'A8000000000000000000000000000004', 'C7 action')</sql>" &
             "<sql>INSERT INTO [ITEM_ACTION] (id, keyed_name, config_id, created_on, created_by_id, permission_id, source_id, related_id) VALUES ('" & NewId() & "', '', '" & NewId() & "', " & Common & ", '" & typeId & "', '" & actionId & "')</sql>")
-        Dim user As String = AdminTestHelpers.NewPlainUser()
+        Dim user As String = PlainUser()
         r = TestServer.Serve("GetItemTypeForClient", "<Item type='ItemType'><name>" & name & "</name></Item>", user)
         Assert.Null(TestServer.Fault(r))
         Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & typeId & "']/Relationships/Item[@type='Property'][name='keyed_name']"))
@@ -51,7 +51,7 @@ Public Class ClientUITests
 
     <Fact>
     Public Sub GetFormForDisplay_and_GetItemTypeByFormID()
-        Dim r As XmlDocument = TestServer.Serve("GetFormForDisplay", "<Item type='Form'><name>C7 User Form</name></Item>", AdminTestHelpers.NewPlainUser())
+        Dim r As XmlDocument = TestServer.Serve("GetFormForDisplay", "<Item type='Form'><name>C7 User Form</name></Item>", PlainUser())
         Assert.Equal("Login", r.SelectSingleNode("//Result/Item[@id='" & UserForm & "']/Relationships/Item[@type='Body']/Relationships/Item[@type='Field'][name='login_name']/label").InnerText)
         r = TestServer.Serve("GetFormForDisplay", "<Item type='Form'><id>" & UserForm & "</id></Item>")
         Assert.Equal("C7 User Form", r.SelectSingleNode("//Result/Item/name").InnerText)
@@ -75,7 +75,7 @@ Public Class ClientUITests
         ' R2 is hidden in the tab view; R1 and R3 exclude each other
         AdminTestHelpers.Sql("<sql>INSERT INTO [HIDE_IN] (id, source_id, hide_in) VALUES ('" & NewId() & "', '" & rel(name & "R2") & "', 'tab view')</sql>" &
             "<sql>INSERT INTO [EXCLUSION] (id, source_id, related_id) VALUES ('" & NewId() & "', '" & rel(name & "R1") & "', '" & rel(name & "R3") & "')</sql>")
-        Dim r As XmlDocument = TestServer.Serve("GenerateRelationshipsTabbar", "<Item type='" & name & "' id='" & NewId() & "'/>", AdminTestHelpers.NewPlainUser())
+        Dim r As XmlDocument = TestServer.Serve("GenerateRelationshipsTabbar", "<Item type='" & name & "' id='" & NewId() & "'/>", PlainUser())
         Dim tabs As XmlNodeList = r.SelectNodes("//Result/tabbar/tab")
         Assert.Equal("Parameters," & name & "R1," & name & "R3", String.Join(",", tabs.Cast(Of XmlElement).Select(Function(t) t.GetAttribute("label"))))
         Assert.Equal(rel(name & "R3"), r.SelectSingleNode("//tab[@label='" & name & "R1']/exclusions/exclude_tab/@id").Value)
@@ -93,7 +93,7 @@ Public Class ClientUITests
 
     <Fact>
     Public Sub Relationship_grids_and_tables_of_the_admin_aliases()
-        Dim user As String = AdminTestHelpers.NewPlainUser()
+        Dim user As String = PlainUser()
         Dim r As XmlDocument = TestServer.Serve("GenerateRelationshipsTable", "<Item type='User' id='" & AdminUser & "' relationshiptype='" & AliasRel & "'/>", user)
         Assert.NotNull(r.SelectSingleNode("//Result/table/thead/th[.='Is Alias']"))
         Assert.Equal("2", Code(TestServer.Serve("GenerateRelationshipsTable", "<Item type='User' id='" & AdminUser & "'/>")))
@@ -114,7 +114,7 @@ Public Class ClientUITests
         Dim r As XmlDocument = TestServer.Serve("GetMainTreeItems", "<Item/>")
         Assert.NotNull(r.SelectSingleNode("//MainTree/Category[@name='Administration']/Item[@name='User'][@open_icon='icons/def_itemtype.gif']"))
         Assert.NotNull(r.SelectSingleNode("//MainTree/Category[@name='Administration']/Item[@name='Identity']"))
-        r = TestServer.Serve("GetMainTreeItems", "<Item/>", AdminTestHelpers.NewPlainUser())
+        r = TestServer.Serve("GetMainTreeItems", "<Item/>", PlainUser())
         Assert.Null(r.SelectSingleNode("//Item[@name='User']"))
         Assert.NotNull(r.SelectSingleNode("//MainTree/Category[@name='Administration']/Item[@name='Identity']"))
     End Sub

@@ -32,13 +32,6 @@ Public Class CoreTests
     End Function
 
     ''' <summary>A plain user (its alias identity only) made by admin through AML; returns the login.</summary>
-    Private Shared Function NewUser() As String
-        Dim login As String = "u_" & U()
-        Ok(Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & Pwd & "</password><logon_enabled>1</logon_enabled>" &
-            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
-        Return login
-    End Function
-
     Private Shared Function UserId(ByVal login As String) As String
         Return Ok(Aml("<Item type='User' action='get' select='id'><login_name>" & login & "</login_name></Item>")).SelectSingleNode("//Result/Item/@id").Value
     End Function
@@ -193,7 +186,7 @@ Public Class CoreTests
 
     <Fact>
     Public Sub Permissions_for_a_plain_user()
-        Dim login As String = NewUser()
+        Dim login As String = PlainUser()
         Dim mine As String = AddPart(U(), login)
         Dim adminPart As String = AddPart(U())
         Dim hidden As String = AddPart(U(), TestServer.Admin, "<permission_id>A8000000000000000000000000000004</permission_id>")
@@ -216,7 +209,7 @@ Public Class CoreTests
 
     <Fact>
     Public Sub Lock_rules_and_locked_items()
-        Dim login As String = NewUser()
+        Dim login As String = PlainUser()
         Dim id As String = AddPart(U(), login)
         Bad(Aml("<Item type='Core Part' action='update' id='" & id & "'><cost>1</cost></Item>", login))
         Ok(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>", login))
@@ -271,7 +264,7 @@ Public Class CoreTests
 
     <Fact>
     Public Sub RunAs_and_impersonate()
-        Dim login As String = NewUser()
+        Dim login As String = PlainUser()
         Dim uid As String = UserId(login)
         Dim r As XmlDocument = Ok(Aml("<Item type='Core Part' action='add' runAs='admin:" & Pwd & "'><item_number>" & U() & "</item_number></Item>", login))
         Assert.Equal(AdminId, Prop(r, "created_by_id"))

@@ -54,14 +54,6 @@ Public Class FileTests
         Return TestServer.Aml("<Item type='" & type & "' action='get' id='" & id & "' select='id'/>").SelectSingleNode("//Result/Item") IsNot Nothing
     End Function
 
-    ''' <summary>A plain user: its alias identity only (World), so it may get a File but not change one.</summary>
-    Private Shared Function NewUser() As String
-        Dim login As String = "u_" & Uniq()
-        Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
-            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
-        Return login
-    End Function
-
     <Fact>
     Public Sub Purge_of_an_item_deletes_its_file_in_the_vault()
         Dim name As String = "p" & Uniq() & ".txt"
@@ -149,7 +141,7 @@ Public Class FileTests
         Dim name As String = "u" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
         Dim drawingId As String = NewDrawing(fileId)
-        Dim login As String = NewUser()
+        Dim login As String = PlainUser()
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='Drawing' action='purge' id='" & drawingId & "'/>", login)))
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='File' action='copyAsNew' id='" & fileId & "'/>", login)))
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='File' action='edit' id='" & fileId & "'><filename>n.txt</filename></Item>", login)))

@@ -108,6 +108,14 @@ Public Module TestServer
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
+    ''' <summary>A plain user made through AML, with its alias identity (so World's rights only); returns its login.</summary>
+    Public Function PlainUser() As String
+        Dim login As String = "u_" & Uniq()
+        Ok(Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
+            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
+        Return login
+    End Function
+
     ''' <summary>Asserts that the answer has no Fault and returns it.</summary>
     Public Function Ok(ByVal dom As XmlDocument) As XmlDocument
         Xunit.Assert.True(Fault(dom) Is Nothing, dom.OuterXml)

@@ -15,14 +15,6 @@ Public Class VersionTests
         Return r.SelectSingleNode("//Result/Item/" & name).InnerText
     End Function
 
-    ''' <summary>A plain user (alias identity only: World access, no Can Add on C2 Doc).</summary>
-    Private Shared Function PlainUser() As String
-        Dim login As String = "u_" & Uniq()
-        Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
-            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
-        Return login
-    End Function
-
     <Fact>
     Public Sub Version_makes_a_new_generation_and_moves_float_references()
         Dim s As String = Uniq()

@@ -26,14 +26,6 @@ Public Class WorkflowTests
         Return r.SelectSingleNode("//row")
     End Function
 
-    ''' <summary>A plain user (alias identity only); returns its login.</summary>
-    Private Shared Function PlainUser() As String
-        Dim login As String = "u_" & Uniq()
-        Ok(TestServer.Aml("<Item type='User' action='add'><login_name>" & login & "</login_name><password>" & TestServer.AdminPassword & "</password><logon_enabled>1</logon_enabled>" &
-            "<Relationships><Item type='Alias' action='add'><related_id><Item type='Identity' action='add'><name>" & login & "</name><is_alias>1</is_alias></Item></related_id></Item></Relationships></Item>"))
-        Return login
-    End Function
-
     Private Shared Function Vote(ByVal activityId As String, ByVal pathId As String, Optional ByVal login As String = TestServer.Admin, Optional ByVal extra As String = "") As XmlDocument
         Return TestServer.Serve("EvaluateActivity", "<Item><Activity>" & activityId & "</Activity><Paths><Path id='" & pathId & "'>x</Path></Paths><Comments>fine</Comments><Complete>1</Complete>" & extra & "</Item>", login)
     End Function
