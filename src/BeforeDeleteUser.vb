@@ -93,7 +93,8 @@ Friend Class BeforeDeleteUser
 			' An exception drops the rest of that pass; the next pass still runs.
 			Try
 				If Not rows.Eof Then
-					For Each itemId In rows.Fields
+					While Not rows.Eof
+						itemId = CStr(rows("id"))
 						Dim itemDefinition As String = "<Item type='" & itemType & "' id='" & itemId & "'></Item>"
 
 						del.LoadXml(itemDefinition)
@@ -106,7 +107,8 @@ Friend Class BeforeDeleteUser
 							outDom.LoadXml(delresult.OuterXml)
 							Exit Sub
 						End If
-					Next
+						rows.MoveNext()
+					End While
 				End If
 			Catch EX As Exception
 			End Try

@@ -146,6 +146,19 @@ Public Class MethodTests
     End Sub
 
     <Fact>
+    Public Sub Deleting_a_user_deletes_all_memberships_of_its_identity()
+        Dim login As String = "m" & Uniq()
+        Dim uid As String = NewUser(login)
+        Dim identId As String = Text(TestServer.Aml("<Item type='User' action='get' id='" & uid & "' levels='1'/>"), "//Item[@type='Alias']/related_id/Item/@id")
+        For Each group As String In {"g1", "g2"}
+            TestServer.Ok(TestServer.Aml("<Item type='Identity' action='add'><name>" & group & login & "</name><is_alias>0</is_alias><Relationships>" &
+                "<Item type='Member' action='add'><related_id>" & identId & "</related_id></Item></Relationships></Item>"))
+        Next
+        TestServer.Ok(TestServer.Aml("<Item type='User' action='delete' id='" & uid & "'/>"))
+        Assert.Equal("0", Text(TestServer.Aml("<Item type='Member' action='get'><related_id>" & identId & "</related_id></Item>"), "//faultcode"))
+    End Sub
+
+    <Fact>
     Public Sub ItemType_add_builds_form_and_polymorphic_list_view_events()
         Dim u As String = Uniq()
         Dim t1 As String = NewType("A" & u)
