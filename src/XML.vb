@@ -118,6 +118,7 @@ Public Class XML
             End If
             Dim relationshipItemType As XmlElement = GetResponseItem(responseDom)
             SetItemProperty(relationshipItemType, "is_relationship", "1")
+            SetItemProperty(relationshipItem, "relationship_id", "")
             relationshipItem.SelectSingleNode("relationship_id").AppendChild(relationshipItemType)
             If Not IsNothing(sourceItem) Then
                 SetItemProperty(relationshipItem, "source_id", sourceItem.GetAttribute("id"))

@@ -134,6 +134,8 @@ Public Class VersionTests
         Dim r As XmlDocument = Ok(TestServer.Serve("NewRelationship", "<Item type='C2 Doc' id='" & d & "' relName='C2 Doc Part' relatedID='" & d & "'/>"))
         Assert.Equal(d, r.SelectSingleNode("//Result/Item/Relationships/Item[@type='C2 Doc Part']/related_id").InnerText)
         Assert.NotNull(TestServer.Fault(TestServer.Serve("NewRelationship", "<Item type='C2 Doc' id='" & d & "'/>")))
+        r = Ok(TestServer.Serve("NewRelationship", "<Item type='ItemType' id='" & TestServer.Aml("<Item type='ItemType' action='get' select='id'><name>C2 Doc</name></Item>").SelectSingleNode("//Item/@id").Value & "' relName='RelationshipType'/>"))
+        Assert.Equal("1", r.SelectSingleNode("//Item[@type='RelationshipType']/relationship_id/Item[@type='ItemType']/is_relationship").InnerText)
         Dim w As XmlDocument = Ok(TestServer.Aml("<Item type='Workflow Map' action='New Workflow Map'/>"))
         Dim path As XmlElement = w.SelectSingleNode("//Result/Item[@type='Workflow Map']//Item[@type='Workflow Map Path']")
         Dim start As String = w.SelectSingleNode("//Item[@type='Activity Template' and name='Start']/@id").Value
