@@ -46,6 +46,7 @@ Public Class InnovatorServer
     Public Shared Sub ServeAction(ByVal CCO As CallContext, ByVal action As String, ByVal login As String, ByVal password As String, ByVal inDom As XmlDocument, ByRef outDom As XmlDocument, ByVal writer As TextWriter)
         Dim stepDom As XmlDocument = CCO.XML.CreateXMLDocument()
         Dim done As Boolean = False
+        Dim committed As Boolean = False
         Try
             CCO.DB.InnDatabase.BeginTransaction()
             CCO.Permissions.Authenticate(login, password)
@@ -63,21 +64,21 @@ Public Class InnovatorServer
             End If
             If done Then
                 CCO.DB.CommitTransactions()
+                committed = True
                 CCO.Transaction.TransactionExecutePostMethods()
                 CCO.Transaction.TransactionSendPromoteEmails()
                 CCO.Transaction.TransactionSendWorkflowEmails()
                 CCO.Cache.add_cache_messages()
             End If
         Catch ie As InnovatorException
-            done = False
             outDom = CCO.XML.CreateXMLDocument()
             CCO.Utilities.SetErrorMessageFromInnovatorException(outDom, ie)
         Catch ex As Exception
-            done = False
             outDom = CCO.XML.CreateXMLDocument()
             CCO.XML.SetErrorMessage(outDom, 1, ex.Message)
         End Try
-        If Not done Then
+        ' once committed, nothing is rolled back or undone; the answer still carries the fault
+        If Not committed Then
             Try
                 CCO.Utilities.RollbackTransactions()
             Catch ie As InnovatorException

@@ -137,6 +137,20 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub A_step_failing_after_commit_leaves_the_vault_steps_done()
+        ' the copy is committed; the promotion's post-method then meets the licence check
+        Dim name As String = "a" & Uniq() & ".txt"
+        Dim fileId As String = NewFile(name)
+        Dim itemId As String = CType(Ok(TestServer.Aml("<Item type='LifeCycle Test' action='add'><name>a" & Uniq() & "</name></Item>")).SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
+        For Each state As String In {"Review", "Released"}
+            Ok(TestServer.Aml("<Item type='LifeCycle Test' id='" & itemId & "' action='promoteItem'><state>" & state & "</state></Item>"))
+        Next
+        Dim dom As XmlDocument = TestServer.Aml("<Item type='File' action='copyAsNew' id='" & fileId & "'/><Item type='LifeCycle Test' id='" & itemId & "' action='promoteItem'><state>Preliminary</state></Item>")
+        Assert.Equal("License Key is invalid.", TestServer.Fault(dom))
+        Assert.Equal(2, Directory.GetFiles(VaultFolder(), name, SearchOption.AllDirectories).Length)
+    End Sub
+
+    <Fact>
     Public Sub A_user_without_access_can_neither_delete_nor_copy_nor_rename_a_file()
         Dim name As String = "u" & Uniq() & ".txt"
         Dim fileId As String = NewFile(name)
