@@ -34,6 +34,8 @@ Public Class HostTests
                 "<ApplyItem><Item type=""User"" action=""get"" select=""login_name""/></ApplyItem></SOAP-ENV:Body></SOAP-ENV:Envelope>"))
             Assert.Equal("License Key is invalid.", answer.SelectSingleNode("//*[local-name()='Fault']/faultstring").InnerText)
         End Using
+        ' start.sh makes the server page's default temp_folder (Server.MapPath("temp"))
+        Assert.True(Directory.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web", "Server", "temp")))
         Using client As New WebClient()
             Assert.Equal("<DBList>License Key is invalid.</DBList>", client.DownloadString(url & "DBList.aspx"))
         End Using

@@ -11,7 +11,7 @@ PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9000}
 URL=http://127.0.0.1:$PORT/
 DBSCRIPT=$REPO/stubs/sqlserver-start.sh
-mkdir -p "$RUN"
+mkdir -p "$RUN" "$WEB/Server/temp"   # temp: the default temp_folder (Server.MapPath("temp") of the server page)
 
 # a zombie whose other threads still run (stat "Zl") still holds its port; a plain zombie is gone
 alive() { local s; s=$(ps -o stat= -p "$1" 2>/dev/null) || return 1; [[ $s == Z* && $s != *l* ]] && return 1; return 0; }
