@@ -148,6 +148,7 @@ Public Class WorkflowTests
         Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00' WHERE id='" & review & "'"))
         Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
         Assert.Equal("1", Field("SELECT is_overdue FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
+        Assert.Equal("1", Field("SELECT reminders_sent FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
         Ok(TestServer.Serve("ExecuteEscalations", "<Item/>"))
         Assert.Equal("1", Field("SELECT is_escalated FROM ACTIVITY WHERE id='" & review & "'"))
         Assert.Equal("2", Field("SELECT COUNT(*) FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
