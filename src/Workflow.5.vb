@@ -538,7 +538,7 @@ Partial Public Class Workflow
 			Dim auth As String = rs("authentication", "")
 			If assignmentID <> "" And (auth = "password" Or auth = "esignature") Then
 				Dim rsUser As InnovatorDataSet = InnDatabase.ExecuteSelect("SELECT " & auth & " FROM " & InnDatabase.GetTableName("USER") & " WHERE id=@user", params)
-				If rsUser.Eof OrElse CStr(rsUser(auth, "")) <> GetItemProperty(item, "Authentication") Then
+				If rsUser.Eof OrElse CStr(rsUser(auth, "")) = "" OrElse CStr(rsUser(auth, "")) <> GetItemProperty(item, "Authentication") Then
 					SetErrorMessage(outDom, 7, CCO.ErrorLookup.Lookup("EvaluateActivity_AuthenticationFailed"), "Workflow: EvaluateActivity: the " & auth & " does not match")
 					Exit Sub
 				End If

@@ -76,6 +76,10 @@ Public Class WorkflowTests
         Assert.Equal("Active", Activity(p, "Review").Item("state").InnerText)
         Dim userIdentity As String = Field("SELECT id FROM [IDENTITY] WHERE name='" & user & "'")
         Ok(TestServer.Serve("EvaluateActivity", "<Item><Activity>" & review & "</Activity><DelegateTo>" & userIdentity & "</DelegateTo></Item>"))
+        ' a path asking for an e-signature refuses a voter who has none stored
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET authentication='esignature' WHERE id='" & PathOut(review) & "'"))
+        Assert.Equal("7", Vote(review, PathOut(review), user).SelectSingleNode("//faultcode").InnerText)
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET authentication=NULL WHERE id='" & PathOut(review) & "'"))
         Ok(Vote(review, PathOut(review), user))
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
     End Sub
