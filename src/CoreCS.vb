@@ -37,6 +37,7 @@ Namespace Global.Aras.Server.CoreCS
     ''' item's table as ITEMTYPE/PROPERTY describe it, on its own connection from the kept DB-Connection settings,
     ''' keeps the rows the session's user and identities may get (the permission function, can_get; Super User
     ''' sees all), fires onBeforeGet/onAfterGet through the callback and writes the SOAP envelope to the writer.
+    ''' A get holding more than that (nested Item criteria, and/or/not, Relationships) the standard get answers.
     ''' </summary>
     Public Class Request
         Private Shared ReadOnly Conditions As New Hashtable(StringComparer.OrdinalIgnoreCase) From {
@@ -45,6 +46,12 @@ Namespace Global.Aras.Server.CoreCS
         Public Shared Sub Process(ByVal aml As XmlNode, ByVal writer As TextWriter, ByVal callback As IArasCoreCallback)
             Dim item As XmlElement = TryCast(aml, XmlElement)
             If item Is Nothing OrElse item.LocalName <> "Item" Then item = CType(aml.SelectSingleNode("//Item"), XmlElement)
+            If item.SelectSingleNode("*/*") IsNot Nothing Then
+                Dim CCO As CallContext = callback, plain As XmlDocument = CCO.XML.CreateXMLDocument()
+                CCO.GetItem.ProcessGetItem(item.OwnerDocument, plain)
+                plain.Save(writer)
+                Return
+            End If
             Dim typeName As String = item.GetAttribute("type")
             Dim answer As New XmlDocument()
             Dim conn As New InnovatorSQLServerDatabase(SQLServerDatabase.Connection)
@@ -83,14 +90,25 @@ Namespace Global.Aras.Server.CoreCS
                 End If
                 If item.GetAttribute("where") <> "" Then where.Add("(" & item.GetAttribute("where") & ")")
                 For Each criteria As XmlElement In item.SelectNodes("*")
-                    If Not props.ContainsKey(criteria.LocalName) OrElse criteria.SelectSingleNode("*") IsNot Nothing Then Continue For
+                    If Not props.ContainsKey(criteria.LocalName) Then Continue For
                     Dim condition As String = LCase(criteria.GetAttribute("condition"))
                     If condition = "" Then condition = "eq"
+                    If condition = "is" AndAlso Regex.IsMatch(criteria.InnerText, "^(not )?null$", RegexOptions.IgnoreCase) Then condition = "is " & LCase(criteria.InnerText)
                     If condition = "is null" OrElse condition = "is not null" Then
                         where.Add(table & "." & criteria.LocalName & " " & condition)
+                    ElseIf condition = "is" Then
+                        where.Add("1=0")
                     ElseIf Conditions.ContainsKey(condition) Then
                         values.Add(If(condition.EndsWith("like"), criteria.InnerText.Replace("*", "%"), criteria.InnerText))
                         where.Add(table & "." & criteria.LocalName & " " & CStr(Conditions(condition)) & " @p" & (values.Count - 1))
+                    ElseIf condition.EndsWith("in") OrElse condition.EndsWith("between") Then
+                        ' the list 'a','b' or the range a and b, each value a parameter
+                        Dim list As New List(Of String)
+                        For Each text As String In Regex.Split(criteria.InnerText, If(condition.EndsWith("in"), ",", "\s+and\s+") & "(?=(?:[^']*'[^']*')*[^']*$)", RegexOptions.IgnoreCase)
+                            values.Add(Regex.Replace(Trim(text), "^'(.*)'$", "$1").Replace("''", "'"))
+                            list.Add("@p" & (values.Count - 1))
+                        Next
+                        where.Add(table & "." & criteria.LocalName & " " & UCase(condition) & If(condition.EndsWith("in"), " (" & String.Join(",", list) & ")", " " & String.Join(" AND ", list)))
                     End If
                 Next
                 Dim session As HttpSessionState = HttpContext.Current.Session

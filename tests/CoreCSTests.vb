@@ -95,6 +95,22 @@ Public Class CoreCSTests
     End Sub
 
     <Fact>
+    Public Sub Experimental_get_answers_no_more_than_the_standard_get()
+        Dim prefix As String = NewName()
+        Add(prefix & "a", "1")
+        Add(prefix & "b", "2")
+        Add(prefix & "c", "3")
+        Dim query As String = "<Item type='" & TestType & "' action='get' select='name'><name condition='like'>" & prefix & "*</name>"
+        Assert.Equal({prefix & "a", prefix & "c"}, Texts(Serve("GetItem", query & "<name condition='in'>'" & prefix & "a','" & prefix & "c'</name></Item>", True), "//Result/Item/name"))
+        Assert.Equal({prefix & "b", prefix & "c"}, Texts(Serve("GetItem", query & "<value condition='between'>'2' and '3'</value></Item>", True), "//Result/Item/name"))
+        ' a nested Item criterion (no item was created by a user of that login): the answer of the standard get
+        query &= "<created_by_id><Item type='User' action='get'><login_name>no such login</login_name></Item></created_by_id></Item>"
+        Dim standard As XmlDocument = Serve("GetItem", query, False)
+        Assert.Equal("0", standard.SelectSingleNode("//Fault/faultcode").InnerText)
+        Assert.Equal(standard.DocumentElement.OuterXml, Serve("GetItem", query, True).DocumentElement.OuterXml)
+    End Sub
+
+    <Fact>
     Public Sub Experimental_get_fires_onBeforeGet_and_onAfterGet()
         Dim name As String = NewName()
         Add("after", name)
