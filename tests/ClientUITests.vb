@@ -129,4 +129,14 @@ Public Class ClientUITests
         Assert.Equal("1", Code(TestServer.Serve("GetConfigurableGridMetadata", "<Item type='Grid'/>")))
         Assert.Equal("1", Code(TestServer.Serve("GetConfigurableGridMetadata", "<Item type='Grid' id='C7000000000000000000000000000000'/>")))
     End Sub
+
+    <Fact>
+    Public Sub A_grid_can_be_locked_edited_and_deleted()
+        Dim id As String = Ok(TestServer.Aml("<Item type='Grid' action='add'><name>C7G" & Uniq() & "</name></Item>")).SelectSingleNode("//Result/Item/@id").Value
+        Ok(TestServer.Aml("<Item type='Grid' action='lock' id='" & id & "'/>"))
+        Ok(TestServer.Aml("<Item type='Grid' action='update' id='" & id & "'><merge_path>m</merge_path></Item>"))
+        Ok(TestServer.Aml("<Item type='Grid' action='unlock' id='" & id & "'/>"))
+        Ok(TestServer.Aml("<Item type='Grid' action='edit' id='" & id & "'><query>q</query></Item>"))
+        Ok(TestServer.Aml("<Item type='Grid' action='delete' id='" & id & "'/>"))
+    End Sub
 End Class
