@@ -45,4 +45,22 @@ Public Class DatabaseTests
         Dim got As XmlDocument = TestServer.Aml("<Item type='" & name & "' action='get' select='title'/>")
         Assert.Equal("first", got.SelectSingleNode("//Result/Item/title").InnerText)
     End Sub
+
+    <Fact>
+    Public Sub Every_message_name_src_looks_up_has_a_UserMessage_row()
+        Dim dir As New System.IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not System.IO.Directory.Exists(System.IO.Path.Combine(dir.FullName, "src"))
+            dir = dir.Parent
+        End While
+        Dim names As New SortedSet(Of String)
+        For Each file As String In System.IO.Directory.GetFiles(System.IO.Path.Combine(dir.FullName, "src"), "*.vb")
+            For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(System.IO.File.ReadAllText(file), "ErrorLookup\.Lookup\([\s_]*""([^""]+)""")
+                names.Add(m.Groups(1).Value)
+            Next
+        Next
+        For Each name As XmlNode In Ok(TestServer.Aml("<Item type='UserMessage' action='get' select='name'/>")).SelectNodes("//Result/Item/name")
+            names.Remove(name.InnerText)
+        Next
+        Assert.True(names.Count = 0, "No UserMessage row for: " & String.Join(", ", names))
+    End Sub
 End Class
