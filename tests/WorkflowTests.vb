@@ -191,4 +191,36 @@ Public Class WorkflowTests
         Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
     End Sub
+
+    <Fact>
+    Public Sub GetAssignedTasks_lists_project_activities_and_actions()
+        ' db/5-tasks.sql: an Active Project with an Activity2 assigned to the user, and an FMEA Action the user owns, reached from a DFMEA
+        Dim user As String = PlainUser()
+        Dim identity As String = Field("SELECT id FROM [IDENTITY] WHERE name='" & user & "'")
+        Dim num As String = "p" & Uniq()
+        Dim project As String = CType(Ok(TestServer.Aml("<Item type='Project' action='add'><project_number>" & num & "</project_number></Item>")).SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("id")
+        Ok(TestServer.Aml("<Item type='Project' id='" & project & "' action='promoteItem'><state>Active</state></Item>"))
+        Dim activity As String = CType(Ok(TestServer.Aml("<Item type='Activity2' action='add'><proj_num>" & num & "</proj_num><message>plan it</message>" &
+            "<Relationships><Item type='Activity2 Assignment' action='add'><related_id>" & identity & "</related_id></Item></Relationships></Item>")).SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("id")
+        Dim dfmea As String = CType(Ok(TestServer.Aml("<Item type='DFMEA' action='add'><name>f" & Uniq() & "</name><Relationships><Item type='DFMEA DFMEA Item' action='add'><related_id>" &
+            "<Item type='DFMEA Item' action='add'><Relationships><Item type='DFMEA Item DFMEA Function' action='add'><related_id><Item type='DFMEA Function' action='add'><Relationships>" &
+            "<Item type='DFMEA Function Characteristic' action='add'><related_id><Item type='Characteristic' action='add'/></related_id><Relationships><Item type='Char FMEA Failure Mode' action='add'><related_id>" &
+            "<Item type='FMEA Failure Mode' action='add'><Relationships><Item type='FMEA Failure Mode FMEA Cause' action='add'><related_id><Item type='FMEA Cause' action='add'><Relationships>" &
+            "<Item type='FMEA Cause FMEA Control' action='add'><related_id><Item type='FMEA Control' action='add'><Relationships><Item type='FMEA Control FMEA Action' action='add'><related_id>" &
+            "<Item type='FMEA Action' action='add'><owned_by_id>" & identity & "</owned_by_id><milestone_name>fix it</milestone_name></Item>" &
+            "</related_id></Item></Relationships></Item></related_id></Item></Relationships></Item></related_id></Item></Relationships></Item></related_id></Item></Relationships></Item>" &
+            "</Relationships></Item></related_id></Item></Relationships></Item></related_id></Item></Relationships></Item>")).SelectSingleNode("//Result/Item"), XmlElement).GetAttribute("id")
+        Dim action As String = Field("SELECT id FROM FMEA_ACTION WHERE owned_by_id='" & identity & "'")
+        Dim body As String = "<params><workflowTasks>0</workflowTasks><projectTasks>1</projectTasks><actionTasks>1</actionTasks><inBasketViewMode>Both</inBasketViewMode></params>"
+        Dim grid As New XmlDocument()
+        grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, user)).SelectSingleNode("//Result/Item").InnerText)
+        Assert.Equal(2, grid.SelectNodes("//tr").Count)
+        Assert.Equal(project, grid.SelectSingleNode("//tr[@id='" & activity & "']/userdata[@key='projectID']/@value").Value)
+        Assert.Equal("plan it", grid.SelectSingleNode("//tr[@id='" & activity & "']/td[8]").InnerText)
+        Assert.Equal(dfmea, grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='actionSourceID']/@value").Value)
+        Assert.Equal("fix it", grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='itemName']/@value").Value)
+        ' another user's inbox shows neither
+        grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, PlainUser())).SelectSingleNode("//Result/Item").InnerText)
+        Assert.Equal(0, grid.SelectNodes("//tr").Count)
+    End Sub
 End Class
