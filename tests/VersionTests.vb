@@ -94,14 +94,18 @@ Public Class VersionTests
     <Fact>
     Public Sub Item_config_queries_go_through_the_xslt()
         Dim s As String = Uniq()
-        Dim d As String = AddDoc("c" & s)
+        Dim g As String = AddDoc("cg" & s)
+        Dim d As String = AddDoc("c" & s, "<Relationships><Item type='C2 Doc Part' action='add'><related_id>" & g & "</related_id></Item></Relationships>")
         Dim p As String = AddDoc("cp" & s, "<Relationships><Item type='C2 Doc Part' action='add'><related_id>" & d & "</related_id></Item></Relationships>")
         Dim c As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='getItemConfig' id='" & p & "' select='name'><Relationships><Item type='C2 Doc Part' select='related_id'/></Relationships></Item>"))
         Assert.Equal("cp" & s, c.SelectSingleNode("//Result/Item[@id='" & p & "']/name").InnerText)
-        Assert.Equal("c" & s, c.SelectSingleNode("//Result/Item/Relationships/Item[@type='C2 Doc Part']/related_id/Item/keyed_name").InnerText)
+        ' an item property answers as the plain get does: the id as text, keyed_name and type as attributes
+        Dim rel As XmlElement = c.SelectSingleNode("//Result/Item/Relationships/Item[@type='C2 Doc Part']/related_id")
+        Assert.Equal(d, rel.InnerText)
+        Assert.Equal("c" & s, rel.GetAttribute("keyed_name"))
         Dim r As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='getItemRepeatConfig' id='" & p & "' select='name'><Relationships><Item type='C2 Doc Part' repeatProp='related_id' repeatTimes='3' select='related_id'/></Relationships></Item>"))
-        Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & d & "']"))
-        Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & p & "']"))
+        ' three levels nest: parent, child, grandchild
+        Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & p & "']/Relationships/Item/related_id/Item[@id='" & d & "']/Relationships/Item/related_id/Item[@id='" & g & "']"))
     End Sub
 
     <Fact>

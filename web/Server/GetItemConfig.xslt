@@ -2,8 +2,10 @@
 <!-- Used by GetItem.GetItemConfig (bin/GetItemConfig.xslt): turns the FOR XML AUTO rows of the
      configuration query into an AML result. Input: /root/Info/ITs/Tn (@name = ItemType name,
      @typeId), /root/Info/Props/Fn (@name = property name, @nts = alias of the Item under that
-     property), /root/AML/T1/Fn values with nested Tn: @r='1' marks a relationship, otherwise the
-     Item of an item property. Output: Envelope/Body/Result/Item with properties and Relationships. -->
+     property, @knp = its keyed_name field), /root/AML/T1/Fn values with nested Tn: @r='1' marks a
+     relationship, otherwise the Item of an item property; @k='1' marks one fetched for its keyed_name
+     alone, which answers as the plain get does (id as text, keyed_name and type attributes).
+     Output: Envelope/Body/Result/Item with properties and Relationships. -->
 <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
   <xsl:output method="xml" omit-xml-declaration="yes"/>
   <xsl:key name="it" match="/root/Info/ITs/*" use="local-name()"/>
@@ -32,6 +34,11 @@
         <xsl:variable name="sub" select="../*[local-name() = $p/@nts]"/>
         <xsl:element name="{$p/@name}">
           <xsl:choose>
+            <xsl:when test="$p/@nts and $sub/@k = '1'">
+              <xsl:attribute name="keyed_name"><xsl:value-of select="$sub/*[local-name() = $p/@knp]"/></xsl:attribute>
+              <xsl:attribute name="type"><xsl:value-of select="key('it', $p/@nts)/@name"/></xsl:attribute>
+              <xsl:value-of select="."/>
+            </xsl:when>
             <xsl:when test="$p/@nts and $sub">
               <xsl:apply-templates select="$sub" mode="item"/>
             </xsl:when>
