@@ -48,12 +48,8 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub Every_message_name_src_looks_up_has_a_UserMessage_row()
-        Dim dir As New System.IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not System.IO.Directory.Exists(System.IO.Path.Combine(dir.FullName, "src"))
-            dir = dir.Parent
-        End While
         Dim names As New SortedSet(Of String)
-        For Each file As String In System.IO.Directory.GetFiles(System.IO.Path.Combine(dir.FullName, "src"), "*.vb")
+        For Each file As String In System.IO.Directory.GetFiles(System.IO.Path.Combine(TestServer.RepoDir(), "src"), "*.vb")
             For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(System.IO.File.ReadAllText(file), "ErrorLookup\.Lookup\([\s_]*""([^""]+)""")
                 names.Add(m.Groups(1).Value)
             Next

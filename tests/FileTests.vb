@@ -11,11 +11,7 @@ Public Class FileTests
     Private Const VaultId As String = "C8000000000000000000000000000001"
 
     Private Shared Function WebDir() As DirectoryInfo
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(dir.FullName, "web", "Web.config"))
-            dir = dir.Parent
-        End While
-        Return New DirectoryInfo(Path.Combine(dir.FullName, "web"))
+        Return New DirectoryInfo(Path.Combine(TestServer.RepoDir(), "web"))
     End Function
 
     ''' <summary>The vault's folder as web/Web.config names it.</summary>
@@ -27,8 +23,7 @@ Public Class FileTests
     End Function
 
     Shared Sub New()
-        Dim urlFile As String = Path.Combine(WebDir().Parent.FullName, ".run", "url")
-        Dim url As String = If(File.Exists(urlFile), File.ReadAllText(urlFile).Trim(), "http://127.0.0.1:8080/") & "vault/VaultServer.aspx"
+        Dim url As String = TestServer.HostUrl() & "vault/VaultServer.aspx"
         TestServer.Aml("<Item type='Vault' action='edit' id='" & VaultId & "'><vault_url>" & url & "</vault_url></Item>")
     End Sub
 

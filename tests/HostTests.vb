@@ -8,20 +8,9 @@ Imports Xunit
 ''' stand-in makes the server page answer the licence fault and the database list report the same error.
 ''' </summary>
 Public Class HostTests
-    ''' <summary>The URL start.sh wrote to .run/url of the checkout, else its default.</summary>
-    Private Shared Function HostUrl() As String
-        Dim dir As DirectoryInfo = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing
-            Dim urlFile As String = Path.Combine(dir.FullName, ".run", "url")
-            If File.Exists(urlFile) Then Return File.ReadAllText(urlFile).Trim()
-            dir = dir.Parent
-        End While
-        Return "http://127.0.0.1:8080/"
-    End Function
-
     <Fact>
     Public Sub Host_answers_the_licence_fault_and_the_DB_list_its_error()
-        Dim url As String = HostUrl()
+        Dim url As String = TestServer.HostUrl()
         Using client As New WebClient()
             client.Headers("Content-Type") = "text/xml; charset=utf-8"
             client.Headers("SOAPAction") = "ApplyItem"
@@ -35,7 +24,7 @@ Public Class HostTests
             Assert.Equal("License Key is invalid.", answer.SelectSingleNode("//*[local-name()='Fault']/faultstring").InnerText)
         End Using
         ' start.sh makes the server page's default temp_folder (Server.MapPath("temp"))
-        Assert.True(Directory.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web", "Server", "temp")))
+        Assert.True(Directory.Exists(Path.Combine(TestServer.RepoDir(), "web", "Server", "temp")))
         Using client As New WebClient()
             Assert.Equal("<DBList>License Key is invalid.</DBList>", client.DownloadString(url & "DBList.aspx"))
         End Using

@@ -103,6 +103,21 @@ Public Module TestServer
         Return Serve("ApplyAML", "<AML>" & items & "</AML>", login, password)
     End Function
 
+    ''' <summary>The checkout's folder (the one holding web/Web.config), found upward from the test folder.</summary>
+    Public Function RepoDir() As String
+        Dim dir As New DirectoryInfo(BaseDir)
+        While Not File.Exists(Path.Combine(dir.FullName, "web", "Web.config"))
+            dir = dir.Parent
+        End While
+        Return dir.FullName
+    End Function
+
+    ''' <summary>The URL web/start.sh wrote to .run/url of the checkout, else its default.</summary>
+    Public Function HostUrl() As String
+        Dim urlFile As String = Path.Combine(RepoDir(), ".run", "url")
+        Return If(File.Exists(urlFile), File.ReadAllText(urlFile).Trim(), "http://127.0.0.1:8080/")
+    End Function
+
     ''' <summary>Eight hex digits, to make names unique across test runs on one database.</summary>
     Public Function Uniq() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
