@@ -226,6 +226,8 @@ Class APQPBaselineInternal
 
                 processedRelationships.Add(rt.SelectSingleNode("Item"))
             Catch ex As Exception
+                SetErrorMessage(outDom, 2, errorMessagePrefix & "Relationship view query processing failed: " & ex.Message)
+                Exit Sub
             End Try
             Result.MoveNext()
         End While
