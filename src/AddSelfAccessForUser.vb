@@ -46,9 +46,11 @@ Public Class AddSelfAccessForUser
 			Return
 		Else
 			requestItem = CCO.XML.GetRequestItem(queryDom)
-			lockName = requestItem.GetAttribute("id")
-			CCO.XML.SetItemProperty(requestItem, "name", lockName)
-			CCO.XML.SetItemProperty(requestItem, "is_private", "1")
+			If Not IsNothing(requestItem) Then
+				lockName = requestItem.GetAttribute("id")
+				CCO.XML.SetItemProperty(requestItem, "name", lockName)
+				CCO.XML.SetItemProperty(requestItem, "is_private", "1")
+			End If
 		End If
 
 
