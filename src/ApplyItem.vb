@@ -190,6 +190,7 @@ Partial Public Class ApplyItem
             If IsNothing(relElement) Then
                 Dim err As String = CCO.ErrorLookup.Lookup("ApplyItem_Implementation_ItemTypeNotFound")
                 SetErrorMessage(outDom, 4, err, "GetItemTypeFromCache returned Nothing")
+                If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                 Exit Sub
             End If
             Dim itemTypeId As String = sId
@@ -200,6 +201,8 @@ Partial Public Class ApplyItem
             If rs_GetOldItem.Eof Then
                 Dim err As String = CCO.ErrorLookup.Lookup("ApplyItem_Implementation_specificItemTypeNotFound", itemName)
                 SetErrorMessage(outDom, 5, err, "Empty result set when doing a select of the item")
+                rs_GetOldItem.Close()
+                If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                 Exit Sub
             End If
             Dim oldItemPermId As String = rs_GetOldItem.Item("permission_id")
@@ -268,6 +271,7 @@ Partial Public Class ApplyItem
                         If rs_GetOldItem.Eof Then
                             Dim err As String = CCO.ErrorLookup.Lookup("ApplyItem_Implementation_itemNotInDom")
                             SetErrorMessage(outDom, 7, err, "Select failed to get the old item.")
+                            If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                             Exit Sub
                         End If
                         i_val_id = rs_GetOldItem.Item(i_name, "")
@@ -278,6 +282,7 @@ Partial Public Class ApplyItem
                             Dim ok As Boolean = CCO.XML.GetRelId(itemNode, i_name, newRelId, outDom, True)
                             If Not ok Then
                                 SetErrorMessage(outDom, 8, GetFaultDetails(outDom), GetFaultString(outDom))
+                                If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                                 Exit Sub
                             End If
                             Dim needUpdateReferenceId As Boolean = False
@@ -309,6 +314,7 @@ Partial Public Class ApplyItem
             If HasFault(outDom, False) Then
                 Dim err As String = CCO.ErrorLookup.Lookup("ApplyItem_Implementation_versionFailed", itemName, GetFaultDetails(outDom))
                 SetErrorMessage(outDom, 7, err, "UpdateItem returned a Fault")
+                If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                 Exit Sub
             End If
             oldItem2NewItem = Nothing : requestItemDom = Nothing
@@ -449,6 +455,7 @@ Partial Public Class ApplyItem
             End If
 
             If Not ExecuteServerEvent(outDom, getOfItemTypeDOM, itemTypeId, "onAfterMethod", False) Then
+                outDom.LoadXml(getOfItemTypeDOM.OuterXml)
                 If sRunAs <> "" Then CCO.Permissions.StopRunAs()
                 Exit Sub
             End If
@@ -680,7 +687,7 @@ Partial Public Class ApplyItem
         If IsNothing(methodXml) AndAlso MustBeCalled Then
             Dim sError As String = CCO.ErrorLookup.Lookup("ExecuteMethodByName_methodNotFound", "")
             SetErrorMessage(outDom, 1, sError, "GetMethodFromCache returned an empty string")
-        Else
+        ElseIf Not IsNothing(methodXml) Then
             ExecuteMethodByID = ExecuteMethodByCacheXML(inDom, outDom, methodXml, MustBeCalled, UseErrorDom)
         End If
     End Function
@@ -805,6 +812,7 @@ Partial Public Class ApplyItem
 						If MustBeCalled = True Then
 							Dim err As String = CCO.ErrorLookup.Lookup("ApplyItemRelationships_UserNotFoundORDisabled")
 							SetErrorMessage(outDom, 4, err, "GetLoginInfoByUserLoginName returned Nothing")
+							If runas_user <> "" Then CCO.Permissions.StopRunAs()
 							Exit Function
 						End If
 					End If
@@ -813,6 +821,7 @@ Partial Public Class ApplyItem
 					If Not CCO.Permissions.StartRunAs(newsRunAs, sRunAsPwd, loginInfo(1) = "1", sImpersonation) Then
 						Dim err As String = CCO.ErrorLookup.Lookup("ApplyItemRelationships_UserDisabled")
 						SetErrorMessage(outDom, 5, err, "StartRunAs returned false")
+						If runas_user <> "" Then CCO.Permissions.StopRunAs()
 						Exit Function
 					End If
 				End If
@@ -1344,6 +1353,9 @@ Partial Public Class ApplyItem
                 inDowDOM.DocumentElement.RemoveAttribute("doGetItem")
                 outDowDOM.LoadXml("<empty />")
                 GetItem(inDowDOM, outDowDOM)
+                If HasFault(outDowDOM, False) Then
+                    responseDom.LoadXml(outDowDOM.OuterXml) : Exit Sub
+                End If
             Else
                 outDowDOM.LoadXml(String.Format("<Item type='{0}' id='{1}' />", typeName, strID))
             End If
