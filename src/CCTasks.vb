@@ -310,10 +310,18 @@ Public Class Tasks : Inherits CCProxy
 
             If projectTasks = "1" Then
                 _html.Append(GetAssignedProjectActivities(inBasketViewMode, userID, outDom))
+
+                If CCO.XML.HasFault(outDom) Then
+                    Return
+                End If
             End If
 
             If actionTasks = "1" Then
                 _html.Append(GetAssignedActionItems(inBasketViewMode, userID, outDom))
+
+                If CCO.XML.HasFault(outDom) Then
+                    Return
+                End If
             End If
 
             _html.Append("</table>")
@@ -377,7 +385,7 @@ Public Class Tasks : Inherits CCProxy
 
         activityItem = activitySearchResults.apply
 
-        If activityItem.isError Then
+        If activityItem.isError And Not activityItem.isEmpty Then
             CCO.XML.SetErrorMessage(responseDom, 2, activityItem.getErrorDetail, activityItem.getErrorString)
         Else
             sb = New System.Text.StringBuilder
@@ -619,7 +627,7 @@ Public Class Tasks : Inherits CCProxy
                         sb.Append("<td><![CDATA[" & thisRow.getProperty("created_on").Substring(0, 10) & "]]></td>")
                         sb.Append("<td><![CDATA[" & thisRow.getProperty("milestone_due_date") & "]]></td>")
                         sb.Append("<td><![CDATA[]]></td>")
-                        sb.Append("<userdata key=""actionSourceName""   value=""" & sourceName & """ />")
+                        sb.Append("<userdata key=""actionSourceName""   value=""" & preserveTags(sourceName) & """ />")
                         sb.Append("<userdata key=""actionSourceType""   value=""" & sourceType & """ />")
                         sb.Append("<userdata key=""actionSourceID""     value=""" & sourceID & """ />")
                         sb.Append("<userdata key=""assignmentType""     value=""action"" />")
@@ -639,14 +647,14 @@ Public Class Tasks : Inherits CCProxy
 
     Private Function preserveTags(ByVal str As String) As String
         If Not str Is Nothing Then
-            str = str.Replace("&", "&amp;")
+            str = str.Replace("&", "&amp;").Replace("""", "&quot;").Replace("<", "&lt;").Replace(">", "&gt;")
         End If
         Return (str)
     End Function
 
     Private Function checkKeyedName(ByVal keyed_name As String, ByVal id As String) As String
 
-        If keyed_name.Length = 32 Then
+        If keyed_name IsNot Nothing AndAlso keyed_name.Length = 32 Then
             If keyed_name = id Then
                 Return ("")
             End If
@@ -654,6 +662,7 @@ Public Class Tasks : Inherits CCProxy
             Return (keyed_name)
         End If
 
+        Return (keyed_name)
     End Function
 
     Private Function GetAssignedWorkflowActivities(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument) As String
