@@ -293,6 +293,7 @@ Public Class Cache
            rs = InnDatabase.ExecuteSelect(sCommand)
 
            If rs.Eof Then
+               rs.Close()
                Return 0
            End If
            If CType(rs.Item("is_cached"), String) = "0" Then
@@ -1039,8 +1040,8 @@ Public Class Cache
                For ifield = 0 To innRecords.FieldCount - 1
                    varElement.SetAttribute(LCase(innRecords.GetName(ifield)), CStr(innRecords.Item(ifield)))
                Next
-               innRecords.Close()
            End If
+           innRecords.Close()
 
            Return varElement
        End Function
@@ -1071,6 +1072,7 @@ Public Class Cache
            If Not innRecords.Eof Then
                returnValue = CType(innRecords.Item("related_id"), String)
            End If
+           innRecords.Close()
            Return returnValue
        End Function
 
@@ -1204,6 +1206,7 @@ Public Class Cache
                returnList.AppendChild(subelement)
                innRecords.MoveNext()
            Loop
+           innRecords.Close()
 
            Return returnList
        End Function
