@@ -46,7 +46,7 @@ Public Module Constants
     New Regex("^id$|^created_on$|" & _
     "^created_by_id$|^modified_on$|^modified_by_id$|^current_state$" & _
     "|^state$|^locked_by_id$|^is_current$|^major_rev$|^minor_rev$" & _
-    "|^is_released$|^not_lockable$|^permission_ad$|^managed_by_id$" & _
+    "|^is_released$|^not_lockable$|^permission_id$|^managed_by_id$" & _
     "|^owned_by_id$|^history_id$")
 
 
