@@ -420,11 +420,10 @@ Partial Public Class ExportImport
 				rsProp.MoveNext()
 			End While
 
+			If relNode.GetAttribute("type") = "View" Then
+				relNode.ParentNode.RemoveChild(relNode)
+			End If
 		Next
-
-		If relNode.GetAttribute("type") = "View" Then
-			relNode.ParentNode.RemoveChild(relNode)
-		End If
 
 		Dim retItem As XmlElement = MakeBorders(responseDom)
 		retItem.AppendChild(responseDom.ImportNode(resultItem, True))
@@ -980,7 +979,7 @@ Partial Public Class ExportImport
 						aValue = "'" & DB.EscapeString(rsProd.Item(strName)) & "'"
 					End If
 
-					whereStr = whereStr & strName & "='" & DB.EscapeString(aValue) & "' and "
+					whereStr = whereStr & strName & "=" & aValue & " and "
 				Else
 					aValue = strName
 				End If
@@ -1011,7 +1010,7 @@ Partial Public Class ExportImport
 			SQLs.Add(insertStr)
 		End If
 
-		If copiedItemType = "File" Then
+		If copiedItemType = "File" AndAlso Split(CType(dictIDs.Item(itemID), String), ",")(0) = newID Then
 			AddFileToClone(itemID, newID, responseDom)
 			If HasFault(responseDom, False) Then
 				SetErrorMessage(responseDom, -1, GetFaultDetails(responseDom), GetFaultString(responseDom))
@@ -1056,7 +1055,7 @@ Partial Public Class ExportImport
 
 		End If
 
-		resultID = newID
+		resultID = Split(CType(dictIDs.Item(itemID), String), ",")(0)
 
 	End Sub
 #End Region
@@ -1088,6 +1087,7 @@ Partial Public Class ExportImport
 		If rs.Eof Then
 			strNTring = CCO.ErrorLookup.Lookup("AddFileToClone_FailedToFindVault", filename)
 			SetErrorMessage(errorDom, 1, strNTring, "Vault for the File " & filename & " not found")
+			rs.Close()
 			Exit Sub
 		Else
 			vaulturl = CType(rs.Item("vault_url"), String)
@@ -1351,6 +1351,18 @@ Partial Public Class ExportImport
 			item_TypeName = item_TypeElm.GetAttribute("name")
 		End If
 
+		If expandItemTypeID = "" Then
+			Dim whereDom As XmlDocument = CreateXMLDocument()
+			whereDom.LoadXml("<Item select='id' />")
+			whereDom.DocumentElement.SetAttribute("type", item_TypeName)
+			whereDom.DocumentElement.SetAttribute("where", expandItemWhere)
+			GetItem(whereDom, outDom)
+			If HasFault(outDom, False) Then
+				Exit Sub
+			End If
+			expandItemTypeID = CType(outDom.SelectSingleNode("//Item"), XmlElement).GetAttribute("id")
+		End If
+
 		Call outDom.LoadXml("<AML/>")
 		' Put all export items into AML
 		Dim fileItem As XmlDocument = CreateXMLDocument()
@@ -1572,6 +1584,7 @@ Partial Public Class ExportImport
 					If data_type = "item" Then
 						itemLookup = Me.GetItemTypeFromCache(AMLitemType, "name")
 						item_propertiesList = GetPropertiesFromCache(itemLookup.GetAttribute("id"))
+						RelDefaultType = ""
 
 						For Each item_Property In item_propertiesList
 							If item_Property.GetAttribute("is_required") = "1" Or item_Property.GetAttribute("is_keyed") = "1" Then
