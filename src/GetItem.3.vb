@@ -72,7 +72,7 @@ Partial Public Class GetItem
         If itemtype_node.GetAttribute("implementation_type") = "polymorphic" AndAlso poly_query_node.GetAttribute("id") <> "" Then
             Dim poly_itemtype As String = poly_query_node.GetAttribute("type")
             If poly_itemtype.Length = 0 Then
-                Exit Sub
+                poly_itemtype = itemtype_node.GetAttribute("name")
             End If
             Dim poly_id As String = poly_query_node.GetAttribute("id")
             Dim poly_itemtype_node As XmlElement = CCO.Cache.GetItemTypeFromCache(poly_itemtype, "name")
@@ -213,7 +213,7 @@ Partial Public Class GetItem
                                 End If
                                 If curLevel <> -1 Then 'handle related items
                                     Dim selectByProp() As String = Split(selectByConfigPath(i), "/", 2)
-                                    If selectByProp.Length > 0 Then
+                                    If selectByProp.Length > 1 Then
                                         relaShipSubscribedPropsByConfigPath.Add(IndexSelectByPropId(CType(i, Short)), selectByProp(1))
                                     End If
                                 Else    'relationships 
@@ -556,6 +556,7 @@ Partial Public Class GetItem
                 End If
                 faildetail = "GetItemEx: No items of type '" & cur_itemtype & "' found (2) using the criteria: " & vbNewLine & query_node.OuterXml & vbNewLine
                 SetErrorMessage(outDom, 0, failmsg, faildetail)
+                rs.Close()
                 Exit Sub
             End If
 
@@ -570,6 +571,7 @@ Partial Public Class GetItem
             '
             ' Enumerate rows in Rowset
             '
+            Try
             Do Until rs.Eof
 
                 cur_item_id = ""
@@ -697,6 +699,7 @@ exitCalculation:
                                                     If Not res.Eof Then
                                                         col_Elem.SetAttribute("keyed_name", CStr(res(0)))
                                                     End If
+                                                    res.Close()
 
                                                 End If
                                             End If
@@ -774,7 +777,7 @@ exitCalculation:
                                                                         Dim relaSubscribedProps As String = ""
                                                                         If IndexSelectByPropId.Count > 0 Then
                                                                             For Each configPath As String In IndexSelectByPropId.Keys
-                                                                                Dim selectPropsCollection As String = CStr(IndexSelectByPropId(configPath))
+                                                                                Dim selectPropsCollection As String = CStr(IndexSelectByPropId(CShort(configPath)))
 
                                                                                 If selectPropsCollection.Length > 0 Then
                                                                                     If relaSubscribedProps.Length > 0 Then relaSubscribedProps &= "|"
@@ -868,6 +871,7 @@ exitCalculation:
                                                             Dim type_rs As InnovatorDataSet = inndb.ExecuteSelect(sql.ToString)
                                                             If Not type_rs.Eof AndAlso col_name <> "source_id" AndAlso col_name <> "permission_id" Then
                                                                 Dim relItemtype As String = type_rs(0).ToString()
+                                                                type_rs.Close()
                                                                 Dim relcurLevel As Integer = curLevel + 1
                                                                 If Not is_export AndAlso curLevel > -1 Then ' For the root and related items, we need to set rellelvl to actual curLevel.
                                                                     relcurLevel = curLevel
@@ -933,6 +937,7 @@ exitCalculation:
                                                                             itemXml.LoadXml("<Empty />")
                                                                             criteria_Renamed = itemXml.CreateElement("Item")
                                                                             criteria_Renamed.SetAttribute("type", type_rs(0).ToString)
+                                                                            type_rs.Close()
                                                                             criteria_Renamed.SetAttribute("id", CStr(data))
                                                                             criteria_Renamed.SetAttribute("export", export_Renamed)
 
@@ -952,6 +957,7 @@ exitCalculation:
                                                                                 col_Elem.AppendChild(col_Elem.OwnerDocument.ImportNode(newItemNode2, True))
                                                                             End If
                                                                         Else
+                                                                            type_rs.Close()
                                                                             col_Elem.InnerText = CStr(data)
                                                                         End If
                                                                     Else
@@ -999,6 +1005,8 @@ exitCalculation:
                                                                         End If
                                                                     End If
                                                                 End If
+                                                            Else
+                                                                type_rs.Close()
                                                             End If
                                                         End If
                                                     End If
@@ -1095,7 +1103,9 @@ exitCalculation:
                             sql.Append(relative_itemtype)
                             sql.Append("')")
                             sql.Append(" AND name='source_id'")
-                            ioResult = Not inndb.ExecuteSelect(sql.ToString).Eof
+                            Dim io_rs As InnovatorDataSet = inndb.ExecuteSelect(sql.ToString)
+                            ioResult = Not io_rs.Eof
+                            io_rs.Close()
                             ' Do not serialize relationship item if it points on Item
                             If IsNothing(query_node.SelectSingleNode("Relationships/Item[@action = 'exclude' and @type='" & relative_itemtype & "']")) Then
                                 If ioResult Then
@@ -1114,8 +1124,8 @@ exitCalculation:
                                         If IndexSelectByPropId.Count > 0 Then
                                             For Each iPropName As String In IndexSelectByPropId.Keys
                                                 Dim relaSelect As String = CStr(IndexSelectByPropId(CShort(iPropName)))
-                                                If relaShipSubscribedPropsByConfigPath.Contains(iPropName) Then
-                                                    select_props = CStr(relaShipSubscribedPropsByConfigPath(iPropName))
+                                                If relaShipSubscribedPropsByConfigPath.Contains(relaSelect) Then
+                                                    select_props = CStr(relaShipSubscribedPropsByConfigPath(relaSelect))
                                                 End If
                                                 If relaSelect.Length > 0 AndAlso relaSelect.IndexOf("/") > -1 AndAlso Split(relaSelect, "/")(0) = relative_itemtype Then
                                                     If subpath.Length > 0 Then
@@ -1222,6 +1232,9 @@ exitCalculation:
                 End If
                 rs.MoveNext()
             Loop
+            Finally
+                rs.Close()
+            End Try
 
             'Add generation and total info to the policy result
             If curLevel = -1 Then
@@ -1338,9 +1351,9 @@ exitCalculation:
                                     ' Update the style attribute to change the background
                                     ' color to gray if the value of the condition attribute
                                     ' was not found as a Key in the List object
-                                    Dim cur_value_mod As String = Replace(cur_value, """", "&quot;")
+                                    Dim cur_value_mod As String = ToXPathLiteral(cur_value)
 
-                                    If list_node.SelectSingleNode("Value[@value=" & Chr(34) & cur_value_mod & Chr(34) & "]") Is Nothing Then
+                                    If list_node.SelectSingleNode("Value[@value=" & cur_value_mod & "]") Is Nothing Then
                                         'set color only if value not in list
                                         CCO.Utilities.SetPropertyStyle(cur_style, cur_prop_name, "color", "#b0b0b0")
                                         CCO.Utilities.SetPropertyStyle(cur_style, cur_prop_name, "font-family", "Arial")
@@ -1368,5 +1381,11 @@ exitCalculation:
         End If
 
     End Sub
+
+    Private Shared Function ToXPathLiteral(ByVal value As String) As String
+        If value.IndexOf("""") = -1 Then Return """" & value & """"
+        If value.IndexOf("'") = -1 Then Return "'" & value & "'"
+        Return "concat(""" & Replace(value, """", """,'""',""") & """)"
+    End Function
 
 End Class
