@@ -7,6 +7,7 @@ Imports System.Web
 Imports System.Text
 Imports System.Collections
 Imports System.Globalization
+Imports System.Security
 Imports System.Text.RegularExpressions
 
 #End Region
@@ -129,9 +130,9 @@ Partial Public Class GetItem
        sb.Append("'><")
        sb.Append(foreignPropName)
        sb.Append(" condition='")
-       sb.Append(proper_oper)
+       sb.Append(SecurityElement.Escape(proper_oper))
        sb.Append("'>")
-       sb.Append(newPropertyValue)
+       sb.Append(SecurityElement.Escape(newPropertyValue))
        sb.Append("</")
        sb.Append(foreignPropName)
        sb.Append(">")
@@ -228,7 +229,8 @@ Partial Public Class GetItem
            propName, proper_oper, InnDatabase.ConvertDotNetDateToSqlDate(parseToDate(sValueFrom, pattern)),
            InnDatabase.ConvertDotNetDateToSqlDate(parseToDate(sValueTo, pattern)))
        Else
-        subcondition = propName + " " + proper_oper + " " + newPropertyValue
+        Dim bParts As String() = Regex.Split(newPropertyValue, "\s+and\s+(?=(?:[^']*'[^']*')*[^']*$)", RegexOptions.IgnoreCase)
+        subcondition = propName + " " + proper_oper + " " + FormatSqlValue(bParts(0), propDataType) + " AND " + FormatSqlValue(bParts(1), propDataType)
        End If
       ElseIf (proper_oper = "like" OrElse proper_oper = "not like") Then
        If (propDataType = "date") Then
@@ -261,7 +263,7 @@ Partial Public Class GetItem
        ElseIf (propDataType = "date") Then
         subcondition = String.Format("{0}!={1}", propName, InnDatabase.ConvertDotNetDateToSqlDate(parseToDate(newPropertyValue, pattern)))
        Else
-        subcondition = propName + "!=" + newPropertyValue
+        subcondition = propName + "!=" + FormatSqlValue(newPropertyValue, propDataType)
        End If
       ElseIf (proper_oper = "lt" OrElse proper_oper = "le" OrElse proper_oper = "gt" OrElse proper_oper = "ge") Then
        Dim lcase_prop_oper As String
@@ -283,7 +285,7 @@ Partial Public Class GetItem
         subcondition = String.Format("{0} {1} {2}",
            propName, lcase_prop_oper, InnDatabase.ConvertDotNetDateToSqlDate(parseToDate(newPropertyValue, pattern)))
        Else
-        subcondition = propName + lcase_prop_oper + newPropertyValue
+        subcondition = propName + lcase_prop_oper + FormatSqlValue(newPropertyValue, propDataType)
        End If
       ElseIf (proper_oper = "in" OrElse proper_oper = "not in") Then
        subcondition = propName + " " + proper_oper + " (" + newPropertyValue + ")"
@@ -307,6 +309,15 @@ Partial Public Class GetItem
    condition = "(" & condition & ")"
   End If
   Return condition
+ End Function
+
+ Private Function FormatSqlValue(ByVal value As String, ByVal propDataType As String) As String
+  value = Trim(value)
+  If value.Length >= 2 AndAlso value.StartsWith("'") AndAlso value.EndsWith("'") Then value = value.Substring(1, value.Length - 2).Replace("''", "'")
+  If (propDataType = "integer") Then Return Convert.ToInt64(value).ToString(CultureInfo.InvariantCulture)
+  If (propDataType = "float") Then Return Convert.ToDouble(value).ToString(CultureInfo.InvariantCulture)
+  If (propDataType = "decimal") Then Return Convert.ToDecimal(value).ToString(CultureInfo.InvariantCulture)
+  Return "'" + Replace(value, "'", "''") + "'"
  End Function
 
 
