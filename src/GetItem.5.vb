@@ -336,7 +336,7 @@ Partial Public Class GetItem
                             rsItemTypes = Cnn.ExecuteSelect("SELECT id, instance_data FROM ItemType")
                         End If
 
-                        sSQL = " SELECT source_id FROM " & row.GetAttribute("instance_data") & " WHERE related_id = '" & sCanonicalItemID.Replace("'", "''") & "'"
+                        sSQL = " SELECT source_id FROM " & InnDatabase.GetTableName(row.GetAttribute("instance_data")) & " WHERE related_id = '" & sCanonicalItemID.Replace("'", "''") & "'"
                         Dim r As InnovatorDataSet = Cnn.ExecuteSelect(sSQL)
                         If Not (r.Eof) Then
                             sSourceID = CType(r("source_id"), String)
@@ -359,6 +359,8 @@ Partial Public Class GetItem
                                 End If
                                 rsItemTypes.MoveNext()
                             End While
+                            rsItemTypes.Close()
+                            rsItemTypes = Nothing
                             r.Close()
                         End If
                     End If
@@ -622,6 +624,7 @@ Partial Public Class GetItem
 
         sGenerationID = irs(0, "").ToString
         itemTypeNode = GetItemTypeFromCache(sItemTypeID, "id")
+        sItemTypeName = itemTypeNode.GetAttribute("name")
         sOrderBy = itemTypeNode.GetAttribute("order_by")
 
         sSQLW.Remove(0, sSQLW.Length)
