@@ -597,7 +597,9 @@ TheEndL:
         ' The result comes back flat. The top item is found by its original id and its descendants
         ' are nested under it below.
         itemResponse = DirectCast(resElem.SelectSingleNode("Item[@id='" & itemId & "']"), XmlElement)
-        GetItemConfig2_composeAML(resElem, itemResponse, all_items, repeatPropName, 1, itemId)
+        If Not IsNothing(itemResponse) Then
+            GetItemConfig2_composeAML(resElem, itemResponse, all_items, repeatPropName, 1, itemId)
+        End If
 
         'Do onAfterMethod event
         tmpDom = CreateXMLDocument()
