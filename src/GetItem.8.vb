@@ -201,7 +201,7 @@ Partial Public Class GetItem
         'create Borders for outDom
         borders = borders.AppendChild(outDom.CreateElement("Item"))
         borders.SetAttribute("id", lParentID)
-        borders.SetAttribute("type", lItemTypeIN)
+        borders.SetAttribute("type", lItemType.GetAttribute("name"))
         borders.SetAttribute("typeId", lItemID)
 
         'start recursion
@@ -317,10 +317,11 @@ Partial Public Class GetItem
 
                         'recurse
                         If Not getItemsForStructureBrowser_recurse(lId, lType, lRelItem, IDs, outDom) Then
+                            lDataSet.Close()
                             Return False
                         End If
                     Else
-                        If Not IDs.Item(lId).ToString.IndexOf(lId) <> -1 Then 'do not recourse if input itemid is already in this parenthash id, avoiding loop in struct
+                        If Not IDs.Item(lId).ToString.IndexOf(parentID) <> -1 Then 'do not recourse if current parentid is already in this parenthash id, avoiding loop in struct
 
                             commaSepListOfIDs = IDs.Item(lId).ToString & "," & parentID
                             'there is nothing added to hash as it is already present
@@ -328,6 +329,7 @@ Partial Public Class GetItem
 
                             'hash related ids and parent ids for recursion
                             If Not getItemsForStructureBrowser_recurse(lId, lType, lRelItem, IDs, outDom) Then
+                                lDataSet.Close()
                                 Return False
                             End If
 
@@ -335,6 +337,7 @@ Partial Public Class GetItem
                     End If
                     lDataSet.MoveNext()
                 End While
+                lDataSet.Close()
             End If
 
         Next
