@@ -299,7 +299,7 @@ Partial Public Class GetItem
 						fc_data_type = foreign_prop.GetAttribute("data_type")
 						fc_pdatasrcid = foreign_prop.GetAttribute("data_source")
 						ftnode = Me.GetItemTypeFromCache(fc_tyid, "id")
-						fc_tbname = InnDatabase.GetTableName(ftnode.GetAttribute("instance_data"))
+						fc_tbname = If(ftnode Is Nothing, "", InnDatabase.GetTableName(ftnode.GetAttribute("instance_data")))
 						fc_tbid = i.ToString
 						If tblnames.Contains(fc_tbname & "_" & prop_pdatasrcid) Then fc_tbid = tblnames.Item(fc_tbname & "_" & prop_pdatasrcid).ToString
 						If Not (ftnode Is Nothing) Then
@@ -385,7 +385,7 @@ Partial Public Class GetItem
 						dataSource = fetchedProp.GetAttribute("data_source")
 						If dataSource.Length > 0 Then
 							itemtype = Me.GetItemTypeFromCache(dataSource, "id")
-							it_tbname = InnDatabase.GetTableName(itemtype.GetAttribute("instance_data"))
+							it_tbname = If(itemtype Is Nothing, "", InnDatabase.GetTableName(itemtype.GetAttribute("instance_data")))
 
 							itName = i.ToString
 
