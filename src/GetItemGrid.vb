@@ -418,6 +418,7 @@ Public Class GetItemGrid
                 If itemTypeElement Is Nothing Then
                     detailedErrorMessage = CCO.ErrorLookup.Lookup("PopulateRelationshipsTable_ItemTypeWithIDNotFound", typeSource)
                     SetErrorMessage(outDom, 3, detailedErrorMessage, "GetItemTypeFromCache of " & typeSource & " returned Nothing")
+                    ds.Close()
                     Return
                 End If
                 resultTypeName = itemTypeElement.GetAttribute("name")
@@ -633,7 +634,15 @@ Public Class GetItemGrid
                         End If
                     ElseIf type = "list" Then
                         listContainer = CCO.Cache.GetListFromCache(typeSource, "id")
-                        Dim listItem As XmlNode = listContainer.SelectSingleNode("Value[@value='" + CurrentFieldName + "']/@label")
+                        Dim listItem As XmlNode = Nothing
+                        If Not IsNothing(listContainer) Then
+                            For Each listValue As XmlElement In listContainer.SelectNodes("Value")
+                                If listValue.GetAttribute("value") = CurrentFieldName AndAlso listValue.HasAttribute("label") Then
+                                    listItem = listValue.GetAttributeNode("label")
+                                    Exit For
+                                End If
+                            Next
+                        End If
                         If Not IsNothing(listItem) Then
                             label = listItem.Value
                         End If
@@ -665,7 +674,7 @@ Public Class GetItemGrid
                         End If
                     ElseIf type = "image" Then
                         If label <> "" Then
-                            label = "<img src='" + label + "' />"
+                            label = "<img src='" + Replace(HtmlEncode(label), "'", "&#39;") + "' />"
                         End If
                     End If
 
@@ -681,6 +690,8 @@ Public Class GetItemGrid
 
                     If label = "" Then
                         label = "&nbsp;"
+                    ElseIf type <> "boolean" And type <> "image" Then
+                        label = HtmlEncode(label)
                     End If
                     colProps.Append("<td>")
                     colProps.Append(label)
@@ -865,7 +876,7 @@ Public Class GetItemGrid
         gridPropValRow = outDom.CreateElement("td")
         gridPropValRow.SetAttribute("align", "right")
         valueCell = outDom.CreateElement("td")
-        gridPropValRow.SetAttribute("align", "left")
+        valueCell.SetAttribute("align", "left")
         gridPropRow.AppendChild(gridPropValRow)
         gridPropRow.AppendChild(valueCell)
         listContainer = outDom.CreateElement("list")
@@ -1173,6 +1184,8 @@ Public Class GetItemGrid
                 End While
                 ds.Close()
                 newTabElm.AppendChild(exclusionsElm)
+            Else
+                ds.Close()
             End If
         Next newTabElm
 
