@@ -665,7 +665,7 @@ Public Class InnovatorSQLServerDatabase
                 sequenceTable = db.GetTableName("Sequence")
                 errorMessage = " SELECT id, current_value, step, " & _
                     " pad_to, pad_with, prefix, suffix " & _
-                    " FROM " & sequenceTable & " WHERE " & _
+                    " FROM " & sequenceTable & " WITH (UPDLOCK) WHERE " & _
                     criteriaType & "='" & Replace(sequenceID, "'", "''") & "'"
                 'lock the row until end of the transaction
                 rs = db.ExecuteQuery(errorMessage)
@@ -698,6 +698,9 @@ Public Class InnovatorSQLServerDatabase
                         result = padWith & result
                     Next
                     result = prefix & result & suffix
+                Else
+                    db.CommitTransaction()
+                    db.CloseConnection()
                 End If
             Catch ex As Exception
                 ' Both the sequence connection and this object's own transaction are rolled back

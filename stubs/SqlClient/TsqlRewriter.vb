@@ -196,7 +196,7 @@ Namespace Global.System.Data.SqlClient
             Return New Tok(TokKind.Word, text)
         End Function
 
-        ' token rules: isnull -> coalesce, "++" -> "+", dbo. prefix, INFORMATION_SCHEMA.TABLES, PostgreSQL-only reserved words
+        ' token rules: isnull -> coalesce, "++" -> "+", dbo. prefix, WITH (UPDLOCK), INFORMATION_SCHEMA.TABLES, PostgreSQL-only reserved words
         Private Function TokenRules(t As List(Of Tok)) As List(Of Tok)
             Dim o As New List(Of Tok)
             For i As Integer = 0 To t.Count - 1
@@ -214,6 +214,10 @@ Namespace Global.System.Data.SqlClient
                 ElseIf k.Iz("INFORMATION_SCHEMA") AndAlso nx IsNot Nothing AndAlso nx.Kind = TokKind.Dot AndAlso i + 2 < t.Count AndAlso t(i + 2).Iz("TABLES") Then
                     o.Add(New Tok(TokKind.Word, "tsql.information_schema_tables", k.Sp))
                     i += 2
+                    Continue For
+                ElseIf k.Iz("WITH") AndAlso nx IsNot Nothing AndAlso nx.Kind = TokKind.LParen AndAlso i + 3 < t.Count AndAlso t(i + 2).Iz("UPDLOCK") AndAlso t(i + 3).Kind = TokKind.RParen Then
+                    ' table hint: a Serializable transaction's plain SELECT already takes FOR UPDATE
+                    i += 3
                     Continue For
                 ElseIf k.Kind = TokKind.Word AndAlso Array.IndexOf(pgOnlyReserved, k.Up) >= 0 Then
                     k = QIdent(k.Text, k.Sp)
