@@ -117,6 +117,9 @@ Public Class LifeCycle
 		resultSet = database.ExecuteSelect(selectQuery)
 		'check
 		outBorderItems = Me.MakeBorders(outDom)
+		If resultSet.Eof Then
+			resultSet.Close()
+		End If
 
 		If Not resultSet.Eof Then
 			transitionItem = CreateXMLDocument()
@@ -269,6 +272,7 @@ Public Class LifeCycle
 			If CCO.XML.HasFault(transitionItem, False) Then
 				errorMessage = CCO.ErrorLookup.Lookup("PromoteItem_FailedGetItemWithIDDetail", itemTypeName, itemID, Me.GetFaultDetails(transitionItem))
 				CCO.XML.SetErrorMessage(outDom, 11, errorMessage, "LifeCycle: PromoteItem: " & Me.GetFaultString(transitionItem))
+				resultSet.Close()
 				Exit Sub
 			End If
 			inItem = CCO.XML.GetResponseItem(transitionItem)
@@ -278,6 +282,7 @@ Public Class LifeCycle
 			If isLocked Then
 				errorMessage = CCO.ErrorLookup.Lookup("PromoteItem_PromoteFailedItemLocked", itemTypeName, itemID)
 				CCO.XML.SetErrorMessage(outDom, 8, errorMessage, "LifeCycle: PromoteItem: " & itemTypeName & "(" & itemID & ") is locked")
+				resultSet.Close()
 				Exit Sub
 			End If
 
@@ -285,6 +290,7 @@ Public Class LifeCycle
 			If (resultSet.IsNull("current_state")) Then
 				detailMessage = CCO.ErrorLookup.Lookup("PromoteItem_InternalErrorCurrentStateNull")
 				Me.SetErrorMessage(outDom, 9, detailMessage, "LifeCycle: PromoteItem: " & itemTypeName & "(" & itemID & ") has null current_state")
+				resultSet.Close()
 				Exit Sub
 			End If
 			itemState = CStr(resultSet.Item("current_state"))
@@ -511,8 +517,8 @@ Public Class LifeCycle
 					'Now get the current item from DB
 					Me.GetSingleItem(itemTypeName, itemID, fetchCurrentItem)
 					If Me.HasFault(fetchCurrentItem, False) Then
-						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(outDom))
-						Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(outDom))
+						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(fetchCurrentItem))
+						Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(fetchCurrentItem))
 						Exit Sub
 					End If
 
@@ -534,6 +540,7 @@ Public Class LifeCycle
 				pdataSet = database.ExecuteSelect(selectQuery)
 				' Didn't find a start state for the current item? Then set a default lifecycle, if exists
 				If (pdataSet.Eof) Then
+					pdataSet.Close()
 					Me.SetDefaultLifecycle_internal(transitionItem, fetchCurrentItem, False)
 					If Me.HasFault(fetchCurrentItem, True) Then
 						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_SetDefaultLifeCycleFailed", itemTypeName, itemID, Me.GetFaultDetails(fetchCurrentItem))
@@ -545,8 +552,8 @@ Public Class LifeCycle
 						'Now get the current item from DB
 						Me.GetSingleItem(itemTypeName, itemID, fetchCurrentItem)
 						If Me.HasFault(fetchCurrentItem, False) Then
-							errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(outDom))
-							Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(outDom))
+							errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(fetchCurrentItem))
+							Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(fetchCurrentItem))
 							Exit Sub
 						End If
 
@@ -558,6 +565,7 @@ Public Class LifeCycle
 					If (Not Me.SetItemState(itemType_InstanceTable, itemTypeName, itemID, "", CStr(pdataSet.Item("id")), fetchCurrentItem, False, False)) Then
 						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_SetItemStateFailed", itemTypeName, itemID, Me.GetFaultDetails(fetchCurrentItem))
 						Me.SetErrorMessage(outDom, 6, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(fetchCurrentItem))
+						pdataSet.Close()
 						Exit Sub
 					End If
 					pdataSet.Close()
@@ -565,8 +573,8 @@ Public Class LifeCycle
 					'Now get the current item from DB
 					Me.GetSingleItem(itemTypeName, itemID, fetchCurrentItem)
 					If Me.HasFault(fetchCurrentItem, False) Then
-						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(outDom))
-						Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(outDom))
+						errMessage = CCO.ErrorLookup.Lookup("ResetLifecycle_FailedGetItemDetail", itemTypeName, Me.GetFaultDetails(fetchCurrentItem))
+						Me.SetErrorMessage(outDom, 9, errMessage, "LifeCycle: ResetLifecycle: " & Me.GetFaultString(fetchCurrentItem))
 						Exit Sub
 					End If
 					inItem = Me.GetResponseItem(fetchCurrentItem)
@@ -698,6 +706,7 @@ Public Class LifeCycle
 		If (resultSet.Eof) Then
 			errorMessage = CCO.ErrorLookup.Lookup("SetDefaultLifecycle_internal_startStatenotFound", itemType_name)
 			Me.SetErrorMessage(outDom, 6, errorMessage, "LifeCycle: SetDefaultLifecycle_internal: Start State for Life Cycle of """ & itemType_name & """ not found")
+			resultSet.Close()
 			Exit Sub
 		End If
 
@@ -869,12 +878,14 @@ Public Class LifeCycle
 					CDate(dSet.Item("effective_date")) < CDate(dSet.Item("release_date")) _
 					OrElse _
 					dSet.IsNull("release_date") AndAlso CDate(dSet.Item("effective_date")) < Date.Today() Then
+					dSet.Close()
 					status = False
 					detailMessage = CCO.ErrorLookup.Lookup("SetItemState_EffectiveDatePropInvalid", itemTypeName)
 					Me.SetErrorMessage(outDom, 6, detailMessage, "LifeCycle: SetItemState: Effective date is less than today")
 					Return status
 				End If
 			End If
+			dSet.Close()
 			TodayString = InnDatabase.ConvertDotNetDateToSqlDate(System.DateTime.Now)
 			selectQuery = selectQuery & _
 				String.Format(", release_date=CASE WHEN release_date IS NULL THEN {0} ELSE release_date END", _
@@ -917,6 +928,7 @@ Public Class LifeCycle
 						" AND related_id IS NOT NULL AND behavior!='hard_fixed' AND behavior!='hard_float')"
 					dSet = database.ExecuteSelect(selectQuery)
 					If Not dSet.Eof Then
+						dSet.Close()
 						If setItemBehaviorValue = "float" Or setItemBehaviorValue = "hard_float" Then
 							relatedItemType_ID = rel_type.GetAttribute("related_itemtype_name")
 							If (relatedItemType_ID <> "") Then
@@ -924,6 +936,7 @@ Public Class LifeCycle
 								If (relatedItemType Is Nothing) Then
 									errMessage = CCO.ErrorLookup.Lookup("SetItemState_FailedGetRelatedItemType", relatedItemType_ID, itemTypeName)
 									Me.SetErrorMessage(outDom, 2, errMessage, "LifeCycle: SetItemState: GetItemTypeFromCache of " & relatedItemType_ID & " returned Nothing.")
+									status = False
 									Return status
 								Else
 									If relatedItemType.GetAttribute("is_relationship") = "0" And relatedItemType.GetAttribute("is_versionable") = "1" Then
@@ -955,6 +968,8 @@ Public Class LifeCycle
 													" WHERE source_id='" & escapedItemID & "' " & _
 													"   AND behavior!='hard_fixed' AND behavior!='hard_float'"
 						database.ExecuteSQL(selectQuery)
+					Else
+						dSet.Close()
 					End If
 				End If
 			Next
@@ -968,6 +983,7 @@ Public Class LifeCycle
 			If Not CCO.Transaction.TransactionAddPromoteEmail(newStateID, "", emailMsg) Then
 				detailMessage = CCO.ErrorLookup.Lookup("SetItemState_FailedGetItemTypeDetail", itemTypeName, Me.GetFaultDetails(outDom))
 				Me.SetErrorMessage(outDom, 5, detailMessage, "LifeCycle: SetItemState: " & Me.GetFaultDetails(outDom))
+				Return False
 			End If
 		End If
 
