@@ -42,7 +42,7 @@ Public Class Log
         ElseIf (outputDevice = "Log File") Then
             logWriterInstance = New FileLogWriter(parentInnovator, loggingSession)
         Else
-            Throw New InnovatorException("Alert", 1, "Output Device """ & outputDevice & """ is not supported." & "\n" & "The only supported devices are ""Innovator"" and ""Log File""")
+            Throw New InnovatorException("Alert", 1, "Output Device """ & outputDevice & """ is not supported." & vbNewLine & "The only supported devices are ""Innovator"" and ""Log File""")
         End If
 
     End Sub
@@ -170,7 +170,7 @@ Public Class FileLogWriter
         If Not IsFileNameIsValid(FileName) Then
             Throw New InnovatorException("Alert", 1, "LoggingSession """ & FileName & """ is corrupted: log_files is empty")
         Else
-            LogFilePath = BuildFilePath(FileName)
+            LogFilePath = BuildFilePath(ReplaceBadSymbols(FileName))
             Append2Log = (loggingSession.getProperty("append_log") = "1")
         End If
     End Sub
@@ -217,9 +217,12 @@ Public Class FileLogWriter
         Dim sw As StreamWriter = New StreamWriter(LogFilePath, Append2Log)
 
         'Write the log info
-        sw.Write(logStr)
-        sw.Flush()
-        sw.Close()
+        Try
+            sw.Write(logStr)
+            sw.Flush()
+        Finally
+            sw.Close()
+        End Try
         sw = Nothing
     End Sub
 
