@@ -122,7 +122,7 @@ Public Class RunMassChange
 						If (xpath.IndexOf("/") = -1) Then
 							xpath = "."
 						Else
-							xpath = Microsoft.VisualBasic.Left(xpath, xpath.LastIndexOf("/"))
+							xpath = Microsoft.VisualBasic.Right(xpath, xpath.Length - xpath.IndexOf("/") - 1)
 						End If
 						targetProperty = srcItem.SelectSingleNode(xpath)
 						relNode = targetProperty.SelectSingleNode("Relationships")
@@ -135,9 +135,9 @@ Public Class RunMassChange
 						relItem.SetAttribute("type", relItemType)
 						relItem.SetAttribute("id", CCO.Utilities.NewID)
 						relItem.SetAttribute("action", "add")
-						' Selects every relationship of that type under the target, not only the
-						' one just created.
-						targetItemsXPath = targetProperty.SelectNodes("Relationships/Item[@type='" & relItemType & "']")
+						' Selects only the relationship just created, not others of that type
+						' under the target.
+						targetItemsXPath = relItem.SelectNodes(".")
 						addCount += 1
 					End If
 				Else
