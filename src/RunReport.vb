@@ -80,8 +80,12 @@ Public Class RunReport
         Report_Itm_Elem = CCO.XML.GetResponseItem(outDom)
         report_item_type = CCO.XML.GetItemProperty(Report_Itm_Elem, "type")
         If report_item_type <> "generic" Then
-            typeId = CStr(upper_ItemElem.GetAttribute("typeId"))
-            If IsDBNull(typeId) Then
+            If IsNothing(upper_ItemElem) Then
+                typeId = ""
+            Else
+                typeId = CStr(upper_ItemElem.GetAttribute("typeId"))
+            End If
+            If typeId = "" Then
                 Dim Error_Lookup As String = CCO.ErrorLookup.Lookup("Main_RunReportFailed")
                 CCO.XML.SetErrorMessage(outDom, 4, Error_Lookup, _
                     "ServerMethods: Main: Run Report failed: invalid typeId for request item")
@@ -329,7 +333,7 @@ Public Class RunReport
         Dim exitCode As Integer
         Dim program_output As String
 
-        Dim process As New Process
+        Using process As New Process
         q = Chr(34)
         process.StartInfo.FileName = exe_path
         ' Order is xml, xsl, -o output. Each path is quoted so paths with spaces survive.
@@ -351,6 +355,7 @@ Public Class RunReport
         If exitCode <> 0 Then
             Throw New Exception(program_output)
         End If
+        End Using
         Dim strr As String
         strr = read_text(filename_out)
         Dim strDebug As String
