@@ -8,6 +8,7 @@ Public Class ServerConfig
 
   Protected Delegate Function CreateNewInstanceRT() As ServerConfig
   Protected Shared CachedInstanceKey As String = "CachedServerConfig"
+  Private Shared ReadOnly CacheLock As New Object()
 
   Public Shared Function GetServerConfig() As ServerConfig
     Try
@@ -22,9 +23,9 @@ Public Class ServerConfig
   ''' request that finds the cache empty.
   ''' </summary>
   Protected Shared Function GetServerConfig(ByVal CreateNewInstance As CreateNewInstanceRT) As ServerConfig
-    ' The cache check and the insert run under a lock on the current HttpContext. The Finally
+    ' The cache check and the insert run under a lock shared by all requests. The Finally
     ' releases it on every path, including a failed build.
-    Monitor.Enter(HttpContext.Current)
+    Monitor.Enter(CacheLock)
     Dim CurrentContext As HttpContext = HttpContext.Current
     Try
       Dim ConfigInstance As ServerConfig = DirectCast(CurrentContext.Cache.Get(CachedInstanceKey), ServerConfig)
@@ -41,7 +42,7 @@ Public Class ServerConfig
     Catch ex As Exception
       Throw ex
     Finally
-      Monitor.Exit(CurrentContext)
+      Monitor.Exit(CacheLock)
     End Try
   End Function
 
