@@ -183,13 +183,16 @@ Partial Public Class Transaction
     Dim curKey As Long
     Dim newState As String
     Dim TransitionId As String
+    Dim faultDetails As String = ""
 
     ' The output document is reused for every method. Each iteration checks it for a Fault right
     ' after ApplyMethod.
     outDom.LoadXml("<Item />")
 
     CCO.DB.InnDatabase = CCO.DB.GetDatabase
-    For Each curKey In transactionPostMethodsDict.Keys
+    Dim sortedKeys As New ArrayList(transactionPostMethodsDict.Keys)
+    sortedKeys.Sort()
+    For Each curKey In sortedKeys
       ' execute all methods and add produced E-Mails' info to common list
       inDom.LoadXml(CType(transactionPostMethodsDict.Item(curKey), String())(0))
       tmpItemToApply = inDom.SelectSingleNode("//Item")
@@ -203,6 +206,7 @@ Partial Public Class Transaction
       If Not IsNothing(outDom.SelectSingleNode("/Envelope/Body/Fault")) Then
         InnDatabase.RollbackTransaction()
         hasErrors = True
+        faultDetails = GetFaultDetails(outDom)
       Else
         InnDatabase.CommitTransaction()
         newState = CType(transactionPostMethodsDict.Item(curKey), String())(2)
@@ -211,7 +215,7 @@ Partial Public Class Transaction
         GetSingleItem(tmpItemToApply.GetAttribute("type"), tmpItemToApply.GetAttribute("id"), inDom)
 
         If Me.HasFault(inDom, False) Then
-          SendErrorAndStop("Alert", 1, "GetItem(" & tmpItemToApply.GetAttribute("ItemType") & "(" & tmpItemToApply.GetAttribute("id") & ") failed (" & GetFaultDetails(inDom) & ")")
+          SendErrorAndStop("Alert", 1, "GetItem(" & tmpItemToApply.GetAttribute("type") & "(" & tmpItemToApply.GetAttribute("id") & ") failed (" & GetFaultDetails(inDom) & ")")
           Exit Sub
         End If
         tmpItemToApply = GetResponseItem(inDom)
@@ -222,7 +226,7 @@ Partial Public Class Transaction
 
     Next
     If hasErrors Then
-      SendErrorAndStop("Alert", 1, GetFaultDetails(outDom))
+      SendErrorAndStop("Alert", 1, faultDetails)
     End If
     ' The queue is cleared so that calling this a second time runs nothing.
     transactionPostMethodsDict = Nothing
@@ -596,6 +600,7 @@ Partial Public Class Transaction
           Dim sql As String = " SELECT count(*) " & " FROM " & InnDatabase.GetTableName("ALLOWED_PERMISSION") & " WHERE source_id='" & Replace(sourceId, "'", "''") & "' AND is_default='1'"
           Dim rs As InnovatorDataSet = Db.ExecuteSelect(sql)
           Dim exist_count As Int64 = CType(rs(0), Int64)
+          rs.Close()
           If exist_count > 1 Then
             Dim messageErrorBrief As String
             messageErrorBrief = CCO.ErrorLookup.Lookup("TransactionCheckItemsRelationships_MoreDefPerm")
