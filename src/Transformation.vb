@@ -123,7 +123,7 @@ Public Class Transformation
 		  & " xmlns:msxsl='urn:schemas-microsoft-com:xslt'" _
 		  & " xmlns:aras='http://www.vendor.example' version='1.0'>" _
 		  & "<xsl:output method='text'/>" _
-		  & "<xsl:template match='" & matchName & "'>"
+		  & "<xsl:template match='" & matchName & "' xml:space='preserve'>"
 		xsltarg = ""
 		xsltclose = "</xsl:template></xsl:stylesheet>"
 
@@ -163,6 +163,10 @@ Public Class Transformation
 		Return stringResult
 	End Function
 
+	Private Function stage1escapedsubstfcn(ByVal val As String) As String
+		Return CCO.XML.Escape4XML(stage1substfcn(val))
+	End Function
+
 	Public Function Substitution1(ByVal body As String, ByRef doEscape4xml As Boolean, ByVal matchName As String, ByRef xmlDom As XmlElement) As String
 		CCO.Startup.debuglog("Substitution matchName=" + matchName, body)
 		CCO.Startup.debuglog("xmldom", xmlDom)
@@ -170,7 +174,7 @@ Public Class Transformation
 			body = CCO.XML.Escape4XML(body)
 			CCO.Startup.debuglog("Escape4XML", body)
 		End If
-		body = SubstitutionStage1(body)
+		body = SubstitutionStage(body, AddressOf stage1escapedsubstfcn)
 		CCO.Startup.debuglog("Stage1", body)
 		body = SubstitutionStage2(body, matchName, xmlDom)
 		CCO.Startup.debuglog("Stage2", body)
