@@ -751,6 +751,7 @@ Partial Public Class UpdateItem
 
         ids = innDB.ExecuteSelect(sql)
         If ids.Eof Then
+          ids.Close()
           errorResult = CCO.ErrorLookup.Lookup("UpdateItemEx_SpecificItemTypeGetFailed", itemTypeName)
           SetErrorMessage(responseDom, _
                           3, _
@@ -780,9 +781,11 @@ Partial Public Class UpdateItem
           dataCaseEntries.Remove("effective_date")
         End If
 
+        ids.Close()
         sql = String.Format("SELECT is_released FROM {0} where id='{1}'", innDB.GetTableName(itInstName), SqlQuote(itemID))
         ids = innDB.ExecuteSelect(sql)
         If ids.Eof Then
+          ids.Close()
           errorResult = CCO.ErrorLookup.Lookup("UpdateItemEx_SpecificItemTypeGetFailed", itemTypeName)
           SetErrorMessage(responseDom, _
                           3, _
@@ -797,6 +800,7 @@ Partial Public Class UpdateItem
           If (dataCaseEntries.Item("effective_date").ToString = "") Then
             dataCaseEntries.Item("effective_date") = DateTime.Now()
           ElseIf (newEffDate < DateTime.Today) Then
+            ids.Close()
             errorResult = CCO.ErrorLookup.Lookup("SetItemState_EffectiveDatePropInvalid", itemTypeName)
             SetErrorMessage(responseDom, _
                             27, _
@@ -805,6 +809,7 @@ Partial Public Class UpdateItem
             Return
           End If
         End If
+        ids.Close()
         ids = Nothing
 
       ElseIf searchLCChange Then
@@ -815,6 +820,7 @@ Partial Public Class UpdateItem
 
         ids = innDB.ExecuteSelect(sql)
         If ids.Eof Then
+          ids.Close()
           errorResult = CCO.ErrorLookup.Lookup("UpdateItemEx_SpecificItemTypeGetFailed", itemTypeName)
           SetErrorMessage(responseDom, _
                           3, _
@@ -843,6 +849,7 @@ Partial Public Class UpdateItem
             Not ids.IsNull("release_date") AndAlso newEffDate < CDate(ids("release_date")) _
             OrElse ids.IsNull("release_date") AndAlso newEffDate < DateTime.Today Then
 
+          ids.Close()
           errorResult = CCO.ErrorLookup.Lookup("SetItemState_EffectiveDatePropInvalid", itemTypeName)
           SetErrorMessage(responseDom, _
                           27, _
@@ -850,6 +857,7 @@ Partial Public Class UpdateItem
                           "UpdateItem: Invalid Effective Date")
           Return
         End If
+        ids.Close()
         ids = Nothing
       End If
     End If
@@ -1020,7 +1028,7 @@ Partial Public Class UpdateItem
 
   Private Sub BeforeItemTypeUpdate(ByRef ItemType As XmlElement, _
                                    ByVal itemID As String, _
-                                   ByVal makeVersionable As Boolean, _
+                                   ByRef makeVersionable As Boolean, _
                                    ByRef errorDom As XmlDocument)
     ' Resets errorDom so the caller sees only faults from this call.
     errorDom.LoadXml("<empty />")
@@ -1309,6 +1317,7 @@ Partial Public Class UpdateItem
         Next
       ElseIf oldIsVersionable = "0" And _
         newIsVersionable = "1" Then
+        makeVersionable = True
         If IsNothing(childItem) Then
           childItem = CType(ItemType.AppendChild(ItemType.OwnerDocument.ImportNode( _
                                         tempDom.CreateElement("Relationships"), True)), XmlElement)
@@ -2061,6 +2070,7 @@ Partial Public Class UpdateItem
 
     Dim ids As InnovatorDataSet = innDB.ExecuteSelect(sql)
     If ids.Eof Then
+      ids.Close()
       Dim errs As String = CCO.ErrorLookup.Lookup("BeforeAllowedPermissionUpdate_PermWithIDNotFound", APid)
       SetErrorMessage(errorDom, _
                       1, _
@@ -2072,6 +2082,7 @@ Partial Public Class UpdateItem
     End If
 
     oldIsDefaultVal = CType(ids(0), String)
+    ids.Close()
     innDB = Nothing
 
     ' updating lists if "is_default" field been changed
