@@ -499,6 +499,8 @@ Public Class Utilities
             End If
         End If
 
+        rs.Close()
+        rs = Nothing
         GetKeyedName = keyed_name
     End Function
 
@@ -837,13 +839,14 @@ Public Class Utilities
         SaveTextData(sPath, vbCrLf & Now & " :" & vbCrLf & sText & vbCrLf, True)
     End Sub
 
+    Private timerStart() As Double
+
     Public Sub StartTimer(ByRef x As Integer)
-        Dim timerStart() As Double
+        If timerStart Is Nothing OrElse x > UBound(timerStart) Then ReDim Preserve timerStart(x)
         timerStart(x) = Timer
     End Sub
 
     Public Function StopTimer1(ByRef x As Integer) As Double
-        Dim timerStart() As Double
         StopTimer1 = Timer
         If StopTimer1 < timerStart(x) Then StopTimer1 += 24 * 60 * 60
         StopTimer1 -= timerStart(x)
@@ -855,8 +858,8 @@ Public Class Utilities
         Dim DebugLevel As String
         Dim DebugNode As XmlNode = inDom.SelectSingleNode("//SetDebugVariables/Set/Debug")
         Dim DebugLevelNode As XmlNode = inDom.SelectSingleNode("//SetDebugVariables/Set/DebugLevel")
-        If (Not DebugNode Is Nothing) Then Debug = DebugNode.Value
-        If (Not DebugLevelNode Is Nothing) Then DebugLevel = DebugLevelNode.Value
+        If (Not DebugNode Is Nothing) Then Debug = DebugNode.InnerText
+        If (Not DebugLevelNode Is Nothing) Then DebugLevel = DebugLevelNode.InnerText
 
         If (Debug <> "") Then CCO.Session("DEBUG") = Debug
         If (DebugLevel <> "") Then CCO.Session("DEBUG_LEVEL") = DebugLevel
@@ -1011,10 +1014,10 @@ Public Class Utilities
         xml = "<Item type='View' id='" & viewGuid & "' action='add' doGetItem='0'>" & _
               "<source_id>" & itemTypeId & "</source_id>" & _
               "<role>" & worldGuid & "</role>" & _
-              "<type>" & viewType & "</type>" & _
+              "<type>" & System.Security.SecurityElement.Escape(viewType) & "</type>" & _
               "<related_id>" & _
               "<Item type='Form' id='" & formGuid & "' action='add' doGetItem='0'>" & _
-              "<name>" & formName & "</name>" & _
+              "<name>" & System.Security.SecurityElement.Escape(formName) & "</name>" & _
               "<stylesheet>../styles/default.css</stylesheet><Relationships>" & _
               "<Item type='Body' action='add' doGetItem='0'>" & _
               "<bg_color>#FFFFFF</bg_color>" & _
@@ -1172,7 +1175,7 @@ Public Class Utilities
 
         result = "<name>" & name & "</name>" & _
                  "<field_type>" & fieldType & "</field_type>" & _
-                 "<label>" & label & "</label>" & _
+                 "<label>" & System.Security.SecurityElement.Escape(label) & "</label>" & _
                  "<label_position>top</label_position>" & _
                  "<is_visible>" & is_visible & "</is_visible>" & _
                  "<positioning>absolute</positioning>" & _
@@ -1239,6 +1242,8 @@ Public Class Utilities
         Else
             Dim errorDetail As String = CCO.ErrorLookup.Lookup("GetItemTypeByFormID_NoItemTypeFoundForForm")
             Me.SetErrorMessage(responseDom, 3, errorDetail, "Utilities: GetItemTypeByFormID: No itemType found for this form")
+            rs.Close()
+            rs = Nothing
             Return
         End If
         rs.Close()
@@ -1280,6 +1285,8 @@ Public Class Utilities
         If rs.Eof Then
             Dim errorDetail As String = CCO.ErrorLookup.Lookup("RebuildView_InternalError")
             SetErrorMessage(outDom, 3, errorDetail, "Utilities: Rebuild View: View with id " & viewID & " not found")
+            rs.Close()
+            rs = Nothing
             Return
         End If
 
@@ -1643,7 +1650,7 @@ Public Class Utilities
         Dim BW As BinaryWriter
 
         Try
-            fs = New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write)
+            fs = New FileStream(fileName, FileMode.Create, FileAccess.Write)
             BW = New BinaryWriter(fs)
             BW.Write(ByteArray)
             BW.Close()
@@ -2198,6 +2205,9 @@ Public Class Utilities
                 CCO.LifeCycle.SetDefaultLifecycle(inDom, outDom)
             Case "setnullbooleanto0"
                 soap_action = "SetNullBooleanTo0"
+                If sec_chk Then
+                    CCO.Permissions.error_if_not_superuser(soap_action)
+                End If
                 CCO.Utilities.setNullBooleanTo0(inDom, outDom)
             Case "setuserworkingdirectory"
                 soap_action = "SetUserWorkingDirectory"
@@ -2536,7 +2546,7 @@ Public Class Utilities
         If str2.Length > str1.Length Then
             Return False
         End If
-        Dim r As Regex = New Regex(Regex.Escape(str2) & "/", RegexOptions.CultureInvariant)
+        Dim r As Regex = New Regex("^" & Regex.Escape(str2) & "/", RegexOptions.CultureInvariant)
         If r.IsMatch(str1) Then
             Return True
         End If
