@@ -411,7 +411,7 @@ Partial Public Class Workflow
             ' path.
             paths = "<Paths>"
             While Not rsWfp.Eof
-                paths = paths & "<Path id='" & CStr(rsWfp("id")) & "'>" & CStr(rsWfp("name")) & "</Path>"
+                paths = paths & "<Path id='" & CStr(rsWfp("id")) & "'>" & Global.System.Security.SecurityElement.Escape(CStr(rsWfp("name"))) & "</Path>"
                 rsWfp.MoveNext()
             End While
             rsWfp.Close()
@@ -556,7 +556,7 @@ Partial Public Class Workflow
                 End If
                 paths = "<Paths>"
                 While Not rsWFP.Eof
-                    paths = paths & "<Path id='" & CStr(rsWFP("id")) & "'>" & CStr(rsWFP("name")) & "</Path>"
+                    paths = paths & "<Path id='" & CStr(rsWFP("id")) & "'>" & Global.System.Security.SecurityElement.Escape(CStr(rsWFP("name"))) & "</Path>"
                     rsWFP.MoveNext()
                 End While
                 paths = paths & "</Paths>"
