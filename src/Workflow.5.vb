@@ -79,6 +79,7 @@ Partial Public Class Workflow
                 ' properties below and the later substitutions have something to work on.
                 EmailDescriptor.LoadXml("<Item/>")
             End If
+            rsAssignments.Close()
             abstractItem = EmailDescriptor.SelectSingleNode("//Item")
             SetItemProperty(abstractItem, "ActivityId", ActivityId)
             SetItemProperty(abstractItem, "WorkflowEvent", eventName)
@@ -230,6 +231,7 @@ Partial Public Class Workflow
 				rsEmailMessage.MoveNext()
 			Loop
 		End If
+		rsEmailMessage.Close()
 		
 		'2005.03.18 - BUG 5467 : END
 	End Sub
@@ -382,6 +384,7 @@ Partial Public Class Workflow
 			CCO.XML.CreateNewRelationship("Activity Variable Value", activityAssignment, "", outDom)
 			If CCO.XML.HasFault(outDom, True) Then
 				CCO.XML.SetErrorMessage(outDom, 1, CCO.XML.GetFaultDetails(outDom))
+				rs.Close()
 				Return Nothing
 			End If
 			' outDom only reports the new relationship's id. The same node is then found inside
@@ -409,6 +412,7 @@ Partial Public Class Workflow
 			CCO.XML.CreateNewRelationship("Activity Task Value", activityAssignment, "", outDom)
 			If CCO.XML.HasFault(outDom, True) Then
 				CCO.XML.SetErrorMessage(outDom, 2, CCO.XML.GetFaultDetails(outDom))
+				rs.Close()
 				Return Nothing
 			End If
 			OneTvNode = outDom.SelectSingleNode("//Item[@type='Activity Task Value']")
