@@ -63,8 +63,8 @@ Partial Public Class Workflow
             ' Reminders are spaced reminder_interval days apart and end at the due date. With
             ' expected_duration 10, reminder_count 3 and reminder_interval 2, the first
             ' reminder falls on day 4 (10 - 3*2), then day 6 and day 8 as reminders_sent
-            ' rises. Once reminders_sent equals reminder_count, the remind date is the due
-            ' date. CInt truncates the fractional days.
+            ' rises. Once reminders_sent equals reminder_count, no more reminders fire. CInt
+            ' truncates the fractional days.
             expectedDuration = CInt(rs("expected_duration")) - (CInt(rs("reminder_count")) - reminders_sent) * CInt(rs("reminder_interval"))
             remindTime = DateAdd(DateInterval.Day, expectedDuration, CDate(rs("active_date")))
             activityID = CStr(rs("aid"))
@@ -86,7 +86,7 @@ Partial Public Class Workflow
 
                 ' The result is negative only when remindTime is strictly before today. A
                 ' reminder therefore fires the day after its remind date, not on it.
-                If DateDiff(DateInterval.Day, DateAndTime.Today, remindTime) < 0 Then
+                If DateDiff(DateInterval.Day, DateAndTime.Today, remindTime) < 0 And reminders_sent < CInt(rs("reminder_count")) Then
                     'fire on remind event, resend reminder email
                     remindItemString = "<Item type='Activity' id='" & System.Security.SecurityElement.Escape(activityID) & "' />"
                     eventDom.LoadXml(remindItemString)
@@ -125,6 +125,8 @@ Partial Public Class Workflow
                     If Not Me.ExecuteServerEvent(eventDom, responseDom, itemTypeID, "on_due", False) Then
                         errorDetail = CCO.ErrorLookup.Lookup("ExecuteReminders_OnDueServerEventFailedDetail", Me.GetFaultDetails(responseDom))
                         Me.SetErrorMessage(responseDom, 6, errorDetail, "Workflow: ExecuteReminders: " & Me.GetFaultString(responseDom))
+                        rs_reminders.Close()
+                        rs.Close()
                         Exit Sub
                     End If
 
@@ -134,6 +136,8 @@ Partial Public Class Workflow
                     ' activity methods succeed. On failure the event fires again on the next
                     ' run.
                     If Me.HasFault(responseDom, True) Then
+                        rs_reminders.Close()
+                        rs.Close()
                         Exit Sub
                     End If
 
@@ -184,6 +188,7 @@ Partial Public Class Workflow
         If rs.Eof Then
             errorDescription = CCO.ErrorLookup.Lookup("ExecuteActivityMethods_FailGetActivity")
             vMsg = "Workflow: ExecuteActivityMethods: No Activity found"
+            rs.Close()
             Me.SetErrorMessage(responseDom, 1, errorDescription, vMsg)
             Exit Sub
         End If
@@ -194,8 +199,11 @@ Partial Public Class Workflow
             errorDescription = CCO.ErrorLookup.Lookup("ExecuteActivityMethods_ActivityNotActive")
             vMsg = "Workflow: ExecuteActivityMethods: " & errorDescription
             Me.SetErrorMessage(responseDom, 2, errorDescription, vMsg)
+            rs.Close()
             Exit Sub
         End If
+
+        rs.Close()
 
         'check WorkflowProcess state, not to execute expression on a workflow that is finished
         queryString = " SELECT id, locked_by_id, state " _
@@ -211,6 +219,7 @@ Partial Public Class Workflow
             errorDescription = CCO.ErrorLookup.Lookup("ExecuteActivityMethods_FailGetWorkflowProcess")
             vMsg = "Workflow: ExecuteActivityMethods: " & errorDescription
             Me.SetErrorMessage(responseDom, 3, errorDescription, vMsg)
+            rs.Close()
             Exit Sub
         Else
             workflowID = CStr(rs("id"))
@@ -221,6 +230,7 @@ Partial Public Class Workflow
             errorDescription = CCO.ErrorLookup.Lookup("ExecuteActivityMethods_WorkflowProcessNotActive")
             vMsg = "Workflow: ExecuteActivityMethods: " & errorDescription
             Me.SetErrorMessage(responseDom, 4, errorDescription, vMsg)
+            rs.Close()
             Exit Sub
         End If
 
@@ -229,8 +239,11 @@ Partial Public Class Workflow
             errorDescription = CCO.ErrorLookup.Lookup("ExecuteActivityMethods_WorkflowProcessLocked")
             vMsg = "Workflow: ExecuteActivityMethods: " & errorDescription
             Me.SetErrorMessage(responseDom, 5, errorDescription, vMsg)
+            rs.Close()
             Exit Sub
         End If
+
+        rs.Close()
 
         CCO.GetItem.GetSingleItem("Activity", ActivityId, responseDom)
 
@@ -281,10 +294,13 @@ Partial Public Class Workflow
             If Not Me.ExecuteMethodByName(itemDom, responseDom, CStr(rs("name")), True) Then
                 scopedFaultMessage = "Workflow: ExecuteActivityMethods: " & Me.GetFaultString(responseDom)
                 Me.SetErrorMessage(responseDom, 7, Me.GetFaultDetails(responseDom), scopedFaultMessage)
+                rs.Close()
                 Exit Sub
             End If
             rs.MoveNext()
         End While
+
+        rs.Close()
 
         itemDom = Nothing
     End Sub

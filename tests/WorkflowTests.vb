@@ -149,7 +149,8 @@ Public Class WorkflowTests
     Public Sub Escalations_and_reminders_of_an_overdue_activity()
         Dim p As String = ProcessOf(AddDoc())
         Dim review As String = Activity(p, "Review").Item("id").InnerText
-        Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00' WHERE id='" & review & "'"))
+        Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00', reminder_count=1 WHERE id='" & review & "'"))
+        Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
         Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
         Assert.Equal("1", Field("SELECT is_overdue FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
         Assert.Equal("1", Field("SELECT reminders_sent FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
