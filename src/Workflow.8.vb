@@ -372,6 +372,7 @@ Partial Public Class Workflow
             strError = CCO.ErrorLookup.Lookup("BuildProcessReport_InternalError")
             '// MSG: BuildProcessReport: No Item found.
             CCO.XML.SetErrorMessage(responseDom, 3, strError, PROC_NAME & " Process not found")
+            rs.Close()
             Exit Sub
         End If
         strAuthor = CStr(rs("created_by_id"))
@@ -410,6 +411,7 @@ Partial Public Class Workflow
             strError = CCO.ErrorLookup.Lookup("BuildProcessReport_InternalError")
             '// MSG: BuildProcessReport: No Alias for the Creator
             CCO.XML.SetErrorMessage(responseDom, 4, strError, PROC_NAME & " No Alias for the Creator")
+            rs.Close()
             Exit Sub
         End If
         strAuthorName = CStr(rs("name"))
@@ -470,6 +472,7 @@ Partial Public Class Workflow
             strError = CCO.ErrorLookup.Lookup("BuildProcessReport_InternalError")
             '// MSG: Workflow: BuildProcessReport: No Activities found
             SetErrorMessage(responseDom, 5, strError, PROC_NAME & " No Activities found")
+            rs.Close()
             Exit Sub
         End If
 
