@@ -99,6 +99,7 @@ Partial Public Class Workflow
 			CreateNewRelationship(RelationshipName, sourceItem, relatedID, responseDom)
 			If HasFault(responseDom, False) Then
 				Call SetErrorMessage(responseDom, 1, GetFaultDetails(responseDom), "Workflow: CopyRelationshipsFromTemplate: " & GetFaultString(responseDom))
+				rs2.Close()
 				Return False
 			End If
 			' The id from the response is used to find the matching item under sourceItem, and
@@ -165,14 +166,17 @@ Partial Public Class Workflow
               " GROUP BY act.id,act.name) t"
         Dim rs2 As InnovatorDataSet = InnDatabase.ExecuteSelect(strSQL)
 		' Columns 2 and 3 are exit_path_count and entry_path_count by position, so the order of
-		' the select list matters. Start and end activities are left out, and only the first row
-		' returned is tested.
-		If Not rs2.Eof AndAlso (CLng(rs2.Item(2)) < 1 Or CLng(rs2.Item(3)) < 1) Then
-			'some activity got one or none entry/exit path
-			Dim strErrorDetail As String = CCO.ErrorLookup.Lookup("CheckEntryExitPath_InternalError")
-            Call SetErrorMessage(responseDom, 7, strErrorDetail, "Workflow: CheckEntryExitPath: " & strErrorDetail)
-            Return False
-        End If
+		' the select list matters. Start and end activities are left out, and every row returned
+		' is tested.
+		While Not rs2.Eof
+			If CLng(rs2.Item(2)) < 1 Or CLng(rs2.Item(3)) < 1 Then
+				'some activity got one or none entry/exit path
+				Dim strErrorDetail As String = CCO.ErrorLookup.Lookup("CheckEntryExitPath_InternalError")
+				Call SetErrorMessage(responseDom, 7, strErrorDetail, "Workflow: CheckEntryExitPath: " & strErrorDetail)
+				Return False
+			End If
+			rs2.MoveNext()
+		End While
 
         Return True
     End Function
@@ -271,6 +275,7 @@ Partial Public Class Workflow
 			If rs2.Eof Then
 				strErrorDetail = CCO.ErrorLookup.Lookup("InstantiateWorkflow_implementation_ItemNotFound")
 				Call SetErrorMessage(responseDom, 4, strErrorDetail, "Workflow: InstantiateWorkflow_implementation: specified item does not exist")
+				rs2.Close()
 				Return
 			End If
 			newProcessName = rs2("keyed_name", "")
@@ -350,6 +355,7 @@ Partial Public Class Workflow
 			CreateNewRelationship("Workflow Process Activity", workflowProcessItemNode, Nothing, responseDom)
 			If HasFault(responseDom, False) Then
 				Call SetErrorMessage(responseDom, 7, GetFaultDetails(responseDom), "Workflow: InstantiateWorkflow_implementation: " & GetFaultString(responseDom))
+				rs2.Close()
 				Return
 			End If
 
@@ -370,16 +376,19 @@ Partial Public Class Workflow
             SetSortOrderPropery(activityNode, main_act_sort_order)
             'copy methods
             If Not CopyRelationshipsFromTemplate(activityNode, activityTemplateID, "ACTIVITY_TEMPLATE_METHOD", "Activity Method", "*", True, "", main_act_sort_order, responseDom) Then
+                rs2.Close()
                 Return
             End If
 
             'copy tasks
             If Not CopyRelationshipsFromTemplate(activityNode, activityTemplateID, "ACTIVITY_TEMPLATE_TASK", "Activity Task", "*", False, "", main_act_sort_order, responseDom) Then
+                rs2.Close()
                 Return
             End If
 
             'copy variables
             If Not CopyRelationshipsFromTemplate(activityNode, activityTemplateID, "ACTIVITY_TEMPLATE_VARIABLE", "Activity Variable", "SEQUENCE, NAME, DATATYPE,SOURCE, DEFAULT_VALUE, IS_REQUIRED, IS_HIDDEN", False, "", main_act_sort_order, responseDom) Then
+                rs2.Close()
                 Return
             End If
 
@@ -395,6 +404,8 @@ Partial Public Class Workflow
                 CreateNewRelationship("Activity Assignment", activityNode, rs3.Item("related_id"), responseDom)
                 If HasFault(responseDom, False) Then
                     Call SetErrorMessage(responseDom, 11, GetFaultDetails(responseDom), "Workflow: InstantiateWorkflow_implementation: " & GetFaultString(responseDom))
+                    rs3.Close()
+                    rs2.Close()
                     Return
                 Else
                     Dim assignmentNode As XmlElement
@@ -413,6 +424,8 @@ Partial Public Class Workflow
                         CreateNewRelationship("Activity Variable Value", assignmentNode, Nothing, responseDom)
                         If HasFault(responseDom, False) Then
                             Call SetErrorMessage(responseDom, 12, GetFaultDetails(responseDom), "Workflow: InstantiateWorkflow_implementation: " & GetFaultString(responseDom))
+                            rs3.Close()
+                            rs2.Close()
                             Return
                         End If
                         Dim variableValue As XmlElement
@@ -430,6 +443,8 @@ Partial Public Class Workflow
                         CreateNewRelationship("Activity Task Value", assignmentNode, Nothing, responseDom)
                         If HasFault(responseDom, False) Then
                             Call SetErrorMessage(responseDom, 13, GetFaultDetails(responseDom), "Workflow: InstantiateWorkflow_implementation: " & GetFaultString(responseDom))
+                            rs3.Close()
+                            rs2.Close()
                             Return
                         End If
 
@@ -443,6 +458,7 @@ Partial Public Class Workflow
             rs3.Close()
             'copy Emails
             If Not CopyRelationshipsFromTemplate(activityNode, activityTemplateID, "ACTIVITY_TEMPLATE_EMAIL", "Activity EMail", "RELATED_ID, EVENT, TARGET, ALTERNATE_IDENTITY", True, "", main_act_sort_order, responseDom) Then
+                rs2.Close()
                 Return
             End If
             rs2.MoveNext()
@@ -466,6 +482,8 @@ Partial Public Class Workflow
                 CreateNewRelationship("Workflow Process Path", activityNode, rs3.Item("related_id"), responseDom)
                 If HasFault(responseDom, False) Then
                     Call SetErrorMessage(responseDom, 15, GetFaultDetails(responseDom), "Workflow: InstantiateWorkflow_implementation: " & GetFaultString(responseDom))
+                    rs3.Close()
+                    rs2.Close()
                     Return
                 End If
                 Dim pathNode As XmlElement
@@ -491,16 +509,22 @@ Partial Public Class Workflow
                 Dim path_id As String = rs3.Item("id")
                 'copy pre methods
                 If Not CopyRelationshipsFromTemplate(pathNode, path_id, "WORKFLOW_MAP_PATH_PRE", "Workflow Process Path Pre", "RELATED_ID, SEQUENCE, ID", True, "", main_act_sort_order, responseDom) Then
+                    rs3.Close()
+                    rs2.Close()
                     Return
                 End If
 
                 If Not CopyRelationshipsFromTemplate(pathNode, path_id, "WORKFLOW_MAP_PATH_POST", "Workflow Process Path Post", "RELATED_ID, SEQUENCE, ID", True, "", main_act_sort_order, responseDom) Then
+                    rs3.Close()
+                    rs2.Close()
                     Return
                 End If
                 rs3.MoveNext()
             End While
+            rs3.Close()
             rs2.MoveNext()
         End While
+        rs2.Close()
         rs2 = Nothing
 
         'copy variables
