@@ -165,7 +165,7 @@ Public Class XML
         ' Only the exact string "true" enables the stack trace. If a ServerConfigException is
         ' raised, bStackTrace keeps its default False.
         Try
-            bStackTrace = ("true" = CStr(InnovatorApplication.GetOperatingParameter("SetErrorMessageStackTrace", "true")))
+            bStackTrace = ("true" = CStr(InnovatorApplication.GetOperatingParameter("SetErrorMessageStackTrace", "false")))
         Catch ex As ServerConfigException
         End Try
         If (bStackTrace) Then
@@ -458,6 +458,8 @@ Public Class XML
             Else
                 Dim tempDom As XmlDocument = CreateXMLDocument()
                 tempDom.LoadXml(relItem.OuterXml)
+                outDom.RemoveAll()
+                ApplyItem(tempDom, outDom)
                 relItem = GetResponseItem(outDom)
                 If Not IsNothing(relItem) Then
                     id = relItem.GetAttribute("id")
