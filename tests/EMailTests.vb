@@ -67,6 +67,15 @@ Public Class EMailTests
         Assert.Contains("TO: ""F" & recipient(0) & " L"" <" & recipient(0) & "@example.org>", mail)
         Assert.Contains("FROM: ""F" & sender(0) & " L"" <" & sender(0) & "@example.org>", mail)
         Assert.EndsWith("State Preliminary", mail)
+        ' the space between two values stays; a Variable's & comes through $[name]
+        Dim tag As String = Uniq()
+        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Variable' action='add'><name>v" & tag & "</name><value>A &amp; B</value></Item>")))
+        message = "<Item type='EMail Message'><subject>S" & tag & " ${Item/name} ${Item/state}</subject><body_plain>V $[v" & tag & "] end</body_plain>" &
+            "<from_user>" & sender(1) & "</from_user><query_string>&lt;Item type='" & T & "' action='get' id='${Item/@id}'/&gt;</query_string></Item>"
+        Assert.Null(TestServer.Fault(Serve("file", "ApplyAML", EmailItem(id, recipient(0), message))))
+        mail = Assert.Single(Mails("S" & tag))
+        Assert.Contains("S" & tag & " " & name & " Preliminary", mail)
+        Assert.EndsWith("V A & B end", mail)
 
         ' supress: nothing written; send: the SMTP server comes from the server config (licence check)
         message = "<Item type='EMail Message'><subject>Quiet " & name & "</subject><from_user>" & sender(1) & "</from_user></Item>"
