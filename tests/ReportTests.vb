@@ -52,6 +52,15 @@ Public Class ReportTests
         ' an add into a property is refused
         body = body.Replace("<Item xpath='Item'>", "<Item xpath='Item/comments/Item' action='add'>")
         Assert.NotNull(TestServer.Fault(TestServer.Serve("ApplyMethod", body)))
+        ' two adds of one relationship type each keep their own values
+        r = TestServer.Aml("<Item type='Core Part' action='add'><item_number>p" & u & "</item_number></Item><Item type='Core Part' action='add'><item_number>c" & u & "</item_number></Item>")
+        Dim parent As String = Text(r, "//Result/Item[1]/@id"), child As String = Text(r, "//Result/Item[2]/@id")
+        Dim bom As String = "<Item xpath=""Item/Relationships/Item[@type='Core Part BOM']"" action='add'><related_id>" & child & "</related_id><quantity>"
+        body = "<Item type='Method' action='RunMassChange'><qry_template><![CDATA[<Item type='Core Part' action='get' select='item_number'><item_number>p" & u & "</item_number></Item>]]></qry_template>" &
+            "<action_template><![CDATA[<AML>" & bom & "3</quantity></Item>" & bom & "4</quantity></Item></AML>]]></action_template></Item>"
+        Assert.Null(TestServer.Fault(TestServer.Serve("ApplyMethod", body)))
+        r = TestServer.Aml("<Item type='Core Part BOM' action='get' select='quantity' orderBy='quantity'><source_id>" & parent & "</source_id></Item>")
+        Assert.Equal("3,4", String.Join(",", r.SelectNodes("//Result/Item/quantity").Cast(Of XmlNode)().Select(Function(q) q.InnerText)))
     End Sub
 
     <Fact>
