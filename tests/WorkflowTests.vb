@@ -191,11 +191,21 @@ Public Class WorkflowTests
         Assert.Equal("Active", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
         Assert.Equal(doc, Field("SELECT source_id FROM WORKFLOW WHERE related_id='" & sp & "'"))
         ' the vote on its Review closes the sub-process, which completes Sub and so the parent process
+        ' (Sub's path out named with an &)
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET name='Done &amp; go' WHERE source_id='" & subAct & "'"))
         Dim review As String = Activity(sp, "Review").Item("id").InnerText
         Ok(Vote(review, PathOut(review)))
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
         Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        ' cancelling a sub-process completes Sub too
+        Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='D2000000000000000000000000000030'/>"))
+        row = CType(Ok(Sql("SELECT w.source_id pid, a.id FROM WORKFLOW f, WORKFLOW_PROCESS_ACTIVITY w, ACTIVITY a WHERE f.source_id='" & doc & "' AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Sub' AND a.state='Pending'")).SelectSingleNode("//row"), XmlElement)
+        p = row("pid").InnerText : subAct = row("id").InnerText
+        Ok(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>"))
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET name='Done &amp; go' WHERE source_id='" & subAct & "'"))
+        Ok(TestServer.Serve("CancelWorkflow", "<Item type='Workflow Process' id='" & Field("SELECT id FROM WORKFLOW_PROCESS WHERE sub_of='" & subAct & "'") & "'/>"))
+        Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
     End Sub
 
     <Fact>
