@@ -235,6 +235,12 @@ Public Class WorkflowTests
         Assert.Equal("plan it", grid.SelectSingleNode("//tr[@id='" & activity & "']/td[8]").InnerText)
         Assert.Equal(dfmea, grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='actionSourceID']/@value").Value)
         Assert.Equal("fix it", grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='itemName']/@value").Value)
+        ' a name with quotes and tags, and a keyed_name of 32 characters that is not the id
+        Dim keyed As String = ("k" & Uniq()).PadRight(32, "k"c)
+        Ok(Sql("UPDATE FMEA_ACTION SET milestone_name='fix ""it"" &lt;now&gt;', keyed_name='" & keyed & "' WHERE id='" & action & "'"))
+        grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, user)).SelectSingleNode("//Result/Item").InnerText)
+        Assert.Equal("fix ""it"" <now>", grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='itemName']/@value").Value)
+        Assert.Equal(keyed, grid.SelectSingleNode("//tr[@id='" & action & "']/td[4]").InnerText)
         ' another user's inbox shows neither
         grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, PlainUser())).SelectSingleNode("//Result/Item").InnerText)
         Assert.Equal(0, grid.SelectNodes("//tr").Count)
