@@ -102,6 +102,11 @@ Public Class ClientUITests
         r = TestServer.Serve("PopulateRelationshipsGrid", table)
         Assert.Equal("Innovator Admin", r.SelectSingleNode("//Result/Item[@type='Alias']/related_id/Item[@type='Identity']/name").InnerText)
         Assert.Contains("<td>Innovator Admin</td>", TestServer.Serve("PopulateRelationshipsTable", table).SelectSingleNode("//Result").InnerText)
+        ' a related item's list value with an apostrophe
+        Dim doc As String = Ok(TestServer.Aml("<Item type='C2 Doc' action='add'><name>c7" & Uniq() & "</name><Relationships><Item type='C2 Doc Part' action='add'><related_id>" &
+            "<Item type='C2 Doc' action='add'><name>c7" & Uniq() & "</name><status>it's</status></Item></related_id></Item></Relationships></Item>")).SelectSingleNode("//Result/Item/@id").Value
+        Dim docTable As String = "<table><itemID>" & doc & "</itemID><type>C2 Doc</type><relTypeID>C2100000000000000000000000000001</relTypeID></table>"
+        Assert.Contains("<td>it&#39;s</td>", Ok(TestServer.Serve("PopulateRelationshipsTable", docTable)).SelectSingleNode("//Result").InnerText)
         Assert.Contains("<td>Innovator Admin</td>", TestServer.Serve("PopulateRelationshipsTables", "<table><itemID>" & AdminUser & "</itemID><type>User</type></table>").SelectSingleNode("//Result/tables").InnerText)
         Assert.Equal("1", Code(TestServer.Serve("PopulateRelationshipsGrid", "<table><type>User</type></table>")))
         Assert.Equal("2", Code(TestServer.Serve("PopulateRelationshipsGrid", table.Replace(AliasRel, "C7000000000000000000000000000000"))))
