@@ -139,6 +139,10 @@ Public Class AdminTests
         Dim folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs", "ItemType_Alias_A1000000000000000000000000000006")
         Assert.True(File.Exists(Path.Combine(folder, "ItemType_Alias_A1000000000000000000000000000006.xml")))
         Assert.Equal(r.SelectNodes("/AML/Item").Count, Directory.GetFiles(folder).Length)
+        ' a where clause in place of the id
+        r = TestServer.Serve("ExportItemType", "<ExportItemType><Item type='Permission' where=""[PERMISSION].name='World Access'""/></ExportItemType>")
+        Assert.Null(TestServer.Fault(r))
+        Assert.Equal("A8000000000000000000000000000002", r.SelectSingleNode("/AML/Item[@type='Permission']/@id").Value)
         Assert.Equal("1", TestServer.Serve("ExportItemType", "<Item type='ItemType' id='A1000000000000000000000000000006'/>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("2", TestServer.Serve("ExportItemType", "<ExportItemType><Item type='ItemType'/></ExportItemType>").SelectSingleNode("//faultcode").InnerText)
         Assert.Equal("3", TestServer.Serve("ExportItemType", "<ExportItemType><Item type='NoSuchType' id='1'/></ExportItemType>").SelectSingleNode("//faultcode").InnerText)
