@@ -65,9 +65,11 @@ Public Class MethodTests
         NewMethod("before" & u, "if (this.getProperty(""block"") == ""1"") return this.getInnovator().newItem("""", """").apply(); return this;")
         Dim beforeId As String = IdOf(TestServer.Aml("<Item type='Method' action='get' select='id'><name>before" & u & "</name></Item>"))
         Dim evId As String = IdOf(TestServer.Aml("<Item type='Method' action='get' select='id'><name>ev" & u & "</name></Item>"))
+        Dim afterId As String = NewMethod("after" & u, "if (this.getProperty(""after_fail"") == ""1"") return this.getInnovator().newItem("""", """").apply(); return this;")
         Dim tid As String = NewType(t, "<Item type='Property' action='add'><name>name</name><data_type>string</data_type><stored_length>32</stored_length></Item>" &
             "<Item type='Server Event' action='add'><server_event>onBeforeMethod</server_event><related_id>" & beforeId & "</related_id></Item>" &
-            "<Item type='Server Event' action='add'><server_event>evact" & u & "</server_event><related_id>" & evId & "</related_id></Item>")
+            "<Item type='Server Event' action='add'><server_event>evact" & u & "</server_event><related_id>" & evId & "</related_id></Item>" &
+            "<Item type='Server Event' action='add'><server_event>onAfterMethod</server_event><related_id>" & afterId & "</related_id></Item>")
         Dim itemId As String = IdOf(TestServer.Aml("<Item type='" & t & "' action='add'><name>n1</name></Item>"))
         ' the method named by the action gets the request item
         Dim r As XmlDocument = TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'/>")
@@ -78,8 +80,9 @@ Public Class MethodTests
         ' a server event named like the action runs instead of a method
         r = TestServer.Aml("<Item type='" & t & "' action='evact" & u & "' id='" & itemId & "'><x>1</x></Item>")
         Assert.Equal("1", Text(r, "//Result/Item/by_event"))
-        ' onBeforeMethod can refuse; an unknown action names no method
+        ' onBeforeMethod and onAfterMethod can refuse; an unknown action names no method
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'><block>1</block></Item>")))
+        Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'><after_fail>1</after_fail></Item>")))
         Assert.Equal("1", Text(TestServer.Aml("<Item type='" & t & "' action='none" & u & "' id='" & itemId & "'/>"), "//faultcode"))
         ' a type that does not exist
         Assert.Equal("1", Text(TestServer.Aml("<Item type='NoType" & u & "' action='act" & u & "'/>"), "//faultcode"))
