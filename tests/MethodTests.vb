@@ -175,6 +175,8 @@ Public Class MethodTests
         Assert.Equal(2, r.SelectNodes("//Item[@type='Value']").Count)
         r = TestServer.Aml("<Item type='" & p & "' action='get'/>")
         Assert.Equal(a1, Text(r, "//Result/Item/id"))
+        r = TestServer.Serve("GetItem", "<Item typeId='" & pid & "' action='get' id='" & a1 & "' select='id'/>")
+        Assert.Equal(a1, Text(r, "//Result/Item/@id"))
         Assert.Equal(7, TestServer.Aml("<Item type='Server Event' action='get'><source_id>" & pid & "</source_id></Item>").SelectNodes("//Result/Item").Count)
         r = TestServer.Aml("<Item type='" & p & "' action='add'/>")
         Assert.Equal("999", Text(r, "//faultcode"))
