@@ -164,10 +164,11 @@ Public Class MethodTests
     <Fact>
     Public Sub ItemType_add_builds_form_and_polymorphic_list_view_events()
         Dim u As String = Uniq()
-        Dim t1 As String = NewType("A" & u)
+        Dim t1 As String = NewType("A" & u, "<Item type='Property' action='add'><name>rd</name><label>R &amp; D</label><data_type>string</data_type><stored_length>32</stored_length></Item>")
         Dim t2 As String = NewType("B" & u)
         Dim formXml As XmlDocument = TestServer.Aml("<Item type='View' action='get' levels='1'><source_id>" & t1 & "</source_id></Item>")
         Assert.Equal("A" & u, Text(formXml, "//related_id/Item[@type='Form']/name"))
+        Assert.Equal("rd", Text(TestServer.Aml("<Item type='Field' action='get' select='name'><label>R &amp; D</label><source_id>" & Text(formXml, "//related_id/Item/Relationships/Item[@type='Body']/@id") & "</source_id></Item>"), "//Result/Item/name"))
         Dim a1 As String = IdOf(TestServer.Aml("<Item type='A" & u & "' action='add'/>"))
         Dim p As String = "P" & u
         Dim pid As String = NewType(p, "<Item type='Morphae' action='add'><related_id>" & t1 & "</related_id></Item><Item type='Morphae' action='add'><related_id>" & t2 & "</related_id></Item>", "<implementation_type>polymorphic</implementation_type>")
