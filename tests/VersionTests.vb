@@ -104,6 +104,9 @@ Public Class VersionTests
         Assert.Equal(d, rel.InnerText)
         Assert.Equal("c" & s, rel.GetAttribute("keyed_name"))
         Dim r As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='getItemRepeatConfig' id='" & p & "' select='name'><Relationships><Item type='C2 Doc Part' repeatProp='related_id' repeatTimes='3' select='related_id'/></Relationships></Item>"))
+        ' a get along config paths, one select per path
+        Dim cp As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='get' id='" & p & "' levels='2' config_path='C2 Doc Part|C2 Doc Part/related_id' select='name|related_id'/>"))
+        Assert.NotNull(cp.SelectSingleNode("//Result/Item[@id='" & p & "']/Relationships/Item[@type='C2 Doc Part']/related_id/Item[@id='" & d & "']"))
         ' three levels nest: parent, child, grandchild
         Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & p & "']/Relationships/Item/related_id/Item[@id='" & d & "']/Relationships/Item/related_id/Item[@id='" & g & "']"))
     End Sub
