@@ -30,6 +30,7 @@ Public Class VersionTests
         Dim all As XmlDocument = Ok(TestServer.Serve("GetItemAllVersions", "<Item type='C2 Doc' id='" & d2 & "'/>"))
         Assert.Equal(2, all.SelectNodes("//Result/Item").Count)
         Assert.Equal("0", all.SelectSingleNode("//Result/Item[@id='" & d & "']/is_current").InnerText)
+        Assert.Equal(2, Ok(TestServer.Serve("GetItemAllVersions", "<Item typeId='C2000000000000000000000000000001' id='" & d2 & "'/>")).SelectNodes("//Result/Item").Count)
         Assert.Equal(d2, Id(TestServer.Serve("GetItemLastVersion", "<Item type='C2 Doc' id='" & d & "'/>")))
         ' float item property and float relationship now point at the new generation
         Dim pr As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='get' id='" & p & "' select='ref_id'/>"))
