@@ -40,6 +40,17 @@ Public Class VersionTests
     End Sub
 
     <Fact>
+    Public Sub Making_a_type_versionable_starts_its_items_at_generation_1()
+        Dim t As String = "V" & Uniq()
+        Dim tid As String = Id(TestServer.Aml("<Item type='ItemType' action='add'><name>" & t & "</name><Relationships>" &
+            "<Item type='Allowed Permission' action='add'><related_id>A8000000000000000000000000000001</related_id><is_default>1</is_default></Item></Relationships></Item>"))
+        Dim i As String = Id(TestServer.Aml("<Item type='" & t & "' action='add'/>"))
+        Ok(TestServer.Serve("ApplySQL", "<sql>UPDATE [" & t & "] SET generation=NULL WHERE id='" & i & "'</sql>"))
+        Ok(TestServer.Aml("<Item type='ItemType' action='edit' id='" & tid & "'><is_versionable>1</is_versionable></Item>"))
+        Assert.Equal("1", Prop(Ok(TestServer.Aml("<Item type='" & t & "' action='get' id='" & i & "' select='generation'/>")), "generation"))
+    End Sub
+
+    <Fact>
     Public Sub Version_refuses_missing_items_other_types_and_users_without_update()
         Dim d As String = AddDoc("r" & Uniq())
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='C2 Doc' action='version' id='C2000000000000000000000000009999'/>")))
