@@ -140,6 +140,9 @@ Public Class VersionTests
         Dim cf As XmlDocument = Ok(TestServer.Serve("CloneForm", "<Item type='Form' id='" & form & "' newFormName='g" & s & "'/>"))
         Assert.Equal("g" & s, Prop(cf, "name"))
         Assert.NotNull(TestServer.Fault(TestServer.Serve("CloneForm", "<Item type='Form' id='" & form & "'/>")))
+        ' the copy of an ItemType leaves out all its Views
+        Dim it As String = Id(TestServer.Aml("<Item type='ItemType' action='add'><name>kt" & s & "</name><Relationships><Item type='View' action='add'><related_id>" & form & "</related_id></Item><Item type='View' action='add'><related_id>" & form & "</related_id></Item></Relationships></Item>"))
+        Assert.Empty(Ok(TestServer.Serve("CopyItem", "<Item type='ItemType' id='" & it & "' do_add='0'/>")).SelectNodes("//Item[@type='View']"))
         ' a user without Can Add on the type may not copy it
         Assert.NotNull(TestServer.Fault(TestServer.Serve("CopyItem", "<Item type='C2 Doc' id='" & d & "'/>", PlainUser())))
     End Sub
