@@ -65,9 +65,11 @@ Public Class MethodTests
         NewMethod("before" & u, "if (this.getProperty(""block"") == ""1"") return this.getInnovator().newItem("""", """").apply(); return this;")
         Dim beforeId As String = IdOf(TestServer.Aml("<Item type='Method' action='get' select='id'><name>before" & u & "</name></Item>"))
         Dim evId As String = IdOf(TestServer.Aml("<Item type='Method' action='get' select='id'><name>ev" & u & "</name></Item>"))
+        Dim afterId As String = NewMethod("after" & u, "if (this.getProperty(""after_fail"") == ""1"") return this.getInnovator().newItem("""", """").apply(); return this;")
         Dim tid As String = NewType(t, "<Item type='Property' action='add'><name>name</name><data_type>string</data_type><stored_length>32</stored_length></Item>" &
             "<Item type='Server Event' action='add'><server_event>onBeforeMethod</server_event><related_id>" & beforeId & "</related_id></Item>" &
-            "<Item type='Server Event' action='add'><server_event>evact" & u & "</server_event><related_id>" & evId & "</related_id></Item>")
+            "<Item type='Server Event' action='add'><server_event>evact" & u & "</server_event><related_id>" & evId & "</related_id></Item>" &
+            "<Item type='Server Event' action='add'><server_event>onAfterMethod</server_event><related_id>" & afterId & "</related_id></Item>")
         Dim itemId As String = IdOf(TestServer.Aml("<Item type='" & t & "' action='add'><name>n1</name></Item>"))
         ' the method named by the action gets the request item
         Dim r As XmlDocument = TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'/>")
@@ -78,8 +80,9 @@ Public Class MethodTests
         ' a server event named like the action runs instead of a method
         r = TestServer.Aml("<Item type='" & t & "' action='evact" & u & "' id='" & itemId & "'><x>1</x></Item>")
         Assert.Equal("1", Text(r, "//Result/Item/by_event"))
-        ' onBeforeMethod can refuse; an unknown action names no method
+        ' onBeforeMethod and onAfterMethod can refuse; an unknown action names no method
         Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'><block>1</block></Item>")))
+        Assert.NotNull(TestServer.Fault(TestServer.Aml("<Item type='" & t & "' action='act" & u & "' id='" & itemId & "'><after_fail>1</after_fail></Item>")))
         Assert.Equal("1", Text(TestServer.Aml("<Item type='" & t & "' action='none" & u & "' id='" & itemId & "'/>"), "//faultcode"))
         ' a type that does not exist
         Assert.Equal("1", Text(TestServer.Aml("<Item type='NoType" & u & "' action='act" & u & "'/>"), "//faultcode"))
@@ -161,10 +164,11 @@ Public Class MethodTests
     <Fact>
     Public Sub ItemType_add_builds_form_and_polymorphic_list_view_events()
         Dim u As String = Uniq()
-        Dim t1 As String = NewType("A" & u)
+        Dim t1 As String = NewType("A" & u, "<Item type='Property' action='add'><name>rd</name><label>R &amp; D</label><data_type>string</data_type><stored_length>32</stored_length></Item>")
         Dim t2 As String = NewType("B" & u)
         Dim formXml As XmlDocument = TestServer.Aml("<Item type='View' action='get' levels='1'><source_id>" & t1 & "</source_id></Item>")
         Assert.Equal("A" & u, Text(formXml, "//related_id/Item[@type='Form']/name"))
+        Assert.Equal("rd", Text(TestServer.Aml("<Item type='Field' action='get' select='name'><label>R &amp; D</label><source_id>" & Text(formXml, "//related_id/Item/Relationships/Item[@type='Body']/@id") & "</source_id></Item>"), "//Result/Item/name"))
         Dim a1 As String = IdOf(TestServer.Aml("<Item type='A" & u & "' action='add'/>"))
         Dim p As String = "P" & u
         Dim pid As String = NewType(p, "<Item type='Morphae' action='add'><related_id>" & t1 & "</related_id></Item><Item type='Morphae' action='add'><related_id>" & t2 & "</related_id></Item>", "<implementation_type>polymorphic</implementation_type>")
@@ -172,6 +176,8 @@ Public Class MethodTests
         Assert.Equal(2, r.SelectNodes("//Item[@type='Value']").Count)
         r = TestServer.Aml("<Item type='" & p & "' action='get'/>")
         Assert.Equal(a1, Text(r, "//Result/Item/id"))
+        r = TestServer.Serve("GetItem", "<Item typeId='" & pid & "' action='get' id='" & a1 & "' select='id'/>")
+        Assert.Equal(a1, Text(r, "//Result/Item/@id"))
         Assert.Equal(7, TestServer.Aml("<Item type='Server Event' action='get'><source_id>" & pid & "</source_id></Item>").SelectNodes("//Result/Item").Count)
         r = TestServer.Aml("<Item type='" & p & "' action='add'/>")
         Assert.Equal("999", Text(r, "//faultcode"))

@@ -30,12 +30,24 @@ Public Class VersionTests
         Dim all As XmlDocument = Ok(TestServer.Serve("GetItemAllVersions", "<Item type='C2 Doc' id='" & d2 & "'/>"))
         Assert.Equal(2, all.SelectNodes("//Result/Item").Count)
         Assert.Equal("0", all.SelectSingleNode("//Result/Item[@id='" & d & "']/is_current").InnerText)
+        Assert.Equal(2, Ok(TestServer.Serve("GetItemAllVersions", "<Item typeId='C2000000000000000000000000000001' id='" & d2 & "'/>")).SelectNodes("//Result/Item").Count)
         Assert.Equal(d2, Id(TestServer.Serve("GetItemLastVersion", "<Item type='C2 Doc' id='" & d & "'/>")))
         ' float item property and float relationship now point at the new generation
         Dim pr As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='get' id='" & p & "' select='ref_id'/>"))
         Assert.Equal(d2, Prop(pr, "ref_id"))
         Dim rels As XmlDocument = Ok(TestServer.Serve("GetItemRelationships", "<Item id='" & p & "' relName='C2 Doc Part' select='related_id'/>"))
         Assert.Equal(d2, rels.SelectSingleNode("//Result/Item/related_id/Item/@id").Value)
+    End Sub
+
+    <Fact>
+    Public Sub Making_a_type_versionable_starts_its_items_at_generation_1()
+        Dim t As String = "V" & Uniq()
+        Dim tid As String = Id(TestServer.Aml("<Item type='ItemType' action='add'><name>" & t & "</name><Relationships>" &
+            "<Item type='Allowed Permission' action='add'><related_id>A8000000000000000000000000000001</related_id><is_default>1</is_default></Item></Relationships></Item>"))
+        Dim i As String = Id(TestServer.Aml("<Item type='" & t & "' action='add'/>"))
+        Ok(TestServer.Serve("ApplySQL", "<sql>UPDATE [" & t & "] SET generation=NULL WHERE id='" & i & "'</sql>"))
+        Ok(TestServer.Aml("<Item type='ItemType' action='edit' id='" & tid & "'><is_versionable>1</is_versionable></Item>"))
+        Assert.Equal("1", Prop(Ok(TestServer.Aml("<Item type='" & t & "' action='get' id='" & i & "' select='generation'/>")), "generation"))
     End Sub
 
     <Fact>
@@ -104,6 +116,9 @@ Public Class VersionTests
         Assert.Equal(d, rel.InnerText)
         Assert.Equal("c" & s, rel.GetAttribute("keyed_name"))
         Dim r As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='getItemRepeatConfig' id='" & p & "' select='name'><Relationships><Item type='C2 Doc Part' repeatProp='related_id' repeatTimes='3' select='related_id'/></Relationships></Item>"))
+        ' a get along config paths, one select per path
+        Dim cp As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='get' id='" & p & "' levels='2' config_path='C2 Doc Part|C2 Doc Part/related_id' select='name|related_id'/>"))
+        Assert.NotNull(cp.SelectSingleNode("//Result/Item[@id='" & p & "']/Relationships/Item[@type='C2 Doc Part']/related_id/Item[@id='" & d & "']"))
         ' three levels nest: parent, child, grandchild
         Assert.NotNull(r.SelectSingleNode("//Result/Item[@id='" & p & "']/Relationships/Item/related_id/Item[@id='" & d & "']/Relationships/Item/related_id/Item[@id='" & g & "']"))
     End Sub
@@ -125,6 +140,9 @@ Public Class VersionTests
         Dim cf As XmlDocument = Ok(TestServer.Serve("CloneForm", "<Item type='Form' id='" & form & "' newFormName='g" & s & "'/>"))
         Assert.Equal("g" & s, Prop(cf, "name"))
         Assert.NotNull(TestServer.Fault(TestServer.Serve("CloneForm", "<Item type='Form' id='" & form & "'/>")))
+        ' the copy of an ItemType leaves out all its Views
+        Dim it As String = Id(TestServer.Aml("<Item type='ItemType' action='add'><name>kt" & s & "</name><Relationships><Item type='View' action='add'><related_id>" & form & "</related_id></Item><Item type='View' action='add'><related_id>" & form & "</related_id></Item></Relationships></Item>"))
+        Assert.Empty(Ok(TestServer.Serve("CopyItem", "<Item type='ItemType' id='" & it & "' do_add='0'/>")).SelectNodes("//Item[@type='View']"))
         ' a user without Can Add on the type may not copy it
         Assert.NotNull(TestServer.Fault(TestServer.Serve("CopyItem", "<Item type='C2 Doc' id='" & d & "'/>", PlainUser())))
     End Sub

@@ -149,7 +149,8 @@ Public Class WorkflowTests
     Public Sub Escalations_and_reminders_of_an_overdue_activity()
         Dim p As String = ProcessOf(AddDoc())
         Dim review As String = Activity(p, "Review").Item("id").InnerText
-        Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00' WHERE id='" & review & "'"))
+        Ok(Sql("UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00', reminder_count=1 WHERE id='" & review & "'"))
+        Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
         Ok(TestServer.Serve("ExecuteReminders", "<Item/>"))
         Assert.Equal("1", Field("SELECT is_overdue FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
         Assert.Equal("1", Field("SELECT reminders_sent FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & review & "'"))
@@ -190,11 +191,21 @@ Public Class WorkflowTests
         Assert.Equal("Active", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
         Assert.Equal(doc, Field("SELECT source_id FROM WORKFLOW WHERE related_id='" & sp & "'"))
         ' the vote on its Review closes the sub-process, which completes Sub and so the parent process
+        ' (Sub's path out named with an &)
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET name='Done &amp; go' WHERE source_id='" & subAct & "'"))
         Dim review As String = Activity(sp, "Review").Item("id").InnerText
         Ok(Vote(review, PathOut(review)))
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & sp & "'"))
         Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
         Assert.Equal("Closed", Field("SELECT state FROM WORKFLOW_PROCESS WHERE id='" & p & "'"))
+        ' cancelling a sub-process completes Sub too
+        Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='D2000000000000000000000000000030'/>"))
+        row = CType(Ok(Sql("SELECT w.source_id pid, a.id FROM WORKFLOW f, WORKFLOW_PROCESS_ACTIVITY w, ACTIVITY a WHERE f.source_id='" & doc & "' AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Sub' AND a.state='Pending'")).SelectSingleNode("//row"), XmlElement)
+        p = row("pid").InnerText : subAct = row("id").InnerText
+        Ok(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & p & "'/>"))
+        Ok(Sql("UPDATE WORKFLOW_PROCESS_PATH SET name='Done &amp; go' WHERE source_id='" & subAct & "'"))
+        Ok(TestServer.Serve("CancelWorkflow", "<Item type='Workflow Process' id='" & Field("SELECT id FROM WORKFLOW_PROCESS WHERE sub_of='" & subAct & "'") & "'/>"))
+        Assert.Equal("Closed", Activity(p, "Sub").Item("state").InnerText)
     End Sub
 
     <Fact>
@@ -224,6 +235,12 @@ Public Class WorkflowTests
         Assert.Equal("plan it", grid.SelectSingleNode("//tr[@id='" & activity & "']/td[8]").InnerText)
         Assert.Equal(dfmea, grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='actionSourceID']/@value").Value)
         Assert.Equal("fix it", grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='itemName']/@value").Value)
+        ' a name with quotes and tags, and a keyed_name of 32 characters that is not the id
+        Dim keyed As String = ("k" & Uniq()).PadRight(32, "k"c)
+        Ok(Sql("UPDATE FMEA_ACTION SET milestone_name='fix ""it"" &lt;now&gt;', keyed_name='" & keyed & "' WHERE id='" & action & "'"))
+        grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, user)).SelectSingleNode("//Result/Item").InnerText)
+        Assert.Equal("fix ""it"" <now>", grid.SelectSingleNode("//tr[@id='" & action & "']/userdata[@key='itemName']/@value").Value)
+        Assert.Equal(keyed, grid.SelectSingleNode("//tr[@id='" & action & "']/td[4]").InnerText)
         ' another user's inbox shows neither
         grid.LoadXml(Ok(TestServer.Serve("GetAssignedTasks", body, PlainUser())).SelectSingleNode("//Result/Item").InnerText)
         Assert.Equal(0, grid.SelectNodes("//tr").Count)
