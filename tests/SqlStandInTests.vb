@@ -66,10 +66,10 @@ Public Class SqlStandInTests
         Dim page As InnovatorDataSet = db.ExecutePageSelect("SELECT id, name FROM " & db.GetTableName(T) & " WHERE n > 0", 2, 2, "n DESC", count, -1)
         Assert.Equal(5, count)
         Assert.Equal("B3", page("id"))
-        ' GetItem.4.vb date search and ConvertDotNetDateToSqlDate
+        ' GetItem.Criteria.vb date search and ConvertDotNetDateToSqlDate
         Dim rs As InnovatorDataSet = db.ExecuteSelect("SELECT id FROM " & db.GetTableName(T) & " WHERE convert(varchar(10),d,101) + ' ' + convert(varchar(8),d,8) LIKE '01/03/2024 10:%' AND d >= CONVERT(DATETIME, '2024-01-03 00:00:00', 20)")
         Assert.Equal("B3", rs("id"))
-        ' FOR XML AUTO (Cache.vb) and FOR XML AUTO, ELEMENTS over aliased joins (GetItem.6.vb)
+        ' FOR XML AUTO (Cache.vb) and FOR XML AUTO, ELEMENTS over aliased joins (GetItem.HistoryAndConfig.vb)
         Dim x As New XmlDocument()
         x.LoadXml("<r>" & CStr(db.ExecuteSelect("SELECT id, name, d FROM " & db.GetTableName(T) & " Item WHERE n < 3 ORDER BY n FOR XML AUTO")(0)) & "</r>")
         Assert.Equal(2, x.SelectNodes("/r/Item").Count)
