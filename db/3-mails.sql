@@ -1,4 +1,4 @@
--- Rows for the promote history / relationship behavior and the subflow tests (issues 8, 9). Ids D2.. + number:
+-- Rows for the promote history / relationship behavior and the subflow tests. Ids D2.. + number:
 --   Life Cycle Map 'D2 Behavior' ..10: Draft ..11 (start) -> Frozen ..12 (item_behavior fixed) -> Floating ..13
 --   (item_behavior float), transitions ..21, ..22 (role World). No type has it as default: the tests put a 'C2 Doc'
 --   (versionable, save_history; relationship 'C2 Doc Part' to 'C2 Doc') into Draft.

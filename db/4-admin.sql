@@ -1,4 +1,4 @@
--- Rows and tables for the admin and client-UI jobs (J32-J34), ids with the prefix C7:
+-- Rows and tables for the admin and client-UI jobs, ids with the prefix C7:
 -- Loaded after db/3-methods.sql, which defines the Body, Field, Report and Item Report types used below.
 --   ItemTypes C71..01-17 (RelationshipTypes C72.., Property rows C73<type no.><no.>; the other system
 --   properties copied from Life Cycle State's (A1..23) as C73<type no.> + zeros + 1<its no.>, Allowed Permission C74..):

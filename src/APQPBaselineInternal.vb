@@ -339,7 +339,6 @@ Class APQPBaselineInternal
                 If mode <> "version" And Not doCopyChars AndAlso rObj.GetAttribute("type") = characteristicsTypeName Then
                     newID = itID
                 End If
-                '' fix issue item 11.2.0 bug 137922 begin
                 Dim chObj As XmlElement
 
                 chNewSourceID = rObj.GetAttribute("new_id")
@@ -363,7 +362,6 @@ Class APQPBaselineInternal
                         Next
                     End If
                 Next
-                '' fix issue item 11.2.0 bug 137922 end
             End If
         Next
 

@@ -1248,7 +1248,7 @@ Partial Public Class ApplyItem
         End If
           
         ' This fix resolves problems with current item versioning which happen when
-        ' client tries to modify non-current versions of File items (ICR #104707)
+        ' client tries to modify non-current versions of File items
         ' If client works with versionale item we should check "id" and "where" attribute.
         ' If "id" attribute exists and "where" attribute does not exists
         ' we need to find current version of required item and set where clause. 

@@ -550,7 +550,7 @@ Public Class Cache
 
            Dim cacheXML As XmlDocument = CreateXMLDocument()
 
-           ' issue 60971 - LoadAllServerCaches raises errors
+           ' LoadAllServerCaches raises errors
            Dim tempConnectionIb As XmlDocument = CreateXMLDocument()
 
            ms0 = Environment.TickCount

@@ -7,7 +7,6 @@ Imports System.Text.RegularExpressions
 Partial Public Class ExportImport
 	Inherits Aras.Server.Core.CCProxy
 
-	'#9695
 	'set up some disctionaries to keep a list of the physical files to be cloned or renamed
 	'May be files should be cloned/renamed in ApplyItem but these items also bypass ApplyItem
 	Dim files2CloneDict As New Hashtable 'contains lists of oldid/newid hashtables by vault url: each entry holds a Hashtable of 'id'='oldname','newname'
@@ -133,7 +132,7 @@ Partial Public Class ExportImport
 			Exit Sub
 		End If
 
-		' step 2. Live Type instances are always created locked by the current user. 
+		' Live Type instances are always created locked by the current user. 
 		' Create Item in the DB (requires that lockedbyid be consciously set)
 
 		Dim retnode As XmlElement = iRetDoc.SelectSingleNode("//Item")
@@ -334,7 +333,7 @@ Partial Public Class ExportImport
 				Dim strDType As String = CType(rsProp.Item("data_type"), String)
 				Dim strName As String = CType(rsProp.Item("name"), String)
 				Dim strDSrc As String
-				' replaced IsOK to !IsNull due to SF bug #49869
+				' replaced IsOK to !IsNull
 				' returned results from ODBC are typed Object by definition -- VB forces
 				' then into variants on your behalf
 				If strDType = "item" Then
@@ -349,7 +348,7 @@ Partial Public Class ExportImport
 					'the node contains file id of the source file in case of File_Links
 					Dim FileID As String = CCO.XML.GetNodeElement(relNode, strName)
 
-					' bug 2178616 - if id matches itemtype instance_data source_id, 
+					' if id matches itemtype instance_data source_id, 
 					' and it can be resolved with no XML, its a text file...?
 					If strDSrc = FileTypeID And Not IsNothing(FileID) And copyItemID <> FileID Then
 						'=> this is file_link and we need to clone the file as well
@@ -562,7 +561,7 @@ Partial Public Class ExportImport
 
 		Next
 
-		' BEGIN change #899.cs.  Triggers will now be the responsibility of ApplyItem
+		' Triggers will now be the responsibility of ApplyItem
 		' In the future ApplyItem should determine whether the Triggers should be run
 		' We still need to return the right thing to the client.
 
@@ -574,9 +573,7 @@ Partial Public Class ExportImport
 			Exit Sub
 		End If
 
-		'CHANGE #899
 		itemDom.LoadXml(responseDom.InnerXml)
-		'END CHANGE #899
 
 		Dim DefWorkflowID As String = CCO.Cache.GetDefaultWorkflowFromCache(itemTypeElmID)
 
@@ -946,7 +943,7 @@ Partial Public Class ExportImport
 
 					aValue = "'" & aValue & "'"
 
-					' Bug 1296165 this is not working if property is not in the dest database 
+					' this is not working if property is not in the dest database 
 
 				ElseIf node.GetAttribute("is_keyed") = "1" Then
 

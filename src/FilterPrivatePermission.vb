@@ -12,7 +12,7 @@ Public Class FilterPrivatePermission
         MyBase.New(callContext)
     End Sub
 
-    '11-0-690 ACLbug: This method is reasponse to add additional condition to 'where' part of AML-query.
+    ' This method is reasponse to add additional condition to 'where' part of AML-query.
     'The additional part will filter item with is_private=1.
     Public Sub Main(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
 

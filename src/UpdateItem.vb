@@ -483,7 +483,6 @@ Partial Public Class UpdateItem
 
       'do not update "data-source" based (non federated) props
       'update id-prop if relationship type is updated and relationship_id prop is present
-      'SWIM-8868
       If ((PropType <> "federated" And PropType <> "foreign") = True And _
           (Not Constants.notUpdatableProps.IsMatch(PropName) OrElse PropName = "relationship_id") = True) Then
         Dim PropVal As String = Nothing

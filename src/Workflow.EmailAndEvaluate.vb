@@ -8,7 +8,6 @@ Imports System.Xml
 Partial Public Class Workflow
 	Inherits Aras.Server.Core.CCProxy
 	
-	'2005.03.18 : START - BUG 5467
     Public Sub WorkflowEmail_PopulateEmailItem_1(ByRef query As String, ByRef newTagName As String, ByRef emailItem As XmlElement)
 		Dim localEmailQueryDom As XmlDocument = CCO.XML.CreateXMLDocument
 		Dim localQueryResultDom As XmlDocument = CCO.XML.CreateXMLDocument
@@ -98,9 +97,7 @@ Partial Public Class Workflow
             'add the workflow process in a node called Workflow.
             query = "<Item type='Workflow Process' levels='0'><Relationships><Item type='Workflow Process Activity' action='get' select='id'><related_id condition='eq'>" & ActivityId & "</related_id></Item></Relationships></Item>"
             WorkflowEmail_PopulateEmailItem_1(query, "Workflow", abstractItem)
-            'END 2005.03.18 - BUG 5467
 			
-			'2005.03.18 - BUG 5467 : START
 			Do While Not rsEmailMessage.Eof
 				' These values are not reset for each row. A null column keeps the value left by
 				' the previous message row.
@@ -233,7 +230,6 @@ Partial Public Class Workflow
 		End If
 		rsEmailMessage.Close()
 		
-		'2005.03.18 - BUG 5467 : END
 	End Sub
 	
 	''' <summary>
@@ -242,8 +238,8 @@ Partial Public Class Workflow
 	''' </summary>
 	Private Function RunPathMethods(ByRef PathID As String, ByRef PathName As String, ByRef TargetActivityId As String, ByRef MethodType As String, ByVal MustSucceed As Boolean, ByRef outDom As XmlDocument) As Boolean
 		
-		'2003.08.13 - JOB#878 - Change SQL to use a path's Pre Method from separate Relational table.
-		'2003.08.13 - JOB#878 - Change SQL to use a path's Post Method from separate Relational table.
+		' Change SQL to use a path's Pre Method from separate Relational table.
+		' Change SQL to use a path's Post Method from separate Relational table.
 		
 		Dim rs As InnovatorDataSet
 		If MethodType = "Pre" Then
@@ -254,7 +250,6 @@ Partial Public Class Workflow
 			
 			'ERROR: This should never happen in the code!
 			
-			'2005.02.11 : START : BUG #3532; this was not translated initially.
 			CCO.XML.SetErrorMessage(outDom, 1, CCO.ErrorLookup.Lookup("RunPathMethods_InvalidMethodType", MethodType), "Workflow: RunPathMethods: " & MethodType & " MethodType is not supported: has to be Pre or Post.")
 			' Any MethodType other than "Pre" or "Post" is rejected without running anything.
 			Return False

@@ -38,7 +38,6 @@ Public Class XML
         newItem.SetAttribute("isTemp", "1")
         newItem.SetAttribute("doGetItem", "0")
 
-        'bug#4156
         '- set default_value for new item
         Dim itemtype As XmlElement = GetItemTypeFromCache(itemTypeName, "name")
         If IsNothing(itemtype) Then

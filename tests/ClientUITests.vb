@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports Xunit
 
-''' <summary>Client UI metadata (J34) on the Form/View/Grid/TOC rows of db/3-admin.sql and types the tests make.</summary>
+''' <summary>Client UI metadata on the Form/View/Grid/TOC rows of db/4-admin.sql and types the tests make.</summary>
 Public Class ClientUITests
     Private Const UserType As String = "A1000000000000000000000000000004"
     Private Const AliasRel As String = "A2000000000000000000000000000003"

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Xml
 Imports Xunit
 
-''' <summary>The experimental get (Aras.Server.CoreCS.Request.Process) through the request flow (issue 17).</summary>
+''' <summary>The experimental get (Aras.Server.CoreCS.Request.Process) through the request flow.</summary>
 Public Class CoreCSTests
     Private Const TestType As String = "Permission Test"
 

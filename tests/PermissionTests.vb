@@ -3,7 +3,7 @@ Imports System.Web.SessionState
 Imports System.Xml
 Imports Xunit
 
-''' <summary>Permissions, identities and the session user (issue 10), through the request flow.</summary>
+''' <summary>Permissions, identities and the session user, through the request flow.</summary>
 Public Class PermissionTests
     Private Const TestType As String = "Permission Test"
     Private Const TestTypeId As String = "C5000000000000000000000000000001"

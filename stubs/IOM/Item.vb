@@ -1,5 +1,5 @@
 ' Stand-in for the client library's Item and Innovator classes (namespace Aras.IOM), written from their callers
-' in src/ (CCTasks.vb, Log.vb; list in ../shared/gaps.md a1) and for the method evaluator (stubs/IOME).
+' in src/ (CCTasks.vb, Log.vb) and for the method evaluator (stubs/IOME).
 ' An Item holds an XML document: either one <Item> to send, or the server's answer. apply()/applySQL send
 ' the AML through IServerConnection.CallAction ("ApplyItem" / "ApplySQL") and wrap the answer, which the
 ' server writes as /Envelope/Body/Result/Item... or as /Envelope/Body/Fault (faultcode, faultstring, detail),

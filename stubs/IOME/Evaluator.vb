@@ -1,5 +1,5 @@
 ' Stand-in for the server's method evaluator IOME.Evaluator, written from its callers in src/ApplyItem.vb
-' (CompileMethod; ExecuteMethodByCacheXML) and gaps.md a2. It compiles and runs Method code of the types whose
+' (CompileMethod; ExecuteMethodByCacheXML). It compiles and runs Method code of the types whose
 ' compiler runs here: C# ("C#"), through System.CodeDom's CSharpCodeProvider (Mono's mcs). VB has no compiler
 ' under Mono, so it is not supported.
 ' Method code convention: the code is the body of a C# method `Item methodCode()` of a class derived from

@@ -1,5 +1,5 @@
-' Stand-in for the server's cache table IOME.itemtable, written from its callers in src/Cache.vb (list in
-' ../shared/gaps.md a2). One table per database lives in the ASP.NET cache.
+' Stand-in for the server's cache table IOME.itemtable, written from its callers in src/Cache.vb.
+' One table per database lives in the ASP.NET cache.
 ' - Keys are ArrayLists (a name, then the arguments), compared part by part by their text (the form Cache.vb
 '   saves them in, so keys read back by loadCache match the live ones).
 ' - Id dependencies: an entry depends on every id (a 32-digit hex string) found in its key or its value
