@@ -650,7 +650,7 @@ Public Class InnovatorSQLServerDatabase
             Dim db As InnovatorDatabase = Nothing
             Dim i, padTo, nextIdValue, [step] As Integer
             Dim padWith, prefix, suffix As String
-            Dim errorMessage As String
+            Dim sequenceSql As String
             Dim sequenceTable As String
 
             Try
@@ -663,12 +663,12 @@ Public Class InnovatorSQLServerDatabase
                 db.BeginTransaction(System.Data.IsolationLevel.Serializable)
 
                 sequenceTable = db.GetTableName("Sequence")
-                errorMessage = " SELECT id, current_value, step, " & _
+                sequenceSql = " SELECT id, current_value, step, " & _
                     " pad_to, pad_with, prefix, suffix " & _
                     " FROM " & sequenceTable & " WITH (UPDLOCK) WHERE " & _
                     criteriaType & "='" & Replace(sequenceID, "'", "''") & "'"
                 'lock the row until end of the transaction
-                rs = db.ExecuteQuery(errorMessage)
+                rs = db.ExecuteQuery(sequenceSql)
                 If Not rs.Eof Then
                     padWith = ""
                     prefix = ""
