@@ -33,7 +33,7 @@ Public Class LifeCycle
 		Dim selectQuery As String
 		Dim userID, userIDList, tableName_State, tableName_Transition As String
 		Dim inItem As XmlElement
-		Dim itemClass, itemTypeID, itemTypeName, itemType_InstanceTable As String
+		Dim requestItemID, itemTypeID, itemTypeName, itemType_InstanceTable As String
 		Dim itemType As XmlElement
 		Dim outBorderItems As XmlElement
 		Dim errorMessage As String
@@ -55,8 +55,8 @@ Public Class LifeCycle
 			Exit Sub
 		End If
 
-		itemClass = inItem.GetAttribute("id")
-		If (itemClass = "") Then
+		requestItemID = inItem.GetAttribute("id")
+		If (requestItemID = "") Then
 			errorMessage = CCO.ErrorLookup.Lookup("GetItemNextStates_IDAttributeMissing")
 			CCO.XML.SetErrorMessage(outDom, 5, errorMessage, "LifeCycle: GetItemNextStates: ID attribute must be specified")
 			Exit Sub
@@ -98,7 +98,7 @@ Public Class LifeCycle
 			"             (" & _
 			"             SELECT current_state, created_by_id, owned_by_id, managed_by_id" & _
 			"              FROM " & itemType_InstanceTable & _
-			"             WHERE  id='" & DB.EscapeString(itemClass) & "' AND current_state IS NOT NULL" & _
+			"             WHERE  id='" & DB.EscapeString(requestItemID) & "' AND current_state IS NOT NULL" & _
 			"            ) i" & _
 			"        WHERE t.to_state IS NOT NULL AND t.from_state=i.current_state " & _
 			"         AND (" & _
@@ -170,7 +170,7 @@ Public Class LifeCycle
 		Dim commentString As String
 		Dim dataGetQuery, constraintString As String
 		Dim inItem As XmlElement
-		Dim itemClass, targetState, itemTypeName, itemTypeID, itemType_InstanceTable, tableName_Method, tableName_State, tableName_Transition As String
+		Dim requestItemID, targetState, itemTypeName, itemTypeID, itemType_InstanceTable, tableName_Method, tableName_State, tableName_Transition As String
 		Dim itemType As XmlElement
 		Dim transitionItem As XmlDocument
 		Dim errorMessage, detailMessage As String
@@ -194,9 +194,9 @@ Public Class LifeCycle
 			Exit Sub
 		End If
 
-		itemClass = inItem.GetAttribute("id")
-		If (Not (itemClass.Length <= 0)) Then
-			constraintString = "id='" & DB.EscapeString(itemClass) & "'"
+		requestItemID = inItem.GetAttribute("id")
+		If (Not (requestItemID.Length <= 0)) Then
+			constraintString = "id='" & DB.EscapeString(requestItemID) & "'"
 		Else
 			constraintString = inItem.GetAttribute("where")
 		End If
@@ -420,7 +420,7 @@ Public Class LifeCycle
 		Dim auditProperties As Hashtable
 		Dim constraintString As String
 		Dim itemType As XmlElement
-		Dim itemType_InstanceTable, itemClass As String
+		Dim itemType_InstanceTable, requestItemID As String
 		Dim inItem As XmlElement
 		Dim itemCurrentState As String
 		Dim database As InnovatorDatabase
@@ -441,10 +441,10 @@ Public Class LifeCycle
 			Me.SetErrorMessage(outDom, 1, errorMessage, "LifeCycle: ResetLifecycle: Neither /Envelope/Body/ResetLifecycle/Item nor /Item was found" & inDom.OuterXml)
 			Exit Sub
 		End If
-		itemClass = inItem.GetAttribute("id")
+		requestItemID = inItem.GetAttribute("id")
 
-		If (itemClass <> "") Then
-			constraintString = "id='" & DB.EscapeString(itemClass) & "'"
+		If (requestItemID <> "") Then
+			constraintString = "id='" & DB.EscapeString(requestItemID) & "'"
 		Else
 			constraintString = inItem.GetAttribute("where")
 		End If
