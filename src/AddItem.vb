@@ -1432,7 +1432,7 @@ Public Class AddItem
     ''' is set here.
     ''' </summary>
     Private Sub BeforeRelationshipTypeAdd(ByRef RelationshipType As XmlElement, ByRef errorDom As XmlDocument)
-        Dim outDom As String = ""
+        Dim errorMessage As String = ""
         Dim itemTypeID As String
         errorDom.LoadXml("<empty />")
         Dim relationshipIDElement As XmlElement = CType(RelationshipType.SelectSingleNode("relationship_id/Item"), XmlElement)
@@ -1444,8 +1444,8 @@ Public Class AddItem
             Dim isAddAction As Boolean = (itemTypeIDref = "ItemType" And Constants.sysAddLikeActions.IsMatch(relationshipIDAction))
 
             If Not isAddAction Then
-                outDom = CCO.ErrorLookup.Lookup("BeforeRelationshipTypeAdd_RelTypeCorrupted")
-                SetErrorMessage(errorDom, 1, outDom, "ItemType inside relationship_id tag is corrupted")
+                errorMessage = CCO.ErrorLookup.Lookup("BeforeRelationshipTypeAdd_RelTypeCorrupted")
+                SetErrorMessage(errorDom, 1, errorMessage, "ItemType inside relationship_id tag is corrupted")
                 Exit Sub
             End If
             ' The id is fixed here so it can be registered before the ItemType itself is
