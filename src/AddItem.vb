@@ -100,8 +100,8 @@ Public Class AddItem
         Dim item_behavior As String
         Dim item_type_data_source As XmlElement
         Dim dataSourceItemType As XmlElement
-        Dim tmp_object_id As XmlElement
-        Dim id_field As String
+        Dim dataSourceType As XmlElement
+        Dim dataSourceTable As String
         Dim prop_attrib_data As XmlElement
         Dim re_StringPattern As Regex
         Dim relTypeItemTypeId As String
@@ -731,15 +731,15 @@ Public Class AddItem
 
                             'Handle referred property by getting current version of the referred property
                             If item_behavior = "float" Then
-                                tmp_object_id = GetItemTypeFromCache(data_source, "id")
-                                If Not (IsNothing(tmp_object_id)) AndAlso tmp_object_id.GetAttribute("is_versionable") = "1" Then
-                                    id_field = conn.GetTableName(tmp_object_id.GetAttribute("instance_data"))
-                                    strSQL = "SELECT is_current,config_id FROM " & id_field & " WHERE id='" & Replace(propVal, "'", "''") & "'"
+                                dataSourceType = GetItemTypeFromCache(data_source, "id")
+                                If Not (IsNothing(dataSourceType)) AndAlso dataSourceType.GetAttribute("is_versionable") = "1" Then
+                                    dataSourceTable = conn.GetTableName(dataSourceType.GetAttribute("instance_data"))
+                                    strSQL = "SELECT is_current,config_id FROM " & dataSourceTable & " WHERE id='" & Replace(propVal, "'", "''") & "'"
                                     rs = conn.ExecuteSelect(strSQL)
 
                                     If Not rs.Eof Then
                                         If rs(0).ToString() <> "1" Then
-                                            strSQL = "SELECT id FROM " & id_field & " WHERE is_current='1' and config_id='" & rs(1).ToString() & "'"
+                                            strSQL = "SELECT id FROM " & dataSourceTable & " WHERE is_current='1' and config_id='" & rs(1).ToString() & "'"
 
                                             rs.Close()
 
