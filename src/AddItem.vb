@@ -2095,7 +2095,7 @@ Public Class AddItem
         Dim column_defn As String
         Dim default_value, length, prop_is_required, prop_is_keyed, prop_is_indexed, prec, scale As String
         Dim prop_name As String
-        Dim prop_type As String
+        Dim prop_id As String
         Dim allow_nulls As Boolean
         Dim item_type As XmlElement
 
@@ -2106,7 +2106,7 @@ Public Class AddItem
             Exit Sub
         End If
 
-        prop_type = aProperty.GetAttribute("id")
+        prop_id = aProperty.GetAttribute("id")
         data_type = GetItemProperty(aProperty, "data_type")
         length = GetItemProperty(aProperty, "stored_length")
         prec = GetItemProperty(aProperty, "prec")
@@ -2151,7 +2151,7 @@ Public Class AddItem
         ' Keyed properties join the type's unique constraint. A duplicate then surfaces as the
         ' UNIQUE KEY violation handled after InsertOneRow.
         If prop_is_keyed = "1" Then
-            CCO.DB.AddToUniqueConstraint(InnDatabase, data_source, idf_instance_data, prop_type, prop_name)
+            CCO.DB.AddToUniqueConstraint(InnDatabase, data_source, idf_instance_data, prop_id, prop_name)
         End If
 
     End Sub
