@@ -7,23 +7,23 @@ Public Class AddSelfAccessForUser
 		MyBase.New(callContext)
 	End Sub
 	Public Sub Main(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
-		Dim lockName, lockId, idendityId, id As String
-		Dim relationshipsNode, lockByNode As XmlNode
+		Dim permissionID, lockedByID, identityID, id As String
+		Dim relationshipsNode, lockedByNode As XmlNode
 		Dim doc, queryDom As XmlDocument
 		Dim requestItem As XmlElement
 		Dim aliasItem As XmlElement
 		Dim strError As String
 		requestItem = CCO.XML.GetRequestItem(inDom)
-		lockByNode = requestItem.SelectSingleNode("//locked_by_id")
+		lockedByNode = requestItem.SelectSingleNode("//locked_by_id")
 		doc = CCO.XML.CreateXMLDocument
 		queryDom = CCO.XML.CreateXMLDocument
 
 		id = requestItem.GetAttribute("id")
 
-           If lockByNode Is Nothing Then
-               lockId = ""
+           If lockedByNode Is Nothing Then
+               lockedByID = ""
            Else
-               lockId = lockByNode.InnerText
+               lockedByID = lockedByNode.InnerText
            End If
 
 		doc.LoadXml("<Item type='Alias'><source_id>" & System.Security.SecurityElement.Escape(id) & "</source_id></Item>")
@@ -34,11 +34,11 @@ Public Class AddSelfAccessForUser
 			Return
 		Else
 			aliasItem = CCO.XML.GetRequestItem(queryDom)
-			idendityId = CCO.XML.GetItemProperty(aliasItem, "related_id")
+			identityID = CCO.XML.GetItemProperty(aliasItem, "related_id")
            End If
 
-           lockName = CCO.XML.GetItemProperty(requestItem, "permission_id")
-           doc.LoadXml("<Item type=""Permission"" id=""" & System.Security.SecurityElement.Escape(lockName) & """ do_add=""0"" />")
+           permissionID = CCO.XML.GetItemProperty(requestItem, "permission_id")
+           doc.LoadXml("<Item type=""Permission"" id=""" & System.Security.SecurityElement.Escape(permissionID) & """ do_add=""0"" />")
            CCO.ExportImport.CopyItem(doc, queryDom)
            If CCO.XML.HasFault(queryDom, False) Then
 			strError = CCO.ErrorLookup.Lookup("Main_FailedCopyItem", "Add self access for user", CCO.XML.GetFaultDetails(queryDom))
@@ -47,8 +47,8 @@ Public Class AddSelfAccessForUser
 		Else
 			requestItem = CCO.XML.GetRequestItem(queryDom)
 			If Not IsNothing(requestItem) Then
-				lockName = requestItem.GetAttribute("id")
-				CCO.XML.SetItemProperty(requestItem, "name", lockName)
+				permissionID = requestItem.GetAttribute("id")
+				CCO.XML.SetItemProperty(requestItem, "name", permissionID)
 				CCO.XML.SetItemProperty(requestItem, "is_private", "1")
 			End If
 		End If
@@ -64,7 +64,7 @@ Public Class AddSelfAccessForUser
 				relationshipsNode = requestItem.AppendChild(queryDom.CreateElement("Relationships"))
 			End If
 		End If
-           doc.LoadXml("<Item type='Access' action='add'><can_update>1</can_update><can_get>1</can_get><can_change_access>0</can_change_access><related_id>" & System.Security.SecurityElement.Escape(idendityId) & "</related_id></Item>")
+           doc.LoadXml("<Item type='Access' action='add'><can_update>1</can_update><can_get>1</can_get><can_change_access>0</can_change_access><related_id>" & System.Security.SecurityElement.Escape(identityID) & "</related_id></Item>")
 
 		relationshipsNode.AppendChild(relationshipsNode.OwnerDocument.ImportNode(doc.DocumentElement, True))
 
@@ -76,9 +76,9 @@ Public Class AddSelfAccessForUser
 			Return
 		End If
 
-		doc.LoadXml("<Item type='User' action='edit' id='" & System.Security.SecurityElement.Escape(id) & "'><permission_id>" & System.Security.SecurityElement.Escape(lockName) & "</permission_id></Item>")
+		doc.LoadXml("<Item type='User' action='edit' id='" & System.Security.SecurityElement.Escape(id) & "'><permission_id>" & System.Security.SecurityElement.Escape(permissionID) & "</permission_id></Item>")
 
-		If lockId = "" Then
+		If lockedByID = "" Then
 			CCO.ApplyItem.EditItem(doc, outDom)
 		Else
                CCO.UpdateItem.UpdateItem(doc, outDom)
