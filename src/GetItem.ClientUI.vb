@@ -224,11 +224,11 @@ Partial Public Class GetItem
         ByRef outDom As XmlDocument) As Boolean
 
         Dim lRelType As XmlElement                             'a given relationship item_type
+        Dim lRelatedTypeID As String                           'a given related itemtype id
         Dim lRelTable As String                                'a given relationship instance
-        Dim lRelName As String                                 'a given relationship id
         Dim lType As XmlElement                                'items ItemType
         Dim lTable As String                                   'items related table
-        Dim lTypeID As String                                  'a given itemtype name
+        Dim lTypeID As String                                  'a given itemtype id
         Dim lTypeName As String                                'a given itemtype name
         Dim lId As String                                      'selected id
         Dim lRelItem As XmlElement                             'container for item related to parentid
@@ -255,11 +255,11 @@ Partial Public Class GetItem
         For Each lEnumXmlElement In lRelations
             sRelSrc = lEnumXmlElement
 
-            lRelTable = sRelSrc.GetAttribute("related_id")
+            lRelatedTypeID = sRelSrc.GetAttribute("related_id")
 
-            If lRelTable <> "" Then
+            If lRelatedTypeID <> "" Then
 
-                lType = GetItemTypeFromCache(lRelTable, "id")
+                lType = GetItemTypeFromCache(lRelatedTypeID, "id")
 
                 lTable = lLookupDB.GetTableName(lType.GetAttribute("instance_data"))
 
@@ -269,13 +269,13 @@ Partial Public Class GetItem
 
                 lRelType = GetItemTypeFromCache(sRelSrc.GetAttribute("name"), "name")
 
-                lRelName = lLookupDB.GetTableName(lRelType.GetAttribute("instance_data"))
+                lRelTable = lLookupDB.GetTableName(lRelType.GetAttribute("instance_data"))
 
                 ''''''''''''''''''''''''''''''
                 'get relations of related itemtype ids with parentid
                 ''''''''''''''''''''''''''''''
                 lSQLout = "SELECT id, keyed_name, locked_by_id FROM " & lTable & " WHERE id IN " & _
-                "(SELECT related_id FROM " & lRelName & " WHERE source_id='" & DB.EscapeString(parentID) & "')"
+                "(SELECT related_id FROM " & lRelTable & " WHERE source_id='" & DB.EscapeString(parentID) & "')"
 
                 lDataSet = lLookupDB.ExecuteSelect(lSQLout)
                 '''''''''''''''''''''''''''''
