@@ -126,13 +126,13 @@ Partial Public Class GetItem
 		Dim sqlFrom As New System.Text.StringBuilder
 		sqlFrom.Append(" FROM ")
 		Dim sqlWhere As New System.Text.StringBuilder
-		Dim nextStamp As Integer = 1
-		Dim stampByUniquePropName As New Hashtable
+		Dim fkCount As Integer = 1
+		Dim fkTables As New Hashtable
 		Dim idx As Integer = 1
 
 		Dim db As InnovatorDatabase = InnDatabase
 
-		Dim guardCanRead As Boolean = itemNode.GetAttribute("checkPerms") = "1"
+		Dim checkPerms As Boolean = itemNode.GetAttribute("checkPerms") = "1"
 
 		Dim propsNode As XmlNode
 		Dim typesNode As XmlNode
@@ -155,25 +155,25 @@ Partial Public Class GetItem
 
 		For i = 0 To itemsNode.Count - 1
 			Dim isChildNode As Boolean = False
-			Dim currantItemNode As XmlElement = CType(itemsNode(i), XmlElement)
-			If currantItemNode.ParentNode.NodeType <> XmlNodeType.Document Then
-				Dim parentNode As XmlElement = CType(currantItemNode.ParentNode, XmlElement)
+			Dim currentItemNode As XmlElement = CType(itemsNode(i), XmlElement)
+			If currentItemNode.ParentNode.NodeType <> XmlNodeType.Document Then
+				Dim parentNode As XmlElement = CType(currentItemNode.ParentNode, XmlElement)
 				' Items directly under Relationships are not treated as property values.
 				If parentNode.LocalName <> "Relationships" Then
-					currantItemNode.SetAttribute("___aras_parent_prop_name___", parentNode.LocalName)
-					currantItemNode.SetAttribute("___aras_parent_prop_num___", parentNode.GetAttribute("___aras_syn___"))
+					currentItemNode.SetAttribute("___aras_parent_prop_name___", parentNode.LocalName)
+					currentItemNode.SetAttribute("___aras_parent_prop_num___", parentNode.GetAttribute("___aras_syn___"))
 					' synName still holds the alias returned for the previous Item in document
 					' order.
-					currantItemNode.SetAttribute("___aras_parent_syn_name___", synName)
+					currentItemNode.SetAttribute("___aras_parent_syn_name___", synName)
 					isChildNode = True
 				End If
 			End If
 
-			synName = processQueryItem(sql, sqlFrom, sqlWhere, orderBy, currantItemNode, stampByUniquePropName, nextStamp, idx, guardCanRead, False, infoDom)
+			synName = processQueryItem(sql, sqlFrom, sqlWhere, orderBy, currentItemNode, fkTables, fkCount, idx, checkPerms, False, infoDom)
 			If isChildNode Then
 				' Props must already hold an entry named after the parent's ___aras_syn___ value;
 				' the child's alias is stored on it as nts.
-				Dim childNode As XmlElement = CType(propsNode.SelectSingleNode("./*[local-name(.)='" & currantItemNode.GetAttribute("___aras_parent_prop_num___") & "']"), XmlElement)
+				Dim childNode As XmlElement = CType(propsNode.SelectSingleNode("./*[local-name(.)='" & currentItemNode.GetAttribute("___aras_parent_prop_num___") & "']"), XmlElement)
 				childNode.SetAttribute("nts", synName)
 			End If
 		Next
