@@ -59,9 +59,9 @@ Partial Public Class GetItem
         Dim selectProperties() As String
         Dim InfoDom_ITs As XmlNode
         Dim syn_tn As XmlElement
-        Dim tfeldsAdd As XmlElement
+        Dim addedPropNode As XmlElement
         Dim PropPath As XmlElement
-        Dim zn As XmlNode
+        Dim parentNode As XmlNode
         Dim runtimeIdNode As XmlElement
         Dim runtimeKNNode As XmlElement
         Dim itemOrderBy As String
@@ -160,21 +160,21 @@ Partial Public Class GetItem
                     End If
                 Next
                 If isMatch Then
-                    tfeldsAdd = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
+                    addedPropNode = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
                     ' i still holds the matching index because the inner loop exited early.
-                    tfeldsAdd.SetAttribute("___aras_insql_select___", selectProperties(i))
+                    addedPropNode.SetAttribute("___aras_insql_select___", selectProperties(i))
 
                     subSelectArray = Split(selectProperties(i), "(")
 
                     If subSelectArray.Length = 2 Then
-                        tfeldsAdd.SetAttribute("___aras_sub_select___", Replace(subSelectArray(1), ")", ""))
+                        addedPropNode.SetAttribute("___aras_sub_select___", Replace(subSelectArray(1), ")", ""))
                     End If
                 Else
                     'If the requested prop was already added (because it was a repeat prop) then we 
                     'no longer need it here...
                     If Not IsNothing(itemNode.SelectSingleNode(property_Currentselect)) Then
-                        tfeldsAdd = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
-                        tfeldsAdd.SetAttribute("___aras_insql_select___", property_Currentselect)
+                        addedPropNode = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
+                        addedPropNode.SetAttribute("___aras_insql_select___", property_Currentselect)
                     End If
                 End If
             Next
@@ -182,8 +182,8 @@ Partial Public Class GetItem
             'If * is selected then add all the props...
             For Each propNode In properties
                 itemPropName = propNode.GetAttribute("name")
-                tfeldsAdd = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
-                tfeldsAdd.SetAttribute("___aras_insql_select___", itemPropName)
+                addedPropNode = DirectCast(propDom.FirstChild.AppendChild(propDom.ImportNode(propNode, True)), XmlElement)
+                addedPropNode.SetAttribute("___aras_insql_select___", itemPropName)
             Next
         End If
 
@@ -191,12 +191,12 @@ Partial Public Class GetItem
         entering = False
 
         If itemNode.ParentNode.NodeType <> XmlNodeType.Document Then
-            zn = itemNode.ParentNode
+            parentNode = itemNode.ParentNode
             'This statement is for handling "is_related" in Relationships.
             '***If the thing we're getting is or has related items, then do a
             'left outer join with the table...
-            If zn.LocalName = "Relationships" Then
-                elem_itt = DirectCast(zn.ParentNode, XmlElement)
+            If parentNode.LocalName = "Relationships" Then
+                elem_itt = DirectCast(parentNode.ParentNode, XmlElement)
                 parent_syn_name = elem_itt.GetAttribute("___aras_syn_name___")
                 fromTables.Append("LEFT OUTER JOIN ")
                 fromTables.Append(tableName)
@@ -338,11 +338,11 @@ Partial Public Class GetItem
                 'Handle subitems here...
                 If dataType = "item" AndAlso IsNothing(itemNode.SelectSingleNode(itemPropName & "/Item[@action='get']")) Then
                     dependedOn = False  'means the keyed_name is not explicitly and thus to be added
-                    Dim kn_silence As Boolean = False
+                    Dim childKeyedNameMode As Boolean = False
                     If subselect.Length > 0 Then
                         Dim subs As String() = subselect.Split(CChar(","))
-                        For securitycheck As Integer = 0 To subs.Length - 1
-                            If subs(securitycheck) = "keyed_name" Then
+                        For j As Integer = 0 To subs.Length - 1
+                            If subs(j) = "keyed_name" Then
                                 dependedOn = True
                                 Exit For
                             End If
@@ -351,7 +351,7 @@ Partial Public Class GetItem
                         ' With no explicit sub select, the child is built in keyed-name mode. Only
                         ' keyed_name is fetched and the ITs entry gets kno="1". Example:
                         ' owned_by_id with no parentheses gives subselect "keyed_name".
-                        kn_silence = True
+                        childKeyedNameMode = True
                     End If
                     ' keyed_name is always included in the sub select, so the joined row can
                     ' supply a label.
@@ -380,7 +380,7 @@ Partial Public Class GetItem
                             ' The recursion advances fkCount and fieldsCount, so aliases created
                             ' after it continue past the child's. nts records which alias holds
                             ' the child's columns.
-                            item_fk_table = processQueryItem(resultSql, fromTables, whereClause, orderByClause, propQueryNode, fkTables, fkCount, fieldsCount, checkPerms, kn_silence, infoDom)
+                            item_fk_table = processQueryItem(resultSql, fromTables, whereClause, orderByClause, propQueryNode, fkTables, fkCount, fieldsCount, checkPerms, childKeyedNameMode, infoDom)
                             PropPath.SetAttribute("nts", item_fk_table)
                         End If
                     End If
