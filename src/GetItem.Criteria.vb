@@ -367,7 +367,7 @@ Partial Public Class GetItem
   Dim itemElement As XmlElement = CType(inDom.SelectSingleNode("//Item"), XmlElement)
 
   Dim tableName As String
-  Dim xpath As String = itemElement.GetAttribute("type")
+  Dim itemTypeName As String = itemElement.GetAttribute("type")
   Dim typeID As String = itemElement.GetAttribute("typeId")
   Dim sqlCondition As String
 
@@ -378,16 +378,16 @@ Partial Public Class GetItem
   End If
 
   'fetch item type name
-  If xpath.Length > 0 Then
-   Dim itemTypeElement As XmlElement = Me.GetItemTypeFromCache(xpath, "name")
+  If itemTypeName.Length > 0 Then
+   Dim itemTypeElement As XmlElement = Me.GetItemTypeFromCache(itemTypeName, "name")
    If (itemTypeElement Is Nothing) Then
-    Dim errText As String = CCO.ErrorLookup.Lookup("GetItemByCriteriaEx_SpecificItemTypeNotFound", xpath)
-    Me.SetErrorMessage(outDom, 1, errText, "GetItemTypeFromCache of " & xpath & " returned Nothing")
+    Dim errText As String = CCO.ErrorLookup.Lookup("GetItemByCriteriaEx_SpecificItemTypeNotFound", itemTypeName)
+    Me.SetErrorMessage(outDom, 1, errText, "GetItemTypeFromCache of " & itemTypeName & " returned Nothing")
     Return hasError
    Else
     tableName = InnDatabase.GetTableName(itemTypeElement.GetAttribute("instance_data"))
     typeID = itemTypeElement.GetAttribute("id")
-    xpath = itemTypeElement.GetAttribute("name")
+    itemTypeName = itemTypeElement.GetAttribute("name")
    End If
   ElseIf typeID.Length > 0 Then
    Dim errText As String
@@ -399,7 +399,7 @@ Partial Public Class GetItem
    Else
     tableName = InnDatabase.GetTableName(itemTypeElement.GetAttribute("instance_data"))
     typeID = itemTypeElement.GetAttribute("id")
-    xpath = itemTypeElement.GetAttribute("name")
+    itemTypeName = itemTypeElement.GetAttribute("name")
    End If
   Else
    Dim errText As String = CCO.ErrorLookup.Lookup("GetItemByCriteriaEx_TypeNotSpecified")
