@@ -785,9 +785,9 @@ Public Class GetItemGrid
     Public Sub GenerateParametersGrid(ByRef inDom As XmlDocument, ByRef outDom As XmlDocument)
         Dim errorMessage As String, detailedErrorMessage As String
         Dim relatedItemElm As XmlElement
-        Dim itemTypeItemID As String
+        Dim itemTypeName As String
         Dim relatedItemClassProperty As String
-        Dim propertiesTable As String
+        Dim itemTypeID As String
         Dim gridPropRow As XmlElement
         Dim gridPropValRow As XmlElement
         Dim valueCell As XmlElement
@@ -825,20 +825,20 @@ Public Class GetItemGrid
             SetErrorMessage(outDom, 1, errorMessage, "GetRequestItem out of inDom returned Nothing")
             Return
         End If
-        itemTypeItemID = relatedItemElm.GetAttribute("type")
+        itemTypeName = relatedItemElm.GetAttribute("type")
         relatedItemClassProperty = GetItemProperty(relatedItemElm, "classification")
-        If itemTypeItemID = "" Then
+        If itemTypeName = "" Then
             detailedErrorMessage = CCO.ErrorLookup.Lookup("GenerateParametersGrid_InternalError")
             SetErrorMessage(outDom, 2, detailedErrorMessage, "GetAttribute of type returned an empty string")
             Return
         End If
-        itemTypeElm = GetItemTypeFromCache(itemTypeItemID, "name")
+        itemTypeElm = GetItemTypeFromCache(itemTypeName, "name")
         If itemTypeElm Is Nothing Then
-            errorMessage = CCO.ErrorLookup.Lookup("GenerateParametersGrid_FailedGetSpecificItemType", itemTypeItemID)
-            SetErrorMessage(outDom, 3, errorMessage, "GetItemTypeFromCache of " & itemTypeItemID & " returned Nothing")
+            errorMessage = CCO.ErrorLookup.Lookup("GenerateParametersGrid_FailedGetSpecificItemType", itemTypeName)
+            SetErrorMessage(outDom, 3, errorMessage, "GetItemTypeFromCache of " & itemTypeName & " returned Nothing")
             Return
         End If
-        propertiesTable = itemTypeElm.GetAttribute("id")
+        itemTypeID = itemTypeElm.GetAttribute("id")
         outDom.LoadXml("<table delim='|' editable='true' font='Arial-8' " + _
                        "sel_bgColor='#ffff00'  " + _
                        "      sel_TextColor='#ffffff' draw_grid='true' enableHtml='false'  " + _
@@ -856,7 +856,7 @@ Public Class GetItemGrid
                        "<listsInfo>" + _
                        "</listsInfo>" + _
                        "</table>")
-        If relatedItemClassProperty = "" Or relatedItemClassProperty = "/*" Or relatedItemClassProperty = "/" + itemTypeItemID Then
+        If relatedItemClassProperty = "" Or relatedItemClassProperty = "/*" Or relatedItemClassProperty = "/" + itemTypeName Then
             Return
         End If
         If Microsoft.VisualBasic.Left(relatedItemClassProperty, 2) = "/*" Then
@@ -867,7 +867,7 @@ Public Class GetItemGrid
                 SetErrorMessage(outDom, 4, errorMessage, "Wrong input parameters")
                 Return
             Else
-                relatedItemClassProperty = Replace(relatedItemClassProperty, "/*", "/" + itemTypeItemID, 1, 1)
+                relatedItemClassProperty = Replace(relatedItemClassProperty, "/*", "/" + itemTypeName, 1, 1)
             End If
         End If
 
@@ -888,9 +888,9 @@ Public Class GetItemGrid
         requestDOM = CreateXMLDocument()
         tempDOM = CreateXMLDocument()
 
-        For Each propElm In GetPropertiesFromCache(propertiesTable)
+        For Each propElm In GetPropertiesFromCache(itemTypeID)
             propClassPath = propElm.GetAttribute("class_path")
-            If Not isClassPathRoot(propClassPath, itemTypeItemID) AndAlso doesClassPath1StartWithClassPath2(relatedItemClassProperty, propClassPath, itemTypeItemID, False) Then
+            If Not isClassPathRoot(propClassPath, itemTypeName) AndAlso doesClassPath1StartWithClassPath2(relatedItemClassProperty, propClassPath, itemTypeName, False) Then
                 label2 = propElm.GetAttribute("label")
                 labelField = propElm.GetAttribute("name")
                 If label2 = "" Then
