@@ -734,7 +734,7 @@ Class APQPBaselineInternal
         Dim result As Hashtable
         Dim pDefs As IList
         Dim propDef As XmlElement
-        Dim propID As String
+        Dim propName As String
         Dim oProps As Text.StringBuilder
         Dim oPropNames As String
         Dim oPropVals As String
@@ -765,16 +765,16 @@ Class APQPBaselineInternal
 
         typeSpec = New Regex("^federated$|^foreign$", RegexOptions.IgnoreCase)
 
-        propID = "is_versionable"
-        result.Add(propID, (itemType.GetAttribute(propID) = "1"))
+        propName = "is_versionable"
+        result.Add(propName, (itemType.GetAttribute(propName) = "1"))
 
-        isVersionable = result(propID)
+        isVersionable = result(propName)
 
-        propID = "is_relationship"
-        result.Add(propID, (itemType.GetAttribute(propID) = "1"))
+        propName = "is_relationship"
+        result.Add(propName, (itemType.GetAttribute(propName) = "1"))
 
-        propID = "is_dependent"
-        result.Add(propID, (itemType.GetAttribute(propID) = "1"))
+        propName = "is_dependent"
+        result.Add(propName, (itemType.GetAttribute(propName) = "1"))
 
         result.Add("table_name", inn.GetTableName(itemType.GetAttribute("instance_data")))
         result.Add("tmp_table_name", inn.GetTableName("TMP_" & CCO.Utilities.NewID()))
@@ -783,45 +783,45 @@ Class APQPBaselineInternal
         result.Add("do_copy", addID)
 
         For Each propDef In pDefs
-            propID = propDef.GetAttribute("name")
+            propName = propDef.GetAttribute("name")
             Dim propType As String = propDef.GetAttribute("data_type")
-            propVal = propID
-            If propID = "id" Then
-                propVal = Me.sysDelim & propID & Me.sysDelim & " " & propID
+            propVal = propName
+            If propName = "id" Then
+                propVal = Me.sysDelim & propName & Me.sysDelim & " " & propName
             End If
-            If propID = "keyed_name" Then
-                propVal = propID & " = CASE id WHEN keyed_name THEN " & Me.sysDelim & "id" & Me.sysDelim & " ELSE keyed_name END"
+            If propName = "keyed_name" Then
+                propVal = propName & " = CASE id WHEN keyed_name THEN " & Me.sysDelim & "id" & Me.sysDelim & " ELSE keyed_name END"
             End If
-            If propID = "created_on" Then
-                propVal = "GETDATE() " & propID
+            If propName = "created_on" Then
+                propVal = "GETDATE() " & propName
             End If
-            If propID = "locked_by_id" Then
-                propVal = "NULL " & propID
+            If propName = "locked_by_id" Then
+                propVal = "NULL " & propName
             End If
 
-            If propID = "generation" And CType(result("is_versionable"), Boolean) And Me.createNewVersion = True Then
-                propVal = propID & "+1 " & propID
+            If propName = "generation" And CType(result("is_versionable"), Boolean) And Me.createNewVersion = True Then
+                propVal = propName & "+1 " & propName
             End If
             If typeSpec.IsMatch(propType) Then
                 propVal = ""
-                propID = ""
+                propName = ""
             End If
-            If (CType(result("is_relationship"), Boolean) AndAlso (propID = "source_id" Or propID = "related_id")) Then
+            If (CType(result("is_relationship"), Boolean) AndAlso (propName = "source_id" Or propName = "related_id")) Then
                 propVal = ""
-                propID = ""
+                propName = ""
             End If
 
             If Not Me.createNewVersion Or Not (CType(result("is_versionable"), Boolean)) Then
-                If propID = "generation" Then
-                    propVal = "1 " & propID
+                If propName = "generation" Then
+                    propVal = "1 " & propName
                 End If
-                If propID = "config_id" Then
-                    propVal = Me.sysDelim & "id" & Me.sysDelim & " " & propID
+                If propName = "config_id" Then
+                    propVal = Me.sysDelim & "id" & Me.sysDelim & " " & propName
                 End If
             End If
 
-            If propVal <> "" And propID <> "" Then
-                oProps.Append("," & propID)
+            If propVal <> "" And propName <> "" Then
+                oProps.Append("," & propName)
                 tProps.Append("," & propVal)
             End If
         Next
