@@ -352,10 +352,10 @@ Class APQPBaselineInternal
 
 
                 Dim xPath4Chars = XPath2Chars & "[@id='" & itID & "']"
-                Dim xPathChars As String
+                Dim charNewID As String
                 For Each chObj In basicItem.SelectNodes(xPath4Chars)
-                    xPathChars = chObj.GetAttribute("new_id")
-                    If xPathChars = "" Then
+                    charNewID = chObj.GetAttribute("new_id")
+                    If charNewID = "" Then
                         chObj.SetAttribute("new_id", newID)
                         For Each [cObj] As XmlElement In chObj.SelectNodes("Relationships/Item")
                             CCO.XML.SetItemProperty([cObj], "new_source_id", newID)
