@@ -551,7 +551,7 @@ Public Class Cache
            Dim cacheXML As XmlDocument = CreateXMLDocument()
 
            ' LoadAllServerCaches raises errors
-           Dim tempConnectionIb As XmlDocument = CreateXMLDocument()
+           Dim getItemResult As XmlDocument = CreateXMLDocument()
 
            ms0 = Environment.TickCount
 
@@ -593,9 +593,9 @@ Public Class Cache
 
                    ' The output document is reset before each GetItem so nothing from one id
                    ' carries into the next.
-                   SetErrorMessage(tempConnectionIb, 1, LoadAllServerCaches_InternalError, "ERROR")
+                   SetErrorMessage(getItemResult, 1, LoadAllServerCaches_InternalError, "ERROR")
                    cacheXML.LoadXml("<Item type='" & itemTypeName & "' id='" & value & "' />")
-                   GetItem(cacheXML, tempConnectionIb)
+                   GetItem(cacheXML, getItemResult)
                Next ivalue
            Next ivalue0
 
@@ -786,7 +786,7 @@ Public Class Cache
        ' Experimental feature to detect self-configuration item patches.
        Private Function polymorphic_patch_applied() As Boolean
            If IsPolymorphicPatchApplied = -1 Then
-               Dim radio As Boolean
+               Dim hasColumn As Boolean
                Dim sql As String
                sql = "select sysobjects.name as table_name,syscolumns.name as column_name" & _
                " from syscolumns,sysobjects" & _
@@ -794,9 +794,9 @@ Public Class Cache
                " and sysobjects.name = 'ITEMTYPE' and syscolumns.name = 'implementation_type'"
                Dim ds As InnovatorDataSet
                ds = InnDatabase.ExecuteSelect(sql)
-               radio = Not ds.Eof
+               hasColumn = Not ds.Eof
                ds.Close()
-               If radio Then
+               If hasColumn Then
                    IsPolymorphicPatchApplied = 1
                Else
                    IsPolymorphicPatchApplied = 0
@@ -1756,11 +1756,11 @@ Public Class Cache
 
            CCO.Startup.debuglog("values in cache", values.Count)
 
-           Dim tempConnectionIb As IOME.itemtable
-           tempConnectionIb = GetDatabaseCache1(False)
+           Dim dbCache As IOME.itemtable
+           dbCache = GetDatabaseCache1(False)
            Dim ivalue As Integer, nkeys As Integer, ik As Integer
            ' The whole table is emptied first. After loading it holds exactly the saved entries.
-           tempConnectionIb.Clear()
+           dbCache.Clear()
            ' A saved key can have at most 10 parts, KEY_0 through KEY_9. A larger NKEYS would
            ' index past the keys list.
            nkeys = 10 ' number of key slots to create
@@ -1779,8 +1779,8 @@ Public Class Cache
            Dim got_type As String
            Dim nvalues As Integer ' number of values in a collection entry.
            Dim ivalue0 As Integer
-           Dim fruit As ArrayList
-           Dim fruit0 As Object
+           Dim listValue As ArrayList
+           Dim childNode As Object
 
            For Each value In values
 
@@ -1816,17 +1816,17 @@ Public Class Cache
                ElseIf got_type = "System.Collections.ArrayList" Then
                    ' NVALUES only sizes the list. The child nodes are what get loaded.
                    nvalues = CType(value.GetAttribute("NVALUES"), Integer)
-                   fruit = New ArrayList(nvalues)
-                   For Each fruit0 In value.ChildNodes
-                       fruit.Add(fruit0)
-                   Next fruit0
-                   myvalue = fruit
+                   listValue = New ArrayList(nvalues)
+                   For Each childNode In value.ChildNodes
+                       listValue.Add(childNode)
+                   Next childNode
+                   myvalue = listValue
                Else
                    myvalue = Nothing
                    errorMsg = " ERROR: unknown value type " & value.GetAttribute("GetType")
                End If
 
-               tempConnectionIb.SetItem(keySet, myvalue)
+               dbCache.SetItem(keySet, myvalue)
 
            Next value
 
@@ -1895,16 +1895,16 @@ Public Class Cache
 
            CCO.Startup.debuglog("data length", Len(xmlString))
 
-           Dim individualizer As String
-           individualizer = CCO.Utilities.NewID() ' 32 chars long
+           Dim cacheRowID As String
+           cacheRowID = CCO.Utilities.NewID() ' 32 chars long
            Dim values As Hashtable
            values = New Hashtable()
 
            ' id, data_size, data_nkeys
-           values.Add("ID", individualizer)
+           values.Add("ID", cacheRowID)
            ' ID and config_id get the same new id, and objectID 'cache' is what
            ' loadCache_internal looks for.
-           values.Add("config_id", individualizer)
+           values.Add("config_id", cacheRowID)
            values.Add("objectID", "cache")
            values.Add("data", xmlString)
            values.Add("created_on", CStr(Now))
@@ -2021,12 +2021,12 @@ Public Class Cache
                        newElement.AppendChild(newNode)
                    ElseIf TypeOf itm Is Collections.IList Then
                        Call newElement.SetAttribute("NVALUES", CStr(CType(itm, Collections.IList).Count))
-                       Dim fruit As Object
-                       For Each fruit In CType(itm, Collections.IList)
+                       Dim listEntry As Object
+                       For Each listEntry In CType(itm, Collections.IList)
                            ' Each list item is passed to ImportNode, so lists saved this way must
                            ' hold XmlNodes.
-                           newElement.AppendChild(outDom.ImportNode(fruit, True))
-                       Next fruit
+                           newElement.AppendChild(outDom.ImportNode(listEntry, True))
+                       Next listEntry
                    Else
                        newElement.InnerText = itm.ToString()
                    End If
