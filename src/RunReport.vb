@@ -262,11 +262,11 @@ Public Class RunReport
 
     Public Function do_xslt_transform2(ByVal xsl_stylesheet As String, ByVal outdom As XmlDocument) As String
         Dim str As String
-        Dim xmlketoltes As XmlDocument
-        xmlketoltes = CCO.XML.CreateXMLDocument
+        Dim xslDom As XmlDocument
+        xslDom = CCO.XML.CreateXMLDocument
         ' Parsing here also rejects a malformed stylesheet before any processor runs.
-        xmlketoltes.LoadXml(xsl_stylesheet)
-        CCO.Startup.debuglog("xslt.load", xmlketoltes)
+        xslDom.LoadXml(xsl_stylesheet)
+        CCO.Startup.debuglog("xslt.load", xslDom)
         CCO.Startup.debuglog("xslt.transform", outdom)
         str = do_xslt_transform3(xsl_stylesheet, outdom)
         ' The result document is only built when debug logging is on.
