@@ -118,8 +118,8 @@ Partial Public Class UpdateItem
       ' polymorphic under the same name. Example: a stored polymorphic "Doc" renamed "Doc" is not
       ' checked, while a stored non-polymorphic "Doc" is checked for a List "Doc".
       If itemTypeName = "ItemType" Then
-        Dim currentItemName As String = GetItemProperty(requestItem, "implementation_type")
-        If currentItemName = "polymorphic" Then
+        Dim implementationType As String = GetItemProperty(requestItem, "implementation_type")
+        If implementationType = "polymorphic" Then
           Dim listname As String = GetItemProperty(requestItem, "name")
           Dim itDOM As XmlDocument = CCO.GetItem.GetItemById("ItemType", currentId, 0, "", "name,implementation_type")
           Dim itItem As XmlElement = GetRequestItem(itDOM)
@@ -473,7 +473,7 @@ Partial Public Class UpdateItem
       Return
     End If
 
-    Dim dataCaseEntries As New Hashtable
+    Dim columnValues As New Hashtable
     Dim properties As IEnumerable = GetPropertiesFromCache(itID)
     CCO.AddUpdateUtilities.ClearPropsWithWrongClassPath(requestItem, properties)
 
@@ -708,13 +708,13 @@ Partial Public Class UpdateItem
         ' Hashtable.Add throws on a repeated key, so each property name must come only once from
         ' the cache.
         If PropNull Then
-          dataCaseEntries.Add(PropName, DBNull.Value)
+          columnValues.Add(PropName, DBNull.Value)
         ElseIf propIsDate Then
-          dataCaseEntries.Add(PropName, propDateVal)
+          columnValues.Add(PropName, propDateVal)
         Else
           If Not IsNothing(PropVal) Then
             'Here we change values in the DB
-            dataCaseEntries.Add(PropName, PropVal)
+            columnValues.Add(PropName, PropVal)
           End If
         End If
       End If 'Not (NonUpdatableProps)
@@ -722,26 +722,26 @@ Partial Public Class UpdateItem
 
     ' instance_data is never written from the request. For an ItemType it is set by the rename in
     ' BeforeItemTypeUpdate.
-    If dataCaseEntries.Contains("instance_data") Then
-      dataCaseEntries.Remove("instance_data")
+    If columnValues.Contains("instance_data") Then
+      columnValues.Remove("instance_data")
     End If
 
     ' Both entries are added with Add after the loop, so neither name may already be in
-    ' dataCaseEntries from the properties above.
-    dataCaseEntries.Add("modified_on", Now)
-    dataCaseEntries.Add("modified_by_id", CCO.Variables.GetRunAsUserID)
+    ' columnValues from the properties above.
+    columnValues.Add("modified_on", Now)
+    columnValues.Add("modified_by_id", CCO.Variables.GetRunAsUserID)
     Dim oldID As String = requestItem.GetAttribute("oldId")
     ' Deleting release_date to prevent verError in delta.
     If oldID <> "" Then
-      If (dataCaseEntries.Contains("release_date") = True) Then
-        dataCaseEntries.Remove("release_date")
+      If (columnValues.Contains("release_date") = True) Then
+        columnValues.Remove("release_date")
       End If
     End If
 
     ' The effective date checks run only when the request writes effective_date. They compare
     ' against the old item when oldId is given. Otherwise they run only for items whose lifecycle
     ' state has set_is_released "1".
-    If (dataCaseEntries.Contains("effective_date")) Then
+    If (columnValues.Contains("effective_date")) Then
       If oldID <> "" Then
         sql = " SELECT major_rev, effective_date FROM " & _
                 innDB.GetTableName(itInstName) & _
@@ -764,12 +764,12 @@ Partial Public Class UpdateItem
         If Not (ids.IsNull("effective_date")) Then
           oldEffDate = CDate(ids("effective_date", ""))
         End If
-        Dim newMajorRev As String = dataCaseEntries.Item("major_rev").ToString()
+        Dim newMajorRev As String = columnValues.Item("major_rev").ToString()
         Dim newEffDate As Date
         ' A DBNull entry gives an empty string here, so newEffDate keeps Date's default value. A
         ' Date entry is formatted and parsed back in the current culture.
-        If dataCaseEntries.Item("effective_date").ToString() <> "" Then
-          newEffDate = CDate(dataCaseEntries.Item("effective_date").ToString())
+        If columnValues.Item("effective_date").ToString() <> "" Then
+          newEffDate = CDate(columnValues.Item("effective_date").ToString())
         End If
 
         ' With an oldId, a major revision change that keeps the old item's effective date drops
@@ -777,7 +777,7 @@ Partial Public Class UpdateItem
         ' major_rev "A", request major_rev "B" with the old item's effective date, and the column
         ' is not written.
         If (newMajorRev <> oldMajorRev AndAlso oldEffDate = newEffDate) Then
-          dataCaseEntries.Remove("effective_date")
+          columnValues.Remove("effective_date")
         End If
 
         ids.Close()
@@ -795,9 +795,9 @@ Partial Public Class UpdateItem
 
         ' These rules apply only to a released item. An empty effective date becomes now, and one
         ' before today stops the update.
-        If (ids.Item("is_released").ToString() = "1" AndAlso dataCaseEntries.Contains("effective_date")) Then
-          If (dataCaseEntries.Item("effective_date").ToString = "") Then
-            dataCaseEntries.Item("effective_date") = DateTime.Now()
+        If (ids.Item("is_released").ToString() = "1" AndAlso columnValues.Contains("effective_date")) Then
+          If (columnValues.Item("effective_date").ToString = "") Then
+            columnValues.Item("effective_date") = DateTime.Now()
           ElseIf (newEffDate < DateTime.Today) Then
             ids.Close()
             errorResult = CCO.ErrorLookup.Lookup("SetItemState_EffectiveDatePropInvalid", itemTypeName)
@@ -836,8 +836,8 @@ Partial Public Class UpdateItem
         ' A DBNull entry gives an empty string from ToString, so newEffDate then keeps Date's
         ' default value, which is earlier than any release date or today. A Date entry is turned
         ' to text and parsed back with CDate, both in the current culture.
-        If dataCaseEntries.Item("effective_date").ToString() <> "" Then
-          newEffDate = CDate(dataCaseEntries.Item("effective_date").ToString())
+        If columnValues.Item("effective_date").ToString() <> "" Then
+          newEffDate = CDate(columnValues.Item("effective_date").ToString())
         End If
 
         ' AndAlso binds tighter than OrElse, so this reads as (date changed AND release_date set
@@ -864,7 +864,7 @@ Partial Public Class UpdateItem
     ' This is the single row write. It comes only after every check above has passed, and it
     ' targets itemID alone.
     innDB.UpdateOneRow(InnDatabase.GetTableName(itInstName), _
-                     " WHERE id='" & SqlQuote(itemID) & "'", dataCaseEntries)
+                     " WHERE id='" & SqlQuote(itemID) & "'", columnValues)
 
     If implTypeIsRelation Then
 
@@ -1020,9 +1020,9 @@ Partial Public Class UpdateItem
     End If
 
     ' The audit entry is added only when every step above succeeded, and it records only the id.
-    Dim dataCaseLogger As New Hashtable
-    dataCaseLogger.Add("id", itemID)
-    CCO.ApplyItem.AddAuditLogEntry(itemTypeName, "update", dataCaseLogger)
+    Dim auditValues As New Hashtable
+    auditValues.Add("id", itemID)
+    CCO.ApplyItem.AddAuditLogEntry(itemTypeName, "update", auditValues)
   End Sub
 
   Private Sub BeforeItemTypeUpdate(ByRef ItemType As XmlElement, _
