@@ -440,13 +440,13 @@ Partial Public Class Transaction
       Dim currentRelationshipName As String
       Dim errorMessage As String
       Dim is_okay As Boolean
-      Dim sql_1 As String
-      Dim sql_2 As String
-      Dim exist_count_1 As Int64
-      Dim exist_count_2 As Int64
+      Dim relCountSql As String
+      Dim exclusiveCountSql As String
+      Dim relCount As Int64
+      Dim exclusiveRelCount As Int64
       Dim relatedItemtypeName As String
-      Dim relationshipITable As String
-      Dim relThreadType As XmlElement
+      Dim relationshipTypeID As String
+      Dim relTypeNode As XmlElement
       Dim min_occurs As String
       Dim max_occurs As String
       Dim i As Int32
@@ -472,21 +472,21 @@ Partial Public Class Transaction
         If relatedItemtypeName = "" Then
           relatedItemtypeName = "Item"
         End If
-        relThreadType = CCO.Cache.GetRelTypeFromCache(relationshipTypeName, "name")
-        If IsNothing(relThreadType) Then
+        relTypeNode = CCO.Cache.GetRelTypeFromCache(relationshipTypeName, "name")
+        If IsNothing(relTypeNode) Then
           SendErrorAndStop("Alert", 1, "Either RelationshipTypes cache or ItemType " & relationshipTypeName & " is damaged")
         End If
-        relationshipITable = relThreadType.GetAttribute("id")
+        relationshipTypeID = relTypeNode.GetAttribute("id")
         currentRelationshipName = ""
-        If relThreadType.HasAttribute("parent_itemtype_name") Then
-          currentRelationshipName = relThreadType.GetAttribute("parent_itemtype_name")
+        If relTypeNode.HasAttribute("parent_itemtype_name") Then
+          currentRelationshipName = relTypeNode.GetAttribute("parent_itemtype_name")
         End If
 
         min_occurs = ""
-        If relThreadType.HasAttribute("min_occurs") Then min_occurs = relThreadType.GetAttribute("min_occurs")
+        If relTypeNode.HasAttribute("min_occurs") Then min_occurs = relTypeNode.GetAttribute("min_occurs")
         max_occurs = ""
-        If relThreadType.HasAttribute("max_occurs") Then max_occurs = relThreadType.GetAttribute("max_occurs")
-        RelationshipsTableName = InnDatabase.GetTableName(relThreadType.GetAttribute("instance_data"))
+        If relTypeNode.HasAttribute("max_occurs") Then max_occurs = relTypeNode.GetAttribute("max_occurs")
+        RelationshipsTableName = InnDatabase.GetTableName(relTypeNode.GetAttribute("instance_data"))
         ReDim relationShipArray(0)
         relationshipCount = 0
 
@@ -494,8 +494,8 @@ Partial Public Class Transaction
         If Not relationshipArraysDict.Contains(relationshipTypeName) Then
           ' we don't have such an array so we have to compute it
           sql = " SELECT DISTINCT rt.name name, it.instance_data instance_data " & " FROM " & relationshipTypesTableName & " rt, " & itemtypesTableName & " it " & " WHERE rt.relationship_id = it.id " &
-                "   AND rt.id IN (SELECT related_id id " & "                 FROM " & ExclusionsTableName & "                 WHERE source_id = '" & Replace(relationshipITable, "'", "''") & "'" &
-                " AND related_id != source_id " & "                 UNION " & "                 SELECT source_id id " & "                 FROM " & ExclusionsTableName & "                 WHERE related_id = '" & Replace(relationshipITable, "'", "''") & "'" &
+                "   AND rt.id IN (SELECT related_id id " & "                 FROM " & ExclusionsTableName & "                 WHERE source_id = '" & Replace(relationshipTypeID, "'", "''") & "'" &
+                " AND related_id != source_id " & "                 UNION " & "                 SELECT source_id id " & "                 FROM " & ExclusionsTableName & "                 WHERE related_id = '" & Replace(relationshipTypeID, "'", "''") & "'" &
                 " AND related_id != source_id                 )" & " ORDER BY rt.name"
           rs = Db.ExecuteSelect(sql)
           'build array of Tables related to just requested one if any
@@ -515,9 +515,9 @@ Partial Public Class Transaction
         End If
         'check if we have relationships deeper then one level
         'count relationships on level 1
-        sql_1 = " SELECT count(*) " & " FROM " & RelationshipsTableName & " WHERE source_id='" & Replace(sourceId, "'", "''") & "'"
-        rs = Db.ExecuteSelect(sql_1)
-        exist_count_1 = CType(rs(0), Int64)
+        relCountSql = " SELECT count(*) " & " FROM " & RelationshipsTableName & " WHERE source_id='" & Replace(sourceId, "'", "''") & "'"
+        rs = Db.ExecuteSelect(relCountSql)
+        relCount = CType(rs(0), Int64)
         rs.Close()
         rs = Nothing
 
@@ -528,21 +528,21 @@ Partial Public Class Transaction
           'count subsequent level relationstips
           For i = 0 To relationshipCount - 1
             currentRelationshipArrayElement = currentRelationshipArray(i)
-            sql_2 = " SELECT count(*) " & " FROM " & currentRelationshipArrayElement(1) & " WHERE source_id = '" & Replace(sourceId, "'", "''") & "'"
-            rs = Db.ExecuteSelect(sql_2)
-            exist_count_2 = CType(rs(0), Int64)
+            exclusiveCountSql = " SELECT count(*) " & " FROM " & currentRelationshipArrayElement(1) & " WHERE source_id = '" & Replace(sourceId, "'", "''") & "'"
+            rs = Db.ExecuteSelect(exclusiveCountSql)
+            exclusiveRelCount = CType(rs(0), Int64)
             rs.Close()
             rs = Nothing
             ' If an exclusive type and this type both have rows on the same source, error 2 is
             ' returned at once. If only the exclusive type has rows, is_okay becomes False and the
             ' min/max checks are skipped for this type.
-            If exist_count_2 > 0 Then
+            If exclusiveRelCount > 0 Then
               'check that both levels starting countiing from parent relationship are NOT disjointed, otherwise throw error
-              If exist_count_1 > 0 Then
+              If relCount > 0 Then
                 errorMessage = CCO.ErrorLookup.Lookup("TransactionCheckItemsRelationships_InternalError")
 
                 SetErrorMessage(outDom, 2, errorMessage, _
-                "Transaction: TransactionCheckItemsRelationships: Both " & relationshipTypeName & " (count:" & CType(exist_count_1, String) & ") and " & currentRelationshipArrayElement(0) & " (count:" & CType(exist_count_2, String) & ") relationships present on " & _
+                "Transaction: TransactionCheckItemsRelationships: Both " & relationshipTypeName & " (count:" & CType(relCount, String) & ") and " & currentRelationshipArrayElement(0) & " (count:" & CType(exclusiveRelCount, String) & ") relationships present on " & _
                 relatedItemtypeName & " (" & sourceId & "), but this is not allowed.")
 
                 ' Exit Function returns the default False, and outDom already holds the error.
@@ -557,11 +557,11 @@ Partial Public Class Transaction
           'check min_occurs
           If min_occurs <> "" Then
             ' Example: min_occurs 1 with 0 rows gives error 3.
-            If CType(min_occurs, Int64) > exist_count_1 Then
-              errorBrief = CCO.ErrorLookup.Lookup("TransactionCheckItemsRelationships_TooFewRels", exist_count_1, relationshipTypeName, min_occurs)
+            If CType(min_occurs, Int64) > relCount Then
+              errorBrief = CCO.ErrorLookup.Lookup("TransactionCheckItemsRelationships_TooFewRels", relCount, relationshipTypeName, min_occurs)
 
               SetErrorMessage(outDom, 3, errorBrief, _
-              "Transaction: TransactionCheckItemsRelationships: Too few relationships of type " & relationshipTypeName & " on " & relatedItemtypeName & " (" & sourceId & "). At least " & min_occurs & " needed, but only " & CType(exist_count_1, String) & " present.")
+              "Transaction: TransactionCheckItemsRelationships: Too few relationships of type " & relationshipTypeName & " on " & relatedItemtypeName & " (" & sourceId & "). At least " & min_occurs & " needed, but only " & CType(relCount, String) & " present.")
 
               Exit Function
             End If
@@ -571,11 +571,11 @@ Partial Public Class Transaction
           'check max_occurs
           If max_occurs <> "" Then
             ' Example: max_occurs 2 with 3 rows gives error 4.
-            If CType(max_occurs, Int64) < exist_count_1 Then
+            If CType(max_occurs, Int64) < relCount Then
               errorBrief = CCO.ErrorLookup.Lookup("TransactionCheckItemsRelationships_TooManyRels", relationshipTypeName, max_occurs)
 
               SetErrorMessage(outDom, 4, errorBrief, _
-              "Transaction: TransactionCheckItemsRelationships: Too many relationships of type " & relationshipTypeName & " on " & relatedItemtypeName & " (" & sourceId & "). Maximum " & max_occurs & " allowed, but " & CType(exist_count_1, String) & " present.")
+              "Transaction: TransactionCheckItemsRelationships: Too many relationships of type " & relationshipTypeName & " on " & relatedItemtypeName & " (" & sourceId & "). Maximum " & max_occurs & " allowed, but " & CType(relCount, String) & " present.")
 
               Exit Function
             End If
