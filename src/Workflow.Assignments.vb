@@ -364,7 +364,7 @@ Partial Public Class Workflow
         Dim iVotingWeight As String
         Dim itemtype As System.Xml.XmlElement
         Dim assignmentName As String
-        Dim activityName As String
+        Dim creatorUserID As String
         Dim assignmentRelationship As System.Xml.XmlElement
         Dim workflowInnDS As InnovatorDataSet
 
@@ -415,7 +415,7 @@ Partial Public Class Workflow
                                                                 "   WHERE related_id='" & activityId & "')")
 
                 workflowId = CStr(innovatorDS.Item(0))
-                activityName = CStr(workflowInnDS.Item("created_by_id"))
+                creatorUserID = CStr(workflowInnDS.Item("created_by_id"))
 
                 If workflowInnDS.IsNull("locked_by_id") Then
                     'escalate to
@@ -435,7 +435,7 @@ Partial Public Class Workflow
                         workflowInnDS = Nothing
                         workflowInnDS = inDb.ExecuteSelect(" SELECT related_id " & _
                                                          " FROM " & InnDatabase.GetTableName("ALIAS") & _
-                                                         " WHERE source_id='" & activityName & "'")
+                                                         " WHERE source_id='" & creatorUserID & "'")
                         relatedId = workflowInnDS.Item("related_id")
                     End If
 
