@@ -596,7 +596,7 @@ Partial Public Class Workflow
 
         Dim myQuery As String
         Dim myError As String
-        Dim rsTXXX As InnovatorDataSet
+        Dim templateRs As InnovatorDataSet
         Dim SvrDb As InnovatorDatabase
 
 
@@ -607,9 +607,9 @@ Partial Public Class Workflow
 
 
         SvrDb = InnDatabase
-        rsTXXX = SvrDb.ExecuteSelect(myQuery)
+        templateRs = SvrDb.ExecuteSelect(myQuery)
 
-        If rsTXXX.Eof Then
+        If templateRs.Eof Then
             myError = CCO.ErrorLookup.Lookup("ValidateActivityTemplateByID_FailGetActivityTemplate")
             SetErrorMessage(responseDom, 1, myError,
                 "Workflow: ValidateActivityTemplateByID: " & myError)
@@ -618,7 +618,7 @@ Partial Public Class Workflow
 
         ' A template may be a start or an end activity but not both. Having both flags set
         ' fails with code -2.
-        If CStr(rsTXXX("IS_START")) = "1" And CStr(rsTXXX("IS_END")) = "1" Then
+        If CStr(templateRs("IS_START")) = "1" And CStr(templateRs("IS_END")) = "1" Then
             Dim err As String
             err = CCO.ErrorLookup.Lookup("ValidateActivityTemplateByID_ActivityStartAndEnd")
             SetErrorMessage(responseDom, -2, err, _
@@ -629,11 +629,11 @@ Partial Public Class Workflow
         ' The expected duration must be greater than the total reminder time. For example, 3
         ' reminders at an interval of 2 give 6: a duration of 6 fails, 7 passes. That total is
         ' passed into the message lookup.
-        If CInt(rsTXXX("expected_duration")) <= CInt(rsTXXX("reminder_count")) * CInt(rsTXXX("reminder_interval")) Then
+        If CInt(templateRs("expected_duration")) <= CInt(templateRs("reminder_count")) * CInt(templateRs("reminder_interval")) Then
             Dim err As String
-            Dim reminder_interval As Integer
-            reminder_interval = CInt(rsTXXX("reminder_count")) * CInt(rsTXXX("reminder_interval"))
-            err = CCO.ErrorLookup.Lookup("ValidateActivityTemplateByID_DurationTooShort", reminder_interval.ToString)
+            Dim totalReminderTime As Integer
+            totalReminderTime = CInt(templateRs("reminder_count")) * CInt(templateRs("reminder_interval"))
+            err = CCO.ErrorLookup.Lookup("ValidateActivityTemplateByID_DurationTooShort", totalReminderTime.ToString)
 
             SetErrorMessage(responseDom, 3, err, _
                 "Workflow: ValidateActivityTemplateByID: " & err)
