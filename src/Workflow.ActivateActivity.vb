@@ -59,7 +59,7 @@ Partial Public Class Workflow
 
 		Dim activateNodes As XmlNodeList		' all activate nodes in rel
 
-		Dim relItem As String
+		Dim workflowProcessID As String
 		Dim tmpNode, tmpNode1 As XmlElement
 		Dim dataSet2 As InnovatorDataSet
 
@@ -610,12 +610,12 @@ Partial Public Class Workflow
 				'  ... instantiateWorkflow uses the incoming Item DOM to create the Workflow relationship.
 				tmpNode = responseDom.SelectSingleNode("//Item[@type='Workflow Process']")
 				'ID of instantiated workflow process
-				relItem = tmpNode.GetAttribute("id")
+				workflowProcessID = tmpNode.GetAttribute("id")
 				' relNode starts as a bare Item only to hold the new Workflow relationship. That
 				' relationship then replaces the root of resultDom, so it is applied on its own.
 				relNode = resultDom.CreateElement("Item")
 				'adds relationship
-				CCO.XML.CreateNewRelationship("Workflow", relNode, relItem, responseDom)
+				CCO.XML.CreateNewRelationship("Workflow", relNode, workflowProcessID, responseDom)
 				If CCO.XML.HasFault(responseDom, False) = True Then
 					CCO.XML.SetErrorMessage(responseDom, 27, GetFaultDetails(responseDom), "Workflow: ActivateActivity: " & GetFaultString(responseDom))
 					Exit Sub
@@ -635,7 +635,7 @@ Partial Public Class Workflow
 				End If
 				' The sub-process is started only after its Workflow link to the source item
 				' exists, and this activity is promoted to Active only after that.
-				resultDom.LoadXml("<Item type='Workflow Process' action='startWorkflow' id='" & relItem & "'/>")
+				resultDom.LoadXml("<Item type='Workflow Process' action='startWorkflow' id='" & workflowProcessID & "'/>")
 				startWorkflow(resultDom, responseDom)
 				If HasFault(responseDom, False) = True Then
 					SetErrorMessage(responseDom, 29, GetFaultDetails(responseDom), "Workflow: ActivateActivity: " & GetFaultString(responseDom))
