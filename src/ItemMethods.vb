@@ -235,13 +235,13 @@ Partial Public Class ItemMethods : Inherits CCProxy
             Dim FORMTable = InnDatabase.GetTableName("Form")
             Dim ViewTable = InnDatabase.GetTableName("View")
             Dim itemViewsSql As String = " SELECT related_id " & " FROM " & ViewTable & " WHERE source_id='" & id & "'"
-            Dim currentFormIdList As String = " SELECT related_id " & " FROM " & ViewTable & " WHERE source_id!='" & id & "' AND related_id IN (" & itemViewsSql & ")"
-            Dim formIdList = "SELECT id from " & FORMTable & " where id in (" & itemViewsSql & ") and id not in (" & currentFormIdList & ")"
-            Dim rows1 = Conn.ExecuteSelect(formIdList)
-            Do While Not rows1.Eof
+            Dim sharedFormsSql As String = " SELECT related_id " & " FROM " & ViewTable & " WHERE source_id!='" & id & "' AND related_id IN (" & itemViewsSql & ")"
+            Dim ownFormsSql = "SELECT id from " & FORMTable & " where id in (" & itemViewsSql & ") and id not in (" & sharedFormsSql & ")"
+            Dim formRows = Conn.ExecuteSelect(ownFormsSql)
+            Do While Not formRows.Eof
                 If An_Item_Form_ids <> "" Then An_Item_Form_ids = An_Item_Form_ids & ","
-                An_Item_Form_ids = An_Item_Form_ids & rows1.Item(0)
-                rows1.MoveNext()
+                An_Item_Form_ids = An_Item_Form_ids & formRows.Item(0)
+                formRows.MoveNext()
             Loop
         End If
 
@@ -2253,7 +2253,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
             Dim relTypeID As String
             Dim relTypeIDTable As String
             Dim relatedName As String
-            Dim childKeyedName As String
+            Dim relationshipID As String
             Dim relID As String
             Dim childRelTypeNode As System.Xml.XmlElement
             For Each childRelTypeNode In childRelTypeArray
@@ -2265,8 +2265,8 @@ Partial Public Class ItemMethods : Inherits CCProxy
                 sql = " SELECT id  FROM " & relTypeIDTable & " WHERE source_id='" & id & "'"
                 Dim Rows2 As InnovatorDataSet = Conn.ExecuteSelect(sql)
                 Do Until Rows2.Eof
-                    childKeyedName = Rows2.Item("id")
-                    itemDom.LoadXml("<Item type='" & relatedName & "' id='" & childKeyedName & "' copy_config_id='0' do_lock='0' parent_type_name='" & typeName & "' do_related_copy='0' />")
+                    relationshipID = Rows2.Item("id")
+                    itemDom.LoadXml("<Item type='" & relatedName & "' id='" & relationshipID & "' copy_config_id='0' do_lock='0' parent_type_name='" & typeName & "' do_related_copy='0' />")
                     SetItemProperty(itemDom.DocumentElement, "source_id", id)
                     CCO.ExportImport.CopyItem2(itemDom, responseDom)
 
@@ -2279,7 +2279,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
                     Dim copyRelatedID As String = CCO.XML.GetItemProperty(iNode, "related_id")
                     'the old relationship stays with the old version
                     table_name = relTypeIDTable
-                    clause = " WHERE id='" & childKeyedName & "'"
+                    clause = " WHERE id='" & relationshipID & "'"
                     sql = " UPDATE " & relTypeIDTable & _
                           " SET behavior='hard_fixed'" & _
                           clause
@@ -2319,7 +2319,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
 
                     Conn.ExecuteSQL(sql)
                     'map the old relationship id to the new one
-                    dictIDs.Add(childKeyedName, relTypeID)
+                    dictIDs.Add(relationshipID, relTypeID)
                     Rows2.MoveNext()
                 Loop
                 Rows2.Close()
