@@ -407,8 +407,8 @@ Partial Public Class ExportImport
 									End While
 									CCO.XML.SetNodeElement(relNode, strName, searchCopyOf & relname_val)
 								Else
-									Dim strNTring As String = CCO.ErrorLookup.Lookup("CopyItemEx_CopyFailedPropertynotUnique", dataName)
-									SetErrorMessage(responseDom, 4, strNTring, "Cannot copy item because of unique non-string field '" & dataName & "'")
+									Dim errorText As String = CCO.ErrorLookup.Lookup("CopyItemEx_CopyFailedPropertynotUnique", dataName)
+									SetErrorMessage(responseDom, 4, errorText, "Cannot copy item because of unique non-string field '" & dataName & "'")
 									Exit Sub
 								End If
 							End If
@@ -543,10 +543,10 @@ Partial Public Class ExportImport
 			Dim itemTypeChanged As XmlElement = GetItemTypeFromCache(itemTypeIDel, "name")
 
 			'duplicate update keyed_name DB. Other changes will be processed in ApplyItem.
-			Dim newuod As String = " UPDATE " & InnDatabase.GetTableName(itemTypeChanged.GetAttribute("instance_data")) & " SET keyed_name='" & DB.EscapeString(itemKeyedName) & "'" & _
+			Dim updateSql As String = " UPDATE " & InnDatabase.GetTableName(itemTypeChanged.GetAttribute("instance_data")) & " SET keyed_name='" & DB.EscapeString(itemKeyedName) & "'" & _
 			  "  WHERE id='" & itemIDChanged & "'"
 
-			innDb.ExecuteSQL(newuod)
+			innDb.ExecuteSQL(updateSql)
 
 			itemDom.LoadXml("<Item type='" & itemTypeIDel & "' id='" & itemIDChanged & "' />")
 			responseDom.LoadXml("<Item />")
@@ -1061,15 +1061,15 @@ Partial Public Class ExportImport
 	Public Sub AddFileToClone(ByVal oldFileID As String, ByVal newFileID As String, ByRef errorDom As XmlDocument)
 		errorDom.LoadXml("<empty />")
 		Dim innDb As InnovatorDatabase = InnDatabase
-		Dim Quer As String = " SELECT filename " & _
+		Dim sql As String = " SELECT filename " & _
 								" FROM " & InnDatabase.GetTableName("File") & _
 								" WHERE id='" & DB.EscapeString(oldFileID) & "'"
-		Dim rs As InnovatorDataSet = innDb.ExecuteSelect(Quer)
+		Dim rs As InnovatorDataSet = innDb.ExecuteSelect(sql)
 		Dim filename As String = CType(rs.Item("filename"), String)
 
 		rs.Close()
 
-		Quer = " SELECT vault_url " & _
+		sql = " SELECT vault_url " & _
 			 " FROM " & InnDatabase.GetTableName("Vault") & _
 			 " WHERE    id=(" & _
 			 "       SELECT related_id " & _
@@ -1078,12 +1078,12 @@ Partial Public Class ExportImport
 			 "      )  " & _
 			 " AND vault_url IS NOT NULL"
 
-		rs = innDb.ExecuteSelect(Quer)
+		rs = innDb.ExecuteSelect(sql)
 		Dim vaulturl As String
-		Dim strNTring As String
+		Dim errorText As String
 		If rs.Eof Then
-			strNTring = CCO.ErrorLookup.Lookup("AddFileToClone_FailedToFindVault", filename)
-			SetErrorMessage(errorDom, 1, strNTring, "Vault for the File " & filename & " not found")
+			errorText = CCO.ErrorLookup.Lookup("AddFileToClone_FailedToFindVault", filename)
+			SetErrorMessage(errorDom, 1, errorText, "Vault for the File " & filename & " not found")
 			rs.Close()
 			Exit Sub
 		Else
@@ -1103,14 +1103,14 @@ Partial Public Class ExportImport
 		outDom.LoadXml("<empty />")
 		If files2CloneDict.Count = 0 Then Exit Sub
 
-		Dim delForKey As DictionaryEntry
-		Dim trip As DictionaryEntry
+		Dim vaultEntry As DictionaryEntry
+		Dim fileEntry As DictionaryEntry
 		Dim items As New System.Text.StringBuilder
 		Dim deletedItems As New Text.StringBuilder
 
-		For Each delForKey In files2CloneDict
-			Dim vaulturl As String = CType(delForKey.Key, String)
-			Dim hTable As Hashtable = CType(delForKey.Value, Hashtable)
+		For Each vaultEntry In files2CloneDict
+			Dim vaulturl As String = CType(vaultEntry.Key, String)
+			Dim hTable As Hashtable = CType(vaultEntry.Value, Hashtable)
 			Dim oldfile_filename As String
 			Dim oldFileID As String
 			Dim newFileID As String
@@ -1119,10 +1119,10 @@ Partial Public Class ExportImport
 			items.Clear()
 			deletedItems.Clear()
 
-			For Each trip In hTable
+			For Each fileEntry In hTable
 
-				oldFileID = CType(trip.Key, String)
-				vals = CType(trip.Value, String())
+				oldFileID = CType(fileEntry.Key, String)
+				vals = CType(fileEntry.Value, String())
 				oldfile_filename = vals(0)
 				newFileID = vals(1)
 
@@ -1138,7 +1138,7 @@ Partial Public Class ExportImport
 				deletedItems.Append("' newId='")
 				deletedItems.Append(newFileID)
 				deletedItems.Append("' />")
-			Next trip
+			Next fileEntry
 
 			If items.ToString <> "" Then
 				clonedFilesDict.Add(vaulturl, CCO.XML.WrapInEnvelope("<DeleteClone>" & deletedItems.ToString & "</DeleteClone>"))
@@ -1146,13 +1146,13 @@ Partial Public Class ExportImport
 				CCO.Utilities.SendRequestToVaultServer(vaulturl, CCO.XML.WrapInEnvelope("<CloneFile>" & items.ToString & "</CloneFile>"), "CloneFile", outDom)
 
 				If HasFault(outDom, False) Then
-					Dim strNTring As String = CCO.ErrorLookup.Lookup("ClonePhysicalFiles_FailedToCloneFiles", vaulturl, GetFaultDetails(outDom))
-					SetErrorMessage(outDom, 1, strNTring, "SendRequestToVaultServer returned a fault: " & GetFaultString(outDom))
+					Dim errorText As String = CCO.ErrorLookup.Lookup("ClonePhysicalFiles_FailedToCloneFiles", vaulturl, GetFaultDetails(outDom))
+					SetErrorMessage(outDom, 1, errorText, "SendRequestToVaultServer returned a fault: " & GetFaultString(outDom))
 					Exit Sub
 				End If
 			End If
 
-		Next delForKey
+		Next vaultEntry
 
 	End Sub
 
@@ -1171,8 +1171,8 @@ Partial Public Class ExportImport
 			Dim reqStr As String = CType(hashT.Value, String)
 			CCO.Utilities.SendRequestToVaultServer(url, reqStr, "DeleteClone", outDom)
 			If HasFault(outDom, False) Then
-				Dim strNTring As String = CCO.ErrorLookup.Lookup("ClonePhysicalFiles_FailedToCloneFiles", url, GetFaultDetails(outDom))
-				SetErrorMessage(outDom, 1, strNTring, "SendRequestToVaultServer returned a fault: " & GetFaultString(outDom))
+				Dim errorText As String = CCO.ErrorLookup.Lookup("ClonePhysicalFiles_FailedToCloneFiles", url, GetFaultDetails(outDom))
+				SetErrorMessage(outDom, 1, errorText, "SendRequestToVaultServer returned a fault: " & GetFaultString(outDom))
 				Exit Sub
 			End If
 		Next
@@ -1188,16 +1188,16 @@ Partial Public Class ExportImport
 		Dim tmpResults As XmlDocument
 		tmpResults = CCO.XML.CreateXMLDocument
 		If Not CCO.Permissions.GetPermissions(FileID, fileTypeItem.GetAttribute("id"), "can_update", tmpResults) Then
-			Dim strNTring As String = CCO.ErrorLookup.Lookup("UpdateItemEx_UpdateAccessDenied", fileTypeItem.GetAttribute("name"))
-			SetErrorMessage(errorDom, 5, strNTring, "RenameFile: " & FileID & " " & CCO.XML.GetFaultDetails(tmpResults) & " - " & CCO.XML.GetFaultString(tmpResults))
+			Dim errorText As String = CCO.ErrorLookup.Lookup("UpdateItemEx_UpdateAccessDenied", fileTypeItem.GetAttribute("name"))
+			SetErrorMessage(errorDom, 5, errorText, "RenameFile: " & FileID & " " & CCO.XML.GetFaultDetails(tmpResults) & " - " & CCO.XML.GetFaultString(tmpResults))
 			Exit Sub
 		End If
 
 		Dim innDb As InnovatorDatabase = InnDatabase
-		Dim Quer As String = " SELECT filename " & _
+		Dim sql As String = " SELECT filename " & _
 			  " FROM " & InnDatabase.GetTableName("File") & _
 			  " WHERE id='" & DB.EscapeString(FileID) & "'"
-		Dim rs As InnovatorDataSet = innDb.ExecuteSelect(Quer)
+		Dim rs As InnovatorDataSet = innDb.ExecuteSelect(sql)
 		Dim oldFilename As String
 		If rs.Eof Then
 			SetErrorMessage(errorDom, 1, "No such fileID")
@@ -1207,7 +1207,7 @@ Partial Public Class ExportImport
 		oldFilename = CType(rs.Item("filename"), String)
 		rs.Close()
 
-		Quer = " SELECT vault_url " & _
+		sql = " SELECT vault_url " & _
 		 " FROM " & InnDatabase.GetTableName("Vault") & _
 		 " WHERE    id=(" & _
 		 "       SELECT related_id " & _
@@ -1216,7 +1216,7 @@ Partial Public Class ExportImport
 		 "      )  " & _
 		 " AND vault_url IS NOT NULL"
 
-		rs = innDb.ExecuteSelect(Quer)
+		rs = innDb.ExecuteSelect(sql)
 		Dim vaulturl As String
 		If rs.Eof Then
 			SetErrorMessage(errorDom, 1, "vault for file not found")
