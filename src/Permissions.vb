@@ -319,7 +319,7 @@ Public Class Permissions
     '/// <param name="outDom">Response Xml.</param>
     Sub Logoff(ByRef inDom As XmlDocument, ByRef outDom As XmlDocument)
         Dim userKey As String
-        Dim tmpList As String
+        Dim itemTypeTable As String
         Dim tmprs As InnovatorDataSet
         Dim tmpItemDom As XmlDocument
         Dim tmpResultDom As XmlDocument
@@ -333,14 +333,14 @@ Public Class Permissions
             tmpResultDom = CreateXMLDocument()
 
             ' get list of locked items
-            tmpList = InnDatabase.GetTableName("ITEMTYPE")
+            itemTypeTable = InnDatabase.GetTableName("ITEMTYPE")
 
-            tmprs = InnDatabase.ExecuteSelect(" SELECT a.source_id itemID, " & tmpList & ".name itemTypeName" & _
-                    " FROM " & tmpList & _
+            tmprs = InnDatabase.ExecuteSelect(" SELECT a.source_id itemID, " & itemTypeTable & ".name itemTypeName" & _
+                    " FROM " & itemTypeTable & _
                     ", (SELECT source_id, source_type " & _
                              " FROM " & InnDatabase.GetTableName("LockedItems") & _
                                             " WHERE related_id='" & GetUserID() & "')" & _
-                                            " a WHERE " & tmpList & ".id=a.source_type")
+                                            " a WHERE " & itemTypeTable & ".id=a.source_type")
 
             While Not tmprs.Eof
                 tmpItemID = tmprs("itemID", "")
@@ -403,7 +403,7 @@ Public Class Permissions
                  ByRef fromDate As String, ByRef toDate As String)
         Dim ItemType As XmlElement
         Dim TypeName As String
-        Dim tmpstr As String
+        Dim insertSql As String
         Dim tmpID As String
         Dim instance_data As String
         Dim use_src_access As String
@@ -417,7 +417,7 @@ Public Class Permissions
 
         With InnDatabase
             tmpID = permissionsincNewID()
-            tmpstr = "INSERT INTO " & CCO.DB.tblAccess & " (can_add, " & _
+            insertSql = "INSERT INTO " & CCO.DB.tblAccess & " (can_add, " & _
                 "can_update, can_delete, can_get, id , " & _
                 "source_id, related_id, zone, from_date, end_date) " & _
                 "VALUES ('" & pAdd & "','" & pUpdate & _
@@ -428,28 +428,28 @@ Public Class Permissions
 
 
             If fromDate = "" Then
-                tmpstr = tmpstr & "," & sqlNow() & ","
+                insertSql = insertSql & "," & sqlNow() & ","
             Else
                 If InStr(fromDate, ".") > 0 Then
                     ' convert euro format to us
                     fromDate = Mid(fromDate, 4, 2) & "/" & Left(fromDate, 2) & "/" & Right(fromDate, 2)
                 End If
                 fromDate = CCO.DB.sqlCast("'" & fromDate & "'", "date")
-                tmpstr = tmpstr & "," & fromDate & ","
+                insertSql = insertSql & "," & fromDate & ","
             End If
 
             If toDate = "" Then
-                tmpstr = tmpstr & "NULL)"
+                insertSql = insertSql & "NULL)"
             Else
                 If InStr(toDate, ".") > 0 Then
                     ' convert euro format to us
                     toDate = Mid(toDate, 4, 2) & "/" & Left(toDate, 2) & "/" & Right(toDate, 2)
                 End If
                 toDate = CCO.DB.sqlCast("'" & toDate & "'", "date")
-                tmpstr = tmpstr & toDate & ")"
+                insertSql = insertSql & toDate & ")"
             End If
 
-            .ExecuteSQL(tmpstr)
+            .ExecuteSQL(insertSql)
         End With
     End Sub
 
