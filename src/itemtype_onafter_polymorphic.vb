@@ -250,12 +250,12 @@ Friend Class itemtype_onafter_polymorphic
 		
 		
 		
-		Dim theFirstItemTypeViewName As String = ""
+		Dim viewSelectSql As String = ""
 
 		morphaeNodes = itmNode.SelectNodes("Relationships/Item[@type='Morphae']/related_id/Item")
-		theFirstItemTypeViewName = ""
+		viewSelectSql = ""
 		If morphaeNodes.Count = 0 Then
-			theFirstItemTypeViewName = " SELECT 1 AS GCFM"
+			viewSelectSql = " SELECT 1 AS GCFM"
 		End If
 
 		Dim propNames As ArrayList = New ArrayList()
@@ -291,10 +291,10 @@ Friend Class itemtype_onafter_polymorphic
 					sql = sql + ",$[" + itypeview + "]." + quote_name(propName) + " as " + quote_name(propName)
 				End If
 			Next
-			If theFirstItemTypeViewName <> "" Then theFirstItemTypeViewName = theFirstItemTypeViewName + " UNION ALL "
-			theFirstItemTypeViewName = theFirstItemTypeViewName + "SELECT " + sql + " FROM $[" + itypeview + "]"
+			If viewSelectSql <> "" Then viewSelectSql = viewSelectSql + " UNION ALL "
+			viewSelectSql = viewSelectSql + "SELECT " + sql + " FROM $[" + itypeview + "]"
 		Next
-        Dim sqlCreateView As String = "CREATE VIEW " + InnDatabase.GetDBObjectOwnerPrefix() + "$[" + viewname + "] AS " + theFirstItemTypeViewName
+        Dim sqlCreateView As String = "CREATE VIEW " + InnDatabase.GetDBObjectOwnerPrefix() + "$[" + viewname + "] AS " + viewSelectSql
 
 		
 		drop_table(viewname)
