@@ -768,8 +768,8 @@ Partial Public Class ApplyItem
         Dim runas_pwd As String = Method.GetAttribute("runas_pwd")
         Dim method_type As String = Method.GetAttribute("method_type")
 
-        Dim sth = Method.GetAttribute("datetimestamp")
-        Dim method_lastmod As DateTime = ModuleParseToDate.parseToDate(sth, Constants.DateTimeFormat)
+        Dim dateTimeStamp = Method.GetAttribute("datetimestamp")
+        Dim method_lastmod As DateTime = ModuleParseToDate.parseToDate(dateTimeStamp, Constants.DateTimeFormat)
         Dim method_checksum As String = Method.GetAttribute("checksum")
         Dim debug_flag As Boolean = CCO.Session("server_method_debug") = "1"
         If (ishasrunas) Then
@@ -1294,76 +1294,76 @@ Partial Public Class ApplyItem
 
 		'Loops through the list of ids in the "id" attribute of the requestItem
 		Dim idx As Integer
-        Dim inDowDOM As XmlDocument = CreateXMLDocument()
-        Dim outDowDOM As XmlDocument = CreateXMLDocument()
+        Dim stepInDom As XmlDocument = CreateXMLDocument()
+        Dim stepOutDom As XmlDocument = CreateXMLDocument()
 		For idx = 0 To idList.Count - 1
             Dim strID As String = CStr(idList(idx))
             If (doUnlock) Then
-                inDowDOM.LoadXml(requestItem.CloneNode(True).OuterXml)
-                inDowDOM.DocumentElement.SetAttribute("id", strID)
-                inDowDOM.DocumentElement.SetAttribute("doGetItem", "0")
-                outDowDOM.LoadXml("<empty />")
-                CCO.ItemMethods.UnlockItem(inDowDOM, outDowDOM)
-                If HasFault(outDowDOM, False) Then
-                    Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UnlockFailed", GetFaultDetails(outDowDOM))
-                    SetErrorMessage(responseDom, 5, sError, GetFaultString(outDowDOM)) : Exit Sub
+                stepInDom.LoadXml(requestItem.CloneNode(True).OuterXml)
+                stepInDom.DocumentElement.SetAttribute("id", strID)
+                stepInDom.DocumentElement.SetAttribute("doGetItem", "0")
+                stepOutDom.LoadXml("<empty />")
+                CCO.ItemMethods.UnlockItem(stepInDom, stepOutDom)
+                If HasFault(stepOutDom, False) Then
+                    Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UnlockFailed", GetFaultDetails(stepOutDom))
+                    SetErrorMessage(responseDom, 5, sError, GetFaultString(stepOutDom)) : Exit Sub
                 End If
             End If
-            inDowDOM.LoadXml(requestItem.CloneNode(True).OuterXml)
-            inDowDOM.DocumentElement.SetAttribute("id", strID)
+            stepInDom.LoadXml(requestItem.CloneNode(True).OuterXml)
+            stepInDom.DocumentElement.SetAttribute("id", strID)
             If (versionable <> "1") Then
-                inDowDOM.DocumentElement.SetAttribute("doGetItem", "0")
+                stepInDom.DocumentElement.SetAttribute("doGetItem", "0")
             End If
-            CCO.ItemMethods.LockItem(inDowDOM, outDowDOM)
-            If HasFault(outDowDOM, False) Then
+            CCO.ItemMethods.LockItem(stepInDom, stepOutDom)
+            If HasFault(stepOutDom, False) Then
                 ' If item is new version and is already locked by current user we should ignore error and process item
                 ' Error: "User attempted to re-lock an item already locked by the same user."
-                Dim errorCode = CCO.XML.GetFaultCode(outDowDOM)
+                Dim errorCode = CCO.XML.GetFaultCode(stepOutDom)
                 If errorCode <> 7 Then
-                    Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_LockFailed", GetFaultDetails(outDowDOM))
-                    SetErrorMessage(responseDom, 6, sError, GetFaultString(outDowDOM)) : Exit Sub
+                    Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_LockFailed", GetFaultDetails(stepOutDom))
+                    SetErrorMessage(responseDom, 6, sError, GetFaultString(stepOutDom)) : Exit Sub
                 End If
             End If
             If (versionable = "1") Then
-                Dim newVersionNode As XmlNode = outDowDOM.SelectSingleNode("//Item/new_version")
+                Dim newVersionNode As XmlNode = stepOutDom.SelectSingleNode("//Item/new_version")
                 If (IsNothing(newVersionNode)) Then
                     SetItemProperty(requestItem, "new_version", "0")
                 Else : SetItemProperty(requestItem, "new_version", newVersionNode.InnerText)
                 End If
                 newVersionNode = Nothing
             End If
-            outDowDOM.LoadXml("<empty />")
-            inDowDOM.DocumentElement.SetAttribute("doGetItem", "0")
-            CCO.UpdateItem.UpdateItem(inDowDOM, instructions.updateInstructions, outDowDOM, strID, typeName)
-            If HasFault(outDowDOM, False) Then
-                Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UpdateFailed", GetFaultDetails(outDowDOM))
-                SetErrorMessage(responseDom, 7, sError, GetFaultString(outDowDOM)) : Exit Sub
+            stepOutDom.LoadXml("<empty />")
+            stepInDom.DocumentElement.SetAttribute("doGetItem", "0")
+            CCO.UpdateItem.UpdateItem(stepInDom, instructions.updateInstructions, stepOutDom, strID, typeName)
+            If HasFault(stepOutDom, False) Then
+                Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UpdateFailed", GetFaultDetails(stepOutDom))
+                SetErrorMessage(responseDom, 7, sError, GetFaultString(stepOutDom)) : Exit Sub
             End If
-            strID = GetResponseItem(outDowDOM).GetAttribute("id")
-            inDowDOM.ReplaceChild(inDowDOM.ImportNode(outDowDOM.DocumentElement, True), _
-                                                      inDowDOM.DocumentElement)
-            inDowDOM.DocumentElement.SetAttribute("doGetItem", "0")
-            outDowDOM.LoadXml("<empty />")
-            CCO.ItemMethods.UnlockItem(inDowDOM, outDowDOM)
-            If HasFault(outDowDOM, False) Then
-                Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UnlockFailed", GetFaultDetails(outDowDOM))
-                SetErrorMessage(responseDom, 8, sError, GetFaultString(outDowDOM)) : Exit Sub
+            strID = GetResponseItem(stepOutDom).GetAttribute("id")
+            stepInDom.ReplaceChild(stepInDom.ImportNode(stepOutDom.DocumentElement, True), _
+                                                      stepInDom.DocumentElement)
+            stepInDom.DocumentElement.SetAttribute("doGetItem", "0")
+            stepOutDom.LoadXml("<empty />")
+            CCO.ItemMethods.UnlockItem(stepInDom, stepOutDom)
+            If HasFault(stepOutDom, False) Then
+                Dim sError As String = CCO.ErrorLookup.Lookup("EditItem_UnlockFailed", GetFaultDetails(stepOutDom))
+                SetErrorMessage(responseDom, 8, sError, GetFaultString(stepOutDom)) : Exit Sub
             End If
             If doGetItem Then
-                inDowDOM.DocumentElement.RemoveAttribute("doGetItem")
-                outDowDOM.LoadXml("<empty />")
-                GetItem(inDowDOM, outDowDOM)
-                If HasFault(outDowDOM, False) Then
-                    responseDom.LoadXml(outDowDOM.OuterXml) : Exit Sub
+                stepInDom.DocumentElement.RemoveAttribute("doGetItem")
+                stepOutDom.LoadXml("<empty />")
+                GetItem(stepInDom, stepOutDom)
+                If HasFault(stepOutDom, False) Then
+                    responseDom.LoadXml(stepOutDom.OuterXml) : Exit Sub
                 End If
             Else
-                outDowDOM.LoadXml(String.Format("<Item type='{0}' id='{1}' />", typeName, strID))
+                stepOutDom.LoadXml(String.Format("<Item type='{0}' id='{1}' />", typeName, strID))
             End If
-            Dim itemNode As XmlNode = outDowDOM.SelectSingleNode(String.Format("//Item[@id='{0}']", strID))
+            Dim itemNode As XmlNode = stepOutDom.SelectSingleNode(String.Format("//Item[@id='{0}']", strID))
             resultNode.AppendChild(resultNode.OwnerDocument.ImportNode(itemNode, True))
 		Next
-        inDowDOM = Nothing
-        outDowDOM = Nothing
+        stepInDom = Nothing
+        stepOutDom = Nothing
 	End Sub
 
     'This function merges an item in the database with the item defined in
