@@ -412,8 +412,7 @@ Public Class Cache
            Dim ASCII As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
            Dim encodedInput As Byte() = ASCII.GetBytes(input)
            Dim result As Byte() = md5.ComputeHash(encodedInput)
-           Dim resultOutput As String = System.Convert.ToBase64String(result)
-           Return resultOutput
+           Return System.Convert.ToBase64String(result)
        End Function
 
        ''' <summary>

@@ -141,7 +141,6 @@ Partial Public Class GetItem
     '***************************************************
     Private Function GetFormForDisplay_Implementation(ByVal id As String) As Object
         Dim qryResult As XmlDocument
-        Dim resultElem As XmlElement
         Dim aml As XmlDocument
         'The form is queried with 3 levels of depth
         aml = CCO.XML.CreateXMLDocument("<Item type='Form' action='get' select='locked_by_id,keyed_name,name,description,core,stylesheet,height,width,label'><id>" & id & "</id><Relationships><Item type='Form Event' action='get' select='keyed_name,form_event,related_id(keyed_name,name,method_type,method_code,runas_user,runas_pwd)' isCriteria='0'/><Item type='Body' action='get' select='keyed_name,bg_color,bg_image,bg_repeat,bg_attach' isCriteria='0'><Relationships><Item type='Field' action='get' select='keyed_name,name,css,orientation,list_no_blank,field_type,propertytype_id,tab_index,tab_stop,is_visible,text_align,font_color,positioning,z_index,x,y,width,height,clip_rectangle,clip_overflow,border_width,legend,label_position,label,default_value,font_family,font_size,font_weight,bg_color,display_length,textarea_rows,textarea_cols,listbox_size,html_code,is_disabled' isCriteria='0'><Relationships><Item type='Field Event' action='get' select='keyed_name,field_event,related_id(keyed_name,name,method_type,method_code,runas_user,runas_pwd)'/></Relationships></Item></Relationships></Item></Relationships></Item>")
@@ -149,9 +148,7 @@ Partial Public Class GetItem
         CCO.GetItem.ProcessGetItem(aml, qryResult)
         If CCO.XML.HasFault(qryResult, False) Then Return Nothing
 
-        resultElem = CCO.XML.GetResponseItem(qryResult)
-
-        Return resultElem
+        Return CCO.XML.GetResponseItem(qryResult)
 
     End Function
 
@@ -285,9 +282,9 @@ Partial Public Class GetItem
                 While Not lDataSet.Eof
 
                     lRelItem = lItms.AppendChild(outDom.CreateElement("Item"))
-                    lId = CStr(lDataSet.Item(0).ToString)
-                    lKeyed_name = CStr(lDataSet.Item(1).ToString)
-                    lLocked = CStr(lDataSet.Item(2).ToString)
+                    lId = lDataSet.Item(0).ToString
+                    lKeyed_name = lDataSet.Item(1).ToString
+                    lLocked = lDataSet.Item(2).ToString
 
                     lRelItem.SetAttribute("id", lId)
                     lRelItem.SetAttribute("type", lTypeName)

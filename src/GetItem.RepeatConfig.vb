@@ -697,7 +697,7 @@ TheEndL:
         ' The imported copy is edited below, so itemTypeDom itself is left unchanged.
         Dim itemTypeDomImported As XmlElement = DirectCast(outDom.ImportNode(itemTypeDom, True), XmlElement)
         ReadRestrictions = CCO.XML.CreateXMLDocument()
-        For Each ITAction In CType(itemTypeDomImported, XmlNode).SelectNodes("Relationships/Item/related_id/Item[@type='Action' or @type='Report']")
+        For Each ITAction In itemTypeDomImported.SelectNodes("Relationships/Item/related_id/Item[@type='Action' or @type='Report']")
             ITActionId = ITAction.GetAttribute("id")
             ITActions = CCO.Cache.GetItemTypeFromCache(ITAction.GetAttribute("type"), "name")
             If Not CCO.Permissions.GetPermissions(ITActionId, ITActions.GetAttribute("id"), "can_get", ReadRestrictions) Then

@@ -752,9 +752,7 @@ Public Class Utilities
     ''' <returns>Specified revision if it is valid.</returns>
     ''' <remarks>Returns Nothing if current revision does not exist.</remarks>
     Friend Function ValidateRevision(ByVal itemTypeName As String, ByVal revision As String, ByVal outDom As XmlDocument) As String
-        Dim existentRevision As String = GetNextRevisionOrValidateCurrent(itemTypeName, revision, True, outDom)
-
-        Return existentRevision
+        Return GetNextRevisionOrValidateCurrent(itemTypeName, revision, True, outDom)
     End Function
 
     Friend Function GetFirstRevision(ByVal ItemTypeName As String, ByVal outDom As XmlDocument) As String

@@ -360,7 +360,7 @@ Partial Public Class Workflow
             Exit Sub
         End If
 
-        sqlDatabase = CType(InnDatabase, InnovatorDatabase)
+        sqlDatabase = InnDatabase
 
         sql = " SELECT active_date, closed_date, state, name, description, created_by_id " & _
         " FROM " & InnDatabase.GetTableName("WORKFLOW_PROCESS") & _

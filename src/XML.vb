@@ -280,9 +280,7 @@ Public Class XML
     End Sub
 
     Public Function GetItemProperty(ByVal node As XmlNode, ByVal element As String) As String
-        Dim funcresult As String
-        funcresult = GetNodeElement(node, element)
-        Return funcresult
+        Return GetNodeElement(node, element)
     End Function
 
     Public Function GetNodeElement(ByRef anode As XmlNode, ByRef element As String) As String
