@@ -582,8 +582,8 @@ Partial Public Class GetItem
             If useNeutralUDP Then
                 fmt = "{0}('{1}',{2}.id,{2}.permission_id,{2}.created_by_id,{3},{4},'{5}','{6}','{7}')>0"
                 s = identity_list.Replace("'", "")
-                If s.Length > 3300 Then
-                    s = s.Substring(0, 3300)
+                If s.Length > InnovatorDatabase.PermissionsFunction.MAX_IDENTITY_LIST_LENGTH Then
+                    s = s.Substring(0, InnovatorDatabase.PermissionsFunction.MAX_IDENTITY_LIST_LENGTH)
                 End If
                 permCondition = String.Format(fmt, InnovatorDatabase.PermissionsFunction.FullName, "can_get", tblName, manager_id_col_name, owner_id_col_name, s, CCO.Variables.GetUserIPAddr(), GetUserID())
             Else

@@ -84,7 +84,7 @@ Public Class InnovatorSQLServerDatabase
             sql = sql.Replace("$IDENTITY$", Me.GetTableName("IDENTITY"))
             ' The script receives the ACCESS and IDENTITY table names in the bracketed uppercase
             ' form from GetTableName.
-            sql = sql.Replace("$max_identity_list_length$", 3300.ToString())
+            sql = sql.Replace("$max_identity_list_length$", InnovatorDatabase.PermissionsFunction.MAX_IDENTITY_LIST_LENGTH.ToString())
             Me.ExecuteSQL(sql)
             result = True
         End If

@@ -738,8 +738,8 @@ Public Class Permissions
         Else
             Dim getPermissionSql As String = "SELECT {0}('{1}',id,permission_id,created_by_id,managed_by_id,owned_by_id,'{2}', '{3}', '{4}') c FROM {5} WHERE id='{6}'"
             Dim modifiedidentityList As String = identityList.Replace("'", "")
-            If (modifiedidentityList.Length > 3300) Then
-                modifiedidentityList = modifiedidentityList.Substring(0, 3300)
+            If (modifiedidentityList.Length > InnovatorDatabase.PermissionsFunction.MAX_IDENTITY_LIST_LENGTH) Then
+                modifiedidentityList = modifiedidentityList.Substring(0, InnovatorDatabase.PermissionsFunction.MAX_IDENTITY_LIST_LENGTH)
             End If
 
             instanceDataTable = InnDatabase.GetTableName(ItemType.GetAttribute("instance_data"))
