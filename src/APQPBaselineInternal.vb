@@ -37,11 +37,7 @@ Class APQPBaselineInternal
         Dim basicID As String
         Dim basicIT As XmlElement = inDom.SelectSingleNode("//Item[@type='Method']/body/Item")
         Dim basicTypeName As String
-        Dim basicDoc As XmlDocument
         Dim doc As XmlDocument = CCO.XML.CreateXMLDocument()
-        Dim Table As String
-        Dim elem As XmlElement
-        Dim errorMesDetail As String
 
         Dim inn As InnovatorDatabase = CCO.DB.InnDatabase
         Dim sqls As String = ""
@@ -376,14 +372,11 @@ Class APQPBaselineInternal
         Dim objType As String
         Dim newObj As XmlElement
         Dim tTableName As String
-        Dim insProps As String
         Dim do_copy As Boolean
         Dim is_relationship As Boolean
         Dim is_versionable As Boolean
         Dim oSqls As New Text.StringBuilder
         Dim tSqls As New Text.StringBuilder
-        Dim propsValues As String
-        Dim fParentIDs As String
         Dim sourceIDs As New Text.StringBuilder
         Dim sqlBlock As Text.StringBuilder
         Dim sql As String
@@ -394,11 +387,8 @@ Class APQPBaselineInternal
         Dim sqlsQty As Integer
         Dim insUnionAll As Text.StringBuilder
         Dim insInto As String
-        Dim charsBlock As String
         Dim charsBlocks As String = ""
         Dim upSQLs As String = ""
-        Dim chObj As XmlElement
-        Dim chObjType As Hashtable
 
         sqls = ""
         tSqls = New Text.StringBuilder()
@@ -570,7 +560,6 @@ Class APQPBaselineInternal
         Dim tTypeObj As XmlElement
         Dim ptTypeObj As Hashtable
         Dim tmpVals As String
-        Dim insSql As String
         Dim objId As String
         Dim newId As String
         Dim selectSql As String
@@ -690,7 +679,6 @@ Class APQPBaselineInternal
 
     Private Function getUdates4FirstLevelRelships(ByVal basicItem As XmlElement) As String
         Dim sqls As String = ""
-        Dim id As String
 
         Dim sqlBuilder As New Text.StringBuilder
         Dim itemType As Hashtable
@@ -737,16 +725,12 @@ Class APQPBaselineInternal
         Dim propName As String
         Dim oProps As Text.StringBuilder
         Dim oPropNames As String
-        Dim oPropVals As String
         Dim tProps As Text.StringBuilder
         Dim tPropVals As String
         Dim typeSpec As Regex
         Dim isVersionable As Boolean
-        Dim isRelationship As Boolean
-        Dim isDependent As Boolean
         Dim propVal As String
         Dim addID As Boolean
-        Dim basicItemType As Hashtable
         Dim whereUsedSql As String
         Dim result2 As InnovatorDataSet
         Dim whereUsed As ArrayList
