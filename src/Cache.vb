@@ -315,7 +315,6 @@ Public Class Cache
        Private Function itemtype_cache_levels_DB(ByVal key As ArrayList) As Object
            Dim ctName As String = CType(key(1), String)
 
-           Dim sCommand As String
            Dim rs As InnovatorDataSet
            rs = InnDatabase.ExecuteSelect("select i.name," & "p.name from " & InnDatabase.GetTableName("PROPERTY") & " p," & InnDatabase.GetTableName("ITEMTYPE") & " i  where i.name = 'ItemType' and p.source_id = i.id and p.name = 'cache_query'")
            If rs.Eof Then
@@ -532,13 +531,11 @@ Public Class Cache
        ''' </summary>
        Private Sub LoadAllServerCaches()
 
-           Dim ik, ivalue, nkeys, nvalues As Integer
-           Dim s As String
+           Dim ivalue, nvalues As Integer
 
            Dim itemTypeNames As ArrayList = New ArrayList
            Dim itemTypeInstances As ArrayList = New ArrayList
 
-           Dim values As ArrayList
            Dim value As String
            Dim itemTypeName As String
            Dim instanceData As String
@@ -677,7 +674,7 @@ Public Class Cache
        Private Function GetPropertiesFromCache_DB(ByVal key As ArrayList) As Object
 
 
-           Dim ivalue As Integer, count As Integer, value As XmlNode
+           Dim value As XmlNode
            Dim source_id As String
            Dim xnl As XmlNodeList
            source_id = CType(key(1), String)
@@ -1286,7 +1283,7 @@ Public Class Cache
            ' datetimestamp uses modified_on, then created_on, then the load time. For an undated
            ' method that time stays fixed as long as the entry is cached.
            If Not innRecords.Eof Then
-               Dim sDateTime, modified_on As String
+               Dim sDateTime As String
                Dim primarydatetime As Date
 
                methodElement = CreateMyItem()
@@ -1757,7 +1754,7 @@ Public Class Cache
 
            Dim dbCache As IOME.itemtable
            dbCache = GetDatabaseCache1(False)
-           Dim ivalue As Integer, nkeys As Integer, ik As Integer
+           Dim nkeys As Integer, ik As Integer
            ' The whole table is emptied first. After loading it holds exactly the saved entries.
            dbCache.Clear()
            ' A saved key can have at most 10 parts, KEY_0 through KEY_9. A larger NKEYS would
@@ -1772,12 +1769,10 @@ Public Class Cache
 
            Dim errorMsg As String
            errorMsg = ""
-           Dim key As ArrayList ' The keys (ID's).
            Dim keySet As ArrayList
            Dim myvalue As Object
            Dim got_type As String
            Dim nvalues As Integer ' number of values in a collection entry.
-           Dim ivalue0 As Integer
            Dim listValue As ArrayList
            Dim childNode As Object
 
