@@ -1034,7 +1034,7 @@ Partial Public Class UpdateItem
     makeVersionable = False
 
     Dim childItem As XmlElement
-    Dim sql As String, sqlStmt As String
+    Dim sql As String
     Dim iID As String
     Dim innDB As InnovatorDatabase = InnDatabase
     Dim itInstName As String = InnDatabase.GetTableName("ITEMTYPE")
@@ -1673,7 +1673,7 @@ Partial Public Class UpdateItem
                                    , ByRef errorDom As XmlDocument)
 
     errorDom.LoadXml("<empty />")
-    Dim sql As String, propName As String, SqlStmt As String
+    Dim sql As String, propName As String
     Dim instData As String, itName As String, itID As String
     Dim innDB As InnovatorDatabase = InnDatabase
     Dim ItInstName As String = innDB.GetTableName("ITEMTYPE")
