@@ -26,7 +26,6 @@ Partial Public Class Workflow
 	Public Sub ActivateActivity(ByRef itemDom As XmlDocument, ByRef responseDom As XmlDocument)
 
 		' Let Activity Item determine Workflow Process
-		Dim id As String
 		Dim actState As String
 		Dim isStart As String
 		Dim isEnd As String
@@ -39,99 +38,35 @@ Partial Public Class Workflow
 		Dim qry As String
 		Dim dataSet As InnovatorDataSet
 		Dim msgOut As String
-		Dim searchPath As String
-		Dim actItemNodes As XmlNodeList
-		Dim relItemNodes As XmlNodeList
 		Dim actNode As XmlElement
-		Dim sortOrderPropNodes As XmlNodeList
 		Dim relItemNode As XmlElement
 		Dim relNodes As XmlNodeList
 		Dim relNode As XmlElement
 		Dim respItemNodes As XmlNodeList
 		Dim respItemNode As XmlElement
-		Dim sortOrderProp As Hashtable
 		Dim resultDom As XmlDocument
-		Dim existingRelNodes As XmlNodeList
-		Dim processID As String
-		Dim processName As String
 
 		Dim actFailNode As XmlElement
 
-		Dim activateNodes As XmlNodeList		' all activate nodes in rel
 
 		Dim workflowProcessID As String
-		Dim tmpNode, tmpNode1 As XmlElement
-		Dim dataSet2 As InnovatorDataSet
+		Dim tmpNode As XmlElement
 
-		Dim actRsNm As Boolean
-		Dim lockableVal As Boolean
 
-		Dim wmInThread As Boolean
 
-		Dim preNodes As XmlNodeList
-		Dim preNode As XmlElement
 		Dim preItemId As String
-		Dim postItemDataSet As InnovatorDataSet
-		Dim postItemNodes As XmlNodeList
-		Dim postItemNode As XmlElement
-		Dim postItemId As String
-		Dim postItem As XmlElement
 		Dim activityDS As InnovatorDataSet
-		Dim itemTypeNd_1 As XmlElement
-		Dim itemTypeName_1 As String
-		Dim pprtyDefPermID_1 As String
 		Dim mapName As String
-		Dim mapIdName As String
-		Dim result As XmlElement
 		Dim appParams As Hashtable
-		Dim propName As String
-		Dim propValue As String
-		Dim actMetodId As String
-		Dim actMetodClName As String
-		Dim ra As XmlElement
 
 		Dim itemTypeNd As XmlElement
 		Dim itemTypeName As String
 		Dim itemTypeID As String
 		Dim itemID As String
-		Dim pprtyDefPermID As String
-		Dim currAccID As Long
-		Dim crtrAccID As Long
-		Dim ownrAccID As Long
-		Dim mngrAccID As Long
-		Dim keyedName As String
-		Dim nodeActName As String
-		Dim currTblNm As String
-		Dim propDefVal As String
-		Dim propDefNd As XmlElement
-		Dim varValVal As String
-		Dim varValNd As XmlElement
-		Dim taskValNd As XmlElement
-		Dim taskValVal As String
-		Dim varNodes As XmlNodeList
-		Dim varNd As XmlElement
-		Dim taskNodes As XmlNodeList
-		Dim taskNd As XmlElement
 		Dim processIdFromItem As String
 		Dim processNameFromItem As String
 		Dim actNameFromItem As String
-		Dim activateNode As XmlElement
-		Dim pathEvalNd As XmlElement
-		Dim actPermID As String
-		Dim pathPermId As String
 		Dim actLocID As String
-		Dim lockable As Boolean
-		Dim processParentID As String
-		Dim nPathID As String
-		Dim newNodePath As String
-		Dim succeed As Boolean
-		Dim pathEvaluation As String
-		Dim pathEvaluationBoolean As Boolean
-		Dim variables As String
-		Dim tasks As String
-		Dim comments As String
-		Dim authentication As String
-		Dim cpNow As String
 
 		' Helpers:
 		'
@@ -141,20 +76,14 @@ Partial Public Class Workflow
 		Dim createdByID As String
 		Dim ownerID As String
 		Dim managerID As String
-		Dim identNamesAndActAssingnIDs As Hashtable
 		Dim actAssingnHlp As String
 		Dim activityID As String
 		Dim identName As String
-		Dim identID As String
-		Dim relIDsColl As SortedList
 		Dim relRowsNumb As Integer
 		Dim valVotingW As Integer
 		Dim valEscalate As String
-		Dim idxRow As Integer
 		Dim votingW As Integer
 		Dim relID As String
-		Dim relName As String
-		Dim relKeyedName As String
 
 		' << - GET SOURCE DOM CONTENTS -->
 		'
