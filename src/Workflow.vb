@@ -89,8 +89,6 @@ Partial Public Class Workflow
 		While Not rs2.Eof
 			Dim newItem As XmlElement
 			Dim newItem_id As String
-			Dim strErrorMessage As String
-			Dim strErrorDetail As String
 			Dim relatedID As String = Nothing
 
 			If hasRelated = True Then
@@ -235,11 +233,9 @@ Partial Public Class Workflow
 		Dim itemID As String
 		Dim itemtypeNode As XmlElement
 		Dim itemtypeID As String
-		Dim workflowNameNode As XmlElement
 		Dim strSQL As String
 		Dim rs2 As InnovatorDataSet
 		Dim rs3 As InnovatorDataSet
-		Dim rs As InnovatorDataSet
 		Dim is_default As String
 		If IsNothing(wf_map_node) Then
 			strErrorMessage = CCO.ErrorLookup.Lookup("InstantiateWorkflow_implementation_FailedGetWFMap")
@@ -311,7 +307,6 @@ Partial Public Class Workflow
 		End If
 		Dim workflowProcessItemNode As XmlElement
 		Dim workflowProcessItemID As String
-		Dim tm_sort_order As Hashtable
 		Dim main_act_sort_order As Hashtable
 
 		' The new process is cloned out of responseDom because every later call reuses responseDom
@@ -359,7 +354,6 @@ Partial Public Class Workflow
 				Return
 			End If
 
-			Dim act_sort_order As Hashtable
 			Dim wpaNode As XmlElement
 			' The id of the relationship just created is read from responseDom and used to find
 			' the same item under the process node, which is the copy that gets saved.
