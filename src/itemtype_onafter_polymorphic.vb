@@ -41,10 +41,9 @@ Friend Class itemtype_onafter_polymorphic
 	End Sub
 
 	Private Sub Create_PolyItem_List(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
-		Dim itmtypeNode, listNode, newNode, morphaeNode, propNode As XmlElement
+		Dim itmtypeNode, listNode, newNode, morphaeNode As XmlElement
 		Dim itmNode As XmlElement = CCO.XML.GetRequestItem(inDom)
 		Dim itmtypeId As String = itmNode.GetAttribute("id")
-		Dim listName As String
 		Dim listDom, itmtypeDom As XmlDocument
 		
 		Dim srcDom As XmlDocument = CCO.XML.CreateXMLDocument()
@@ -231,7 +230,7 @@ Friend Class itemtype_onafter_polymorphic
 	End Function
 
 	Private Sub Create_PolyItem_View(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
-		Dim itmtypeNode, newNode, itmNode As XmlElement
+		Dim itmNode As XmlElement
 		Dim morphaeNodes As XmlNodeList
 		Dim propName As String
 		Dim itmtypeId As String = CCO.XML.GetRequestItem(inDom).GetAttribute("id")

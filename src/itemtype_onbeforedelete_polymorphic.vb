@@ -10,7 +10,6 @@ Public Class itemtype_onbeforedelete_polymorphic
 		Dim queryDom As XmlDocument = CCO.XML.CreateXMLDocument("<Item/>")
 		Dim queryNode As XmlElement = CType(queryDom.SelectSingleNode("/Item"), XmlElement)
 		Dim type As String = itmNode.GetAttribute("type")
-		Dim id As String
 		If type <> "ItemType" Then
 			CCO.Startup.debuglog("itemtype_onbeforedelete_polymorphic:inDom:ERROR", inDom)
 			Exit Sub
