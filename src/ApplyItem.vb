@@ -1258,7 +1258,7 @@ Partial Public Class ApplyItem
             Dim whereCondition As String = Nothing
 
             If requestItemId.Length > 0 Then
-                whereCondition = String.Format("id='{0}' AND is_current='1'", requestItemId)
+                whereCondition = String.Format("id='{0}' AND is_current='1'", Replace(requestItemId, "'", "''"))
             Else
                 Dim itemWhere As String = requestItem.GetAttribute("where")
 

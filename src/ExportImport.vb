@@ -1562,7 +1562,7 @@ Partial Public Class ExportImport
 						End If
 				End Select
 
-				If dataSource <> "" And propName <> "config_id" And propName <> "permission_id" And propName <> "history_id" And propName <> "data_source" Then
+				If dataSource <> "" And propName <> "config_id" And propName <> "permission_id" And propName <> "history_id" And (propName <> "data_source" Or (item_TypeName = "Property" AndAlso Regex.IsMatch(GetItemProperty(nextItem, "data_type"), "^(list|filter list|color list|sequence)$"))) Then
 
 					If item_TypeName = "Property" AndAlso propName = "data_source" Then
 

@@ -56,6 +56,7 @@ Partial Public Class GetItem
      If (propDataType <> "federated" AndAlso propDataType <> "md5") Then
       Dim proper_oper As String
       Dim newPropertyValue As String
+      Dim isSubquery As Boolean = False
       newPropertyValue = Me.GetItemProperty(item, propName)
       If itemelem.NodeType = XmlNodeType.Element Then
        'get operator
@@ -83,6 +84,7 @@ Partial Public Class GetItem
           newPropertyValue = "SELECT id FROM " & tbl_name
           If subcond.Length > 0 Then newPropertyValue &= " WHERE " & subcond
           itemelem.SetAttribute("condition", "in")
+          isSubquery = True
          End If
         Else
          itemelem.SetAttribute("condition", "skip")
@@ -143,6 +145,7 @@ Partial Public Class GetItem
        newPropertyValue = "SELECT id FROM " & forTypeTableName
        If forcondition.Length > 0 Then newPropertyValue &= " WHERE " & forcondition
        itemelem.SetAttribute("condition", "in")
+       isSubquery = True
        proper_oper = "in"
        propName = foreignAlias
       End If
@@ -288,6 +291,7 @@ Partial Public Class GetItem
         subcondition = propName + lcase_prop_oper + FormatSqlValue(newPropertyValue, propDataType)
        End If
       ElseIf (proper_oper = "in" OrElse proper_oper = "not in") Then
+       If Not isSubquery AndAlso propDataType <> "date" Then newPropertyValue = String.Join(",", Array.ConvertAll(Regex.Split(newPropertyValue, ",(?=(?:[^']*'[^']*')*[^']*$)"), Function(v As String) FormatSqlValue(v, propDataType)))
        subcondition = propName + " " + proper_oper + " (" + newPropertyValue + ")"
       End If
      ElseIf (propDataType = "md5") Then

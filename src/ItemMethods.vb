@@ -108,7 +108,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
                 Dim value As String
                 Dim ID_DOM As System.Xml.XmlDocument
                 Dim Response_DOM As System.Xml.XmlDocument
-                If Not prefRows.Eof Then
+                Do While Not prefRows.Eof
                     For Each value In prefRows.Fields
                         ID_DOM = New System.Xml.XmlDocument
                         Response_DOM = New System.Xml.XmlDocument
@@ -120,7 +120,8 @@ Partial Public Class ItemMethods : Inherits CCProxy
                             Exit Sub
                         End If
                     Next
-                End If
+                    prefRows.MoveNext()
+                Loop
                 prefRows.Close()
             End If
 
@@ -407,7 +408,6 @@ Partial Public Class ItemMethods : Inherits CCProxy
                             End If
                             rows2.MoveNext()
                         Loop
-                        Exit Sub
                     End If
                 End If
             Next
@@ -1296,9 +1296,9 @@ Partial Public Class ItemMethods : Inherits CCProxy
         sql = " SELECT locked_by_id, " & _
               sqlNull() & "(not_lockable,'0') cannot_lock " & _
               " FROM " & table_name & _
-              " WHERE id='" & id & "'"
+              " WHERE id=@id"
 
-        Rows = Conn.ExecuteSelect(sql)
+        Rows = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
 
         If Rows.Eof Then
             Dim Error_Message As String = CCO.ErrorLookup.Lookup("LockItem_SpecificItemNotFound", type, id)
@@ -1497,7 +1497,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
         responseDom.LoadXml("<empty />")
 
         'We need to get the current value of locked_by_id
-        Dim locked_by_id As String = iNode.GetAttribute("locked_by_id")
+        Dim locked_by_id As String = ""
 
         If locked_by_id = "" Then
             sql = "SELECT locked_by_id FROM " & table_name & _
@@ -1813,6 +1813,10 @@ Partial Public Class ItemMethods : Inherits CCProxy
                     Rows.MoveNext()
                 End While
 
+                If Rows.Eof Then
+                    Rows.Close()
+                    Return False
+                End If
                 relTypeId = Rows.Item("id")
 
                 Dim type As String = Rows.Item("source_type")
@@ -1984,9 +1988,9 @@ Partial Public Class ItemMethods : Inherits CCProxy
         table_name = InnDatabase.GetTableName(instance_data)
         Dim sql As String = " SELECT config_id, permission_id, current_state, major_rev " & _
                             " FROM " & table_name & _
-                            " WHERE ID='" & id & "'"
+                            " WHERE ID=@id"
 
-        Dim Rows As InnovatorDataSet = Conn.ExecuteSelect(sql)
+        Dim Rows As InnovatorDataSet = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
 
         If Rows.Eof Then
             Dim error_message As String = CCO.ErrorLookup.Lookup("VersionItem_SpecificItemNotFound", typeName, id)
@@ -2420,9 +2424,9 @@ Partial Public Class ItemMethods : Inherits CCProxy
             fieldName = Rows.Item("name2") ' used in where clause
             sql = " SELECT id " & _
                   " FROM " & tableName & _
-                  " WHERE " & fieldName & "='" & id & "'"
+                  " WHERE " & fieldName & "=@id"
 
-            Rows2 = Conn.ExecuteSelect(sql)
+            Rows2 = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
             Do While Not Rows2.Eof
                 source_id = Rows2.Item(0)
 
@@ -2566,9 +2570,9 @@ Partial Public Class ItemMethods : Inherits CCProxy
             orderSteping = 128
             sql = " SELECT MAX(sort_order) max_sort_order " & _
                   " FROM " & table_name & _
-                  " WHERE source_id='" & sourceItemID & "'"
+                  " WHERE source_id=@source_id"
 
-            Rows = conn.ExecuteSelect(sql)
+            Rows = conn.ExecuteSelect(sql, New Hashtable From {{"@source_id", sourceItemID}})
             maxOrderNumeric = CInt(Rows.Item("max_sort_order", 0))
             Rows.Close()
             Rows = Nothing
@@ -2777,7 +2781,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
             itemQuery.Append("' FROM ")
             itemQuery.Append(Conn.GetTableName(instance_data))
             itemQuery.Append(" WHERE id='")
-            itemQuery.Append(source_id)
+            itemQuery.Append(Replace(source_id, "'", "''"))
             itemQuery.Append("' UNION ALL")
             queryLen = queryLen + itemQuery.Length 'the query is executed in parts to stay below the sql length limit
             sqlQuery.Append(itemQuery.ToString)

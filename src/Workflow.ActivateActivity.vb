@@ -604,8 +604,9 @@ Partial Public Class Workflow
 				ownerID = ""
 				managerID = ""
 
-				' The item's creator, owner and manager are read only when at least one Creator,
-				' Owner or Manager assignment exists; otherwise createdByID stays empty.
+				' The item's creator, owner and manager are read here only when at least one Creator,
+				' Owner or Manager assignment exists; an activity with no assignments at all reads
+				' the creator below.
 				If dataSet.Eof = False Then
 					itemTypeNd = GetItemTypeFromCache(itemTypeID, "id")
 					'gets access ids (created_by_id, owned_by_id, managed_by_id) from iten
@@ -734,6 +735,10 @@ Partial Public Class Workflow
 								"</Item>")
 						Else
 							actAssingnHlp = ""
+							activityDS.Close()
+							activityDS = InnDatabase.ExecuteSelect(" SELECT a.related_id FROM " & InnDatabase.GetTableName("ALIAS") & " a, " & InnDatabase.GetTableName(itemTypeNd.GetAttribute("instance_data")) & " i " & _
+								" WHERE i.id=@id AND a.source_id=i.created_by_id", New Hashtable From {{"@id", itemID}})
+							If Not activityDS.Eof Then createdByID = activityDS("related_id")
 
 							resultDom.LoadXml("<Item type='Activity Assignment' action='add'>" & _
 								"<source_id>" & activityID & "</source_id>" & _

@@ -243,7 +243,7 @@ Partial Public Class Workflow
 		CCO.GetItem.GetItemConfig(AdlDom, AdlResDom)
 		
 		If (HasFault(AdlResDom, True)) Then
-			outDom.LoadXml(AdlResDom.InnerText)
+			outDom.LoadXml(AdlResDom.OuterXml)
 			Exit Sub
 		End If
 		
@@ -414,7 +414,7 @@ Partial Public Class Workflow
                                                                 "    FROM " & InnDatabase.GetTableName("WORKFLOW_PROCESS_ACTIVITY") & _
                                                                 "   WHERE related_id='" & activityId & "')")
 
-                workflowId = CStr(innovatorDS.Item(0))
+                workflowId = CStr(workflowInnDS.Item("id"))
                 creatorUserID = CStr(workflowInnDS.Item("created_by_id"))
 
                 If workflowInnDS.IsNull("locked_by_id") Then

@@ -58,12 +58,6 @@ Partial Public Class Workflow
 			Dim FromUser As String
 			Dim subject As String
 			
-			queryString = ""
-			PlainBody = ""
-			HtmlBody = ""
-			FromUser = ""
-			subject = ""
-			
 			Dim rs As InnovatorDataSet
 			Dim rsAssignments As InnovatorDataSet
 			
@@ -99,8 +93,12 @@ Partial Public Class Workflow
             WorkflowEmail_PopulateEmailItem_1(query, "Workflow", abstractItem)
 			
 			Do While Not rsEmailMessage.Eof
-				' These values are not reset for each row. A null column keeps the value left by
-				' the previous message row.
+				' Each message row starts empty, so a null column leaves its value empty.
+				queryString = ""
+				PlainBody = ""
+				HtmlBody = ""
+				FromUser = ""
+				subject = ""
 				If Not rsEmailMessage.IsNull("subject") Then
 					subject = rsEmailMessage("subject")
 				End If
