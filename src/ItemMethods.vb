@@ -1467,7 +1467,7 @@ Partial Public Class ItemMethods : Inherits CCProxy
                         mas(0) = InnDatabase.GetTableName("File")
                         mas(1) = propName
                         mas(2) = table_name
-                        mas(3) = id
+                        mas(3) = Replace(id, "'", "''")
                         sql = String.Format(formatStr, mas)
                         If CCO.Permissions.UserHasRootOrAdminIdentity() Then
                             sql = sql & "  AND locked_by_id is not null"
@@ -1501,9 +1501,9 @@ Partial Public Class ItemMethods : Inherits CCProxy
 
         If locked_by_id = "" Then
             sql = "SELECT locked_by_id FROM " & table_name & _
-                " WHERE id='" & id & "'"
+                " WHERE id=@id"
 
-            rows = Conn.ExecuteSelect(sql)
+            rows = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
             If rows.Eof Then
                 Dim ErrorMessage As String = CCO.ErrorLookup.Lookup("UnlockItem_SpecificItemNotFound", type, id)
                 SetErrorMessage(responseDom, 6, ErrorMessage, "ItemMethods: UnlockItem: " & type & " with id '" & id & "' doesn't exist.")
