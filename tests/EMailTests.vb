@@ -152,11 +152,16 @@ Public Class EMailTests
         Dim r As XmlDocument = TestServer.Aml(
             "<Item type='EMail Message' action='add'><name>a" & tag & "</name><subject>Act ${Item/name} in ${Item/Activity/Item/name} " & tag & "</subject><body_plain>event ${Item/WorkflowEvent}</body_plain><from_user>" & sender(1) & "</from_user></Item>" &
             "<Item type='EMail Message' action='add'><name>c" & tag & "</name><subject>Closed ${Item/name} " & tag & "</subject><body_plain>was ${Item/state}</body_plain><from_user>" & sender(1) & "</from_user>" &
-            "<query_string>&lt;Item type='Activity' action='get' id='${Item/ActivityId}' select='name,state'/&gt;</query_string></Item>")
+            "<query_string>&lt;Item type='Activity' action='get' id='${Item/ActivityId}' select='name,state'/&gt;</query_string></Item>" &
+            "<Item type='EMail Message' action='add'><name>p" & tag & "</name><subject>Plain ${Item/name} " & tag & "</subject><from_user>" & sender(1) & "</from_user></Item>" &
+            "<Item type='EMail Message' action='add'><name>e" & tag & "</name><subject>Esc ${Item/name} " & tag & "</subject><from_user>" & sender(1) & "</from_user></Item>")
         Dim actMsg As String = r.SelectSingleNode("//Result/Item[1]/@id").Value, closeMsg As String = r.SelectSingleNode("//Result/Item[2]/@id").Value
+        Dim plainMsg As String = r.SelectSingleNode("//Result/Item[3]/@id").Value, escMsg As String = r.SelectSingleNode("//Result/Item[4]/@id").Value
         Const Review As String = "C4000000000000000000000000000032"
         r = TestServer.Aml("<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & actMsg & "</related_id><event>on_activate</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>" &
-            "<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & closeMsg & "</related_id><event>on_close</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>")
+            "<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & closeMsg & "</related_id><event>on_close</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>" &
+            "<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & plainMsg & "</related_id><event>on_close</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>" &
+            "<Item type='Activity Template EMail' action='add'><source_id>" & Review & "</source_id><related_id>" & escMsg & "</related_id><event>on_escalate</event><target>alternate</target><alternate_identity>" & watcher(2) & "</alternate_identity></Item>")
         Assert.Null(TestServer.Fault(r))
         Dim rows As String() = r.SelectNodes("//Result/Item/@id").Cast(Of XmlNode).Select(Function(x) x.Value).ToArray()
         Try
@@ -167,16 +172,23 @@ Public Class EMailTests
             Dim mail As String = Assert.Single(Mails("Act " & name & " in Review " & tag))
             Assert.Contains("TO: ""F" & watcher(0) & " L"" <" & watcher(0) & "@example.org>", mail)
             Assert.EndsWith("event on_activate", mail)
-
-            ' the vote closes Review: the close message is filled from its query (the activity, still Active)
             Dim sql As Func(Of String, String) = Function(q) TestServer.Serve("ApplySQL", "<sql>" & q & "</sql>").SelectSingleNode("//row/id").InnerText
             Dim activity As String = sql("SELECT a.id FROM ACTIVITY a, WORKFLOW_PROCESS_ACTIVITY w, WORKFLOW f, WF_DOC d WHERE d.name='" & name & "' AND f.source_id=d.id AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Review' AND a.cloned_as IS NULL")
+
+            ' overdue, Review escalates: the escalate message is filled from the process's item
+            TestServer.Serve("ApplySQL", "<sql>UPDATE ACTIVITY SET active_date='2020-01-01T00:00:00' WHERE id='" & activity & "'</sql>")
+            Assert.Null(TestServer.Fault(Serve("file", "ExecuteEscalations", "<Item/>")))
+            Assert.Contains("<" & watcher(0) & "@example.org>", Assert.Single(Mails("Esc " & name & " " & tag)))
+
+            ' the vote closes Review: the close message is filled from its query (the activity, still Active)
             Dim path As String = sql("SELECT id FROM WORKFLOW_PROCESS_PATH WHERE source_id='" & activity & "'")
             r = Serve("file", "EvaluateActivity", "<Item><Activity>" & activity & "</Activity><Paths><Path id='" & path & "'>Approve</Path></Paths><Complete>1</Complete></Item>")
             Assert.Null(TestServer.Fault(r))
             mail = Assert.Single(Mails("Closed Review " & tag))
             Assert.Contains("<" & watcher(0) & "@example.org>", mail)
             Assert.EndsWith("was Active", mail)
+            ' the next message, without a query, is filled from the process's item, not from that query
+            Assert.Single(Mails("Plain " & name & " " & tag))
         Finally
             TestServer.Aml(String.Join("", rows.Select(Function(x) "<Item type='Activity Template EMail' action='delete' id='" & x & "'/>")))
         End Try

@@ -111,6 +111,14 @@ Public Class WorkflowTests
         Assert.Equal("3", Field("SELECT COUNT(*) FROM WORKFLOW WHERE source_id='" & doc & "' AND source_type='" & DocTypeId & "'"))
         Assert.Contains("No Default Workflow", TestServer.Fault(TestServer.Serve("StartDefaultWorkflow", "<Item type='Preference' id='" & doc & "' typeId='A1000000000000000000000000000034'/>")))
         Assert.Contains("WorkflowMapId expected", TestServer.Fault(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "'/>")))
+        ' an activity left without assignments (and no escalate_to) is assigned to the item's creator
+        Dim user As String = PlainUser()
+        doc = AddDoc(user)
+        Ok(TestServer.Serve("StartNamedWorkflow", "<Item type='WF Doc' id='" & doc & "' typeId='" & DocTypeId & "' WorkflowMapId='" & MapId & "'/>"))
+        Dim row As XmlElement = CType(Ok(Sql("SELECT w.source_id pid, a.id FROM WORKFLOW f, WORKFLOW_PROCESS_ACTIVITY w, ACTIVITY a WHERE f.source_id='" & doc & "' AND w.source_id=f.related_id AND w.related_id=a.id AND a.name='Review' AND a.state='Pending'")).SelectSingleNode("//row"), XmlElement)
+        Ok(Sql("DELETE FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & row("id").InnerText & "'"))
+        Ok(TestServer.Serve("StartWorkflow", "<Item type='Workflow Process' id='" & row("pid").InnerText & "'/>"))
+        Assert.Equal(Field("SELECT id FROM [IDENTITY] WHERE name='" & user & "'"), Field("SELECT related_id FROM ACTIVITY_ASSIGNMENT WHERE source_id='" & row("id").InnerText & "'"))
     End Sub
 
     <Fact>
