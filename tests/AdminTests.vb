@@ -139,6 +139,10 @@ Public Class AdminTests
         Dim folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs", "ItemType_Alias_A1000000000000000000000000000006")
         Assert.True(File.Exists(Path.Combine(folder, "ItemType_Alias_A1000000000000000000000000000006.xml")))
         Assert.Equal(r.SelectNodes("/AML/Item").Count, Directory.GetFiles(folder).Length)
+        ' the List and the Sequence of the list and sequence properties of 'C2 Doc' (db/3-versions.sql) go with it
+        r = TestServer.Serve("ExportItemType", "<ExportItemType><Item type='ItemType' id='C2000000000000000000000000000001'/></ExportItemType>")
+        Assert.NotNull(r.SelectSingleNode("/AML/Item[@type='List'][@id='C2C00000000000000000000000000001']"))
+        Assert.NotNull(r.SelectSingleNode("/AML/Item[@type='Sequence'][@id='C2E00000000000000000000000000001']"))
         ' a where clause in place of the id
         r = TestServer.Serve("ExportItemType", "<ExportItemType><Item type='Permission' where=""[PERMISSION].name='World Access'""/></ExportItemType>")
         Assert.Null(TestServer.Fault(r))

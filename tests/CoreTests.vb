@@ -152,6 +152,11 @@ Public Class CoreTests
         Assert.Equal("10,11", String.Join(",", rels.SelectNodes("//Result/Item/quantity").Cast(Of XmlNode)().Select(Function(x) x.InnerText)))
         Dim f As String = Bad(Aml("<Item type='Core Part' action='edit' id='" & id & "'><Relationships><Item type='Core Part BOM' action='bogus' id='" & r1 & "'/></Relationships></Item>"))
         Assert.NotNull(f)
+        ' a part in its own BOM: deleting it deletes the relationship and the part
+        Dim self As String = AddPart(n & "s")
+        Ok(Aml("<Item type='Core Part' action='edit' id='" & self & "'><Relationships><Item type='Core Part BOM' action='add'><related_id>" & self & "</related_id></Item></Relationships></Item>"))
+        Ok(Aml("<Item type='Core Part' action='delete' id='" & self & "'/>"))
+        Bad(Aml("<Item type='Core Part' action='get' id='" & self & "'/>"))
     End Sub
 
     <Fact>
@@ -233,6 +238,12 @@ Public Class CoreTests
         Ok(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>", login))
         Ok(TestServer.Serve("LogOff", "<logoff skip_unlock='1'/>", login, Pwd))
         Assert.Equal(UserId(login), Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id"))
+        ' a dependent item (Operation, db/5-apqp.sql) no relationship refers to is not locked
+        Dim pp As String = Ok(Aml("<Item type='Process Planner' action='add'><name>p" & U() & "</name><Relationships><Item type='Process Planner Operation' action='add'>" &
+            "<related_id><Item type='Operation' action='add'><name>o" & U() & "</name></Item></related_id></Item></Relationships></Item>")).SelectSingleNode("//Result/Item/@id").Value
+        Dim rel As XmlElement = Ok(Aml("<Item type='Process Planner Operation' action='get' select='related_id'><source_id>" & pp & "</source_id></Item>")).SelectSingleNode("//Result/Item")
+        Ok(Aml("<Item type='Process Planner Operation' action='edit' id='" & rel.GetAttribute("id") & "'><related_id is_null='1'/></Item>"))
+        Assert.Contains("is not locked by you", Detail(Aml("<Item type='Operation' action='update' id='" & rel.SelectSingleNode("related_id/Item/@id").Value & "'><name>x</name></Item>")))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & "0000000000000000000000000000DEAD" & "'/>"))
         Bad(Aml("<Item type='Core Part' action='delete'/>"))
         Bad(Soap("UpdateItem", "<Item type='Core Part' id='0000000000000000000000000000DEAD'><cost>1</cost></Item>"))

@@ -212,6 +212,16 @@ Public Class PermissionTests
     End Sub
 
     <Fact>
+    Public Sub Deleting_a_user_purges_every_Preference_of_its_identity()
+        Dim u As String() = NewUser()
+        For i As Integer = 1 To 2
+            Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='Preference' action='add'><identity_id>" & u(2) & "</identity_id></Item>")))
+        Next
+        Assert.Null(TestServer.Fault(TestServer.Aml("<Item type='User' action='delete' id='" & u(1) & "'/>")))
+        Assert.Equal(0, Sql("<sql>SELECT id FROM [PREFERENCE] WHERE identity_id='" & u(2) & "'</sql>").Count)
+    End Sub
+
+    <Fact>
     Public Sub Superuser_SOAP_actions_refuse_a_plain_user()
         Dim u As String() = NewUser()
         Assert.Contains("Privileged [ClearCache] not allowed", Detail(TestServer.Serve("ClearCache", "<Item/>", u(0))))
