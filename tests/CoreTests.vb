@@ -152,6 +152,9 @@ Public Class CoreTests
         Assert.Equal("10,11", String.Join(",", rels.SelectNodes("//Result/Item/quantity").Cast(Of XmlNode)().Select(Function(x) x.InnerText)))
         Dim f As String = Bad(Aml("<Item type='Core Part' action='edit' id='" & id & "'><Relationships><Item type='Core Part BOM' action='bogus' id='" & r1 & "'/></Relationships></Item>"))
         Assert.NotNull(f)
+        ' a source id with an apostrophe is looked up as a value (sort order, parent type), as any unknown source id is
+        Assert.Equal("O'Brien", Prop(Ok(Aml("<Item type='Core Part BOM' action='add'><source_id>O'Brien</source_id><quantity>1</quantity></Item>")), "source_id"))
+        Assert.DoesNotContain("InnovatorDatabaseException", Bad(Aml("<Item type='RelationshipType' action='add'><source_id>O'Brien</source_id><name>rt" & n & "</name></Item>")))
     End Sub
 
     <Fact>
@@ -182,6 +185,10 @@ Public Class CoreTests
         r = Ok(Aml("<Item type='Core Part' action='get' select='created_by_id(login_name)' id='" & a & "'/>"))
         Assert.Equal("admin", r.SelectSingleNode("//Result/Item/created_by_id/Item/login_name").InnerText)
         Bad(Aml("<Item type='Core Part' action='get'><item_number>" & n & "zz</item_number></Item>"))
+        ' unquoted values are quoted one by one; a quoted value may hold a comma or a doubled apostrophe
+        Assert.Equal(2, Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='in'>" & n & "a, " & n & "c</item_number></Item>")).SelectNodes("//Result/Item").Count)
+        AddPart(n & "O'Brien, J")
+        Assert.Equal(2, Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='in'>'" & n & "O''Brien, J','" & n & "b'</item_number></Item>")).SelectNodes("//Result/Item").Count)
     End Sub
 
     <Fact>
@@ -219,6 +226,9 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='edit' id='" & id & "'><cost>1</cost></Item>"))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>"))
         Bad(Aml("<Item type='Core Part' action='delete' id='" & id & "'/>"))
+        ' another user may not unlock it, whatever locked_by_id the request gives (so the owner's unlock below still finds it locked)
+        Dim other As String = PlainUser()
+        Assert.Contains("locked by", Bad(Aml("<Item type='Core Part' action='unlock' id='" & id & "' locked_by_id='" & UserId(other) & "'/>", other)))
         Ok(Aml("<Item type='Core Part' action='unlock' id='" & id & "'/>", login))
         Bad(Aml("<Item type='LockedItems' action='get'><source_id>" & id & "</source_id></Item>"))
         ' UnlockAll (admins only) clears every lock
@@ -234,6 +244,7 @@ Public Class CoreTests
         Ok(TestServer.Serve("LogOff", "<logoff skip_unlock='1'/>", login, Pwd))
         Assert.Equal(UserId(login), Prop(Ok(Aml("<Item type='Core Part' action='get' id='" & id & "' select='locked_by_id'/>")), "locked_by_id"))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & "0000000000000000000000000000DEAD" & "'/>"))
+        Assert.Contains("doesn't exist", Bad(Aml("<Item type='Core Part' action='lock' id=""O'Brien""/>")))
         Bad(Aml("<Item type='Core Part' action='delete'/>"))
         Bad(Soap("UpdateItem", "<Item type='Core Part' id='0000000000000000000000000000DEAD'><cost>1</cost></Item>"))
     End Sub

@@ -71,6 +71,8 @@ Public Class VersionTests
         Assert.NotEqual(d, d2)
         Assert.Equal("Done", Prop(e, "status"))
         Assert.Equal("2", Prop(e, "generation"))
+        ' an unknown id, here with an apostrophe, finds nothing to edit
+        Assert.Empty(Ok(TestServer.Aml("<Item type='C2 Doc' action='edit' id=""O'Brien""><status>Done</status></Item>")).SelectNodes("//Result/Item"))
         ' released state: the new version takes the next revision of the 'Default' Revision
         Ok(TestServer.Serve("ApplySQL", "<sql>UPDATE [C2_DOC] SET current_state='C2F00000000000000000000000000001' WHERE id='" & d2 & "'</sql>"))
         Dim v As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='version' id='" & d2 & "'/>"))
@@ -87,6 +89,7 @@ Public Class VersionTests
         Assert.NotNull(wu.SelectSingleNode("//Result/Item[@id='" & p & "']"))
         Dim af As XmlDocument = Ok(TestServer.Serve("GetAffectedItems", "<Item type='C2 Doc' id='" & d & "'/>"))
         Assert.NotNull(af.SelectSingleNode("//Result/Item[@id='" & d & "']"))
+        Assert.Empty(Ok(TestServer.Serve("GetAffectedItems", "<Item type='C2 Doc' id=""O'Brien""/>")).SelectNodes("//Result/Item"))
         Dim rel As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc Part' action='getRelatedItem'><related_id>" & d & "</related_id></Item>"))
         Assert.Equal(d, rel.SelectSingleNode("//Result/Item/@id").Value)
         Dim sb As XmlDocument = Ok(TestServer.Aml("<Item type='C2 Doc' action='GetItemsForStructureBrowser' id='" & p & "'/>"))
