@@ -157,6 +157,9 @@ Public Class CoreTests
         Ok(Aml("<Item type='Core Part' action='edit' id='" & self & "'><Relationships><Item type='Core Part BOM' action='add'><related_id>" & self & "</related_id></Item></Relationships></Item>"))
         Ok(Aml("<Item type='Core Part' action='delete' id='" & self & "'/>"))
         Bad(Aml("<Item type='Core Part' action='get' id='" & self & "'/>"))
+        ' a source id with an apostrophe is looked up as a value (sort order, parent type), as any unknown source id is
+        Assert.Equal("O'Brien", Prop(Ok(Aml("<Item type='Core Part BOM' action='add'><source_id>O'Brien</source_id><quantity>1</quantity></Item>")), "source_id"))
+        Assert.DoesNotContain("InnovatorDatabaseException", Bad(Aml("<Item type='RelationshipType' action='add'><source_id>O'Brien</source_id><name>rt" & n & "</name></Item>")))
     End Sub
 
     <Fact>
@@ -187,6 +190,10 @@ Public Class CoreTests
         r = Ok(Aml("<Item type='Core Part' action='get' select='created_by_id(login_name)' id='" & a & "'/>"))
         Assert.Equal("admin", r.SelectSingleNode("//Result/Item/created_by_id/Item/login_name").InnerText)
         Bad(Aml("<Item type='Core Part' action='get'><item_number>" & n & "zz</item_number></Item>"))
+        ' unquoted values are quoted one by one; a quoted value may hold a comma or a doubled apostrophe
+        Assert.Equal(2, Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='in'>" & n & "a, " & n & "c</item_number></Item>")).SelectNodes("//Result/Item").Count)
+        AddPart(n & "O'Brien, J")
+        Assert.Equal(2, Ok(Aml("<Item type='Core Part' action='get' select='item_number'><item_number condition='in'>'" & n & "O''Brien, J','" & n & "b'</item_number></Item>")).SelectNodes("//Result/Item").Count)
     End Sub
 
     <Fact>
@@ -224,6 +231,9 @@ Public Class CoreTests
         Bad(Aml("<Item type='Core Part' action='edit' id='" & id & "'><cost>1</cost></Item>"))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & id & "'/>"))
         Bad(Aml("<Item type='Core Part' action='delete' id='" & id & "'/>"))
+        ' another user may not unlock it, whatever locked_by_id the request gives (so the owner's unlock below still finds it locked)
+        Dim other As String = PlainUser()
+        Assert.Contains("locked by", Bad(Aml("<Item type='Core Part' action='unlock' id='" & id & "' locked_by_id='" & UserId(other) & "'/>", other)))
         Ok(Aml("<Item type='Core Part' action='unlock' id='" & id & "'/>", login))
         Bad(Aml("<Item type='LockedItems' action='get'><source_id>" & id & "</source_id></Item>"))
         ' UnlockAll (admins only) clears every lock
@@ -245,6 +255,7 @@ Public Class CoreTests
         Ok(Aml("<Item type='Process Planner Operation' action='edit' id='" & rel.GetAttribute("id") & "'><related_id is_null='1'/></Item>"))
         Assert.Contains("is not locked by you", Detail(Aml("<Item type='Operation' action='update' id='" & rel.SelectSingleNode("related_id/Item/@id").Value & "'><name>x</name></Item>")))
         Bad(Aml("<Item type='Core Part' action='lock' id='" & "0000000000000000000000000000DEAD" & "'/>"))
+        Assert.Contains("doesn't exist", Bad(Aml("<Item type='Core Part' action='lock' id=""O'Brien""/>")))
         Bad(Aml("<Item type='Core Part' action='delete'/>"))
         Bad(Soap("UpdateItem", "<Item type='Core Part' id='0000000000000000000000000000DEAD'><cost>1</cost></Item>"))
     End Sub
