@@ -1497,25 +1497,23 @@ Partial Public Class ItemMethods : Inherits CCProxy
         responseDom.LoadXml("<empty />")
 
         'We need to get the current value of locked_by_id
-        Dim locked_by_id As String = ""
+        Dim locked_by_id As String
 
-        If locked_by_id = "" Then
-            sql = "SELECT locked_by_id FROM " & table_name & _
-                " WHERE id=@id"
+        sql = "SELECT locked_by_id FROM " & table_name & _
+            " WHERE id=@id"
 
-            rows = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
-            If rows.Eof Then
-                Dim ErrorMessage As String = CCO.ErrorLookup.Lookup("UnlockItem_SpecificItemNotFound", type, id)
-                SetErrorMessage(responseDom, 6, ErrorMessage, "ItemMethods: UnlockItem: " & type & " with id '" & id & "' doesn't exist.")
-                Exit Sub
-            End If
-
-            If rows.IsNull("locked_by_id") Then
-                SetErrorMessage(responseDom, 7, "the item is not locked")
-                Exit Sub
-            End If
-            locked_by_id = rows.Item("locked_by_id")
+        rows = Conn.ExecuteSelect(sql, New Hashtable From {{"@id", id}})
+        If rows.Eof Then
+            Dim ErrorMessage As String = CCO.ErrorLookup.Lookup("UnlockItem_SpecificItemNotFound", type, id)
+            SetErrorMessage(responseDom, 6, ErrorMessage, "ItemMethods: UnlockItem: " & type & " with id '" & id & "' doesn't exist.")
+            Exit Sub
         End If
+
+        If rows.IsNull("locked_by_id") Then
+            SetErrorMessage(responseDom, 7, "the item is not locked")
+            Exit Sub
+        End If
+        locked_by_id = rows.Item("locked_by_id")
 
         Dim userName As String = CCO.Variables.GetLoginName()
         Dim userID As String = CCO.Variables.GetRunAsUserID()
